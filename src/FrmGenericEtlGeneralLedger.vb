@@ -298,7 +298,7 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
 
                 Case "152-970-0032"
                     ' The filename here is always "NA", whatever the hidden box holds.
-                    Dim orgId As Center1529700032 = New Center1529700032(TBOutputFolder.Text.Trim(), "NA", targetUsage, iniDictionary, Date.Parse(periodValue.Value), Date.Parse(periodValue.Text), regionNumber, TBOptionalValue.Text.Trim())
+                    Dim orgId As Center1529700032_NonFlsa = New Center1529700032_NonFlsa(TBOutputFolder.Text.Trim(), "NA", targetUsage, iniDictionary, Date.Parse(periodValue.Value), Date.Parse(periodValue.Text), regionNumber, TBOptionalValue.Text.Trim())
                     orgId.ProcessExtract()
 
                 Case "155-799-3271"
@@ -723,7 +723,7 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
             licenseRequired = False
         End If
 
-        For Each region In EtlSharedClass.RegionInfoDictionaryByCode
+        For Each region As KeyValuePair(Of String, Data.RegionBriefInfo) In EtlSharedClass.RegionInfoDictionaryByCode
             ' The "sys" entry is never offered, in any letter case.
             If String.Compare(region.Key, "sys", True) <> 0 Then
                 ' Region codes are lowercased before the lookup, so the restricted list must hold

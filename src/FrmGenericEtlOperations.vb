@@ -207,7 +207,7 @@ Friend NotInheritable Class FrmGenericEtlOperations
                     opsCompleted = oppExtract1296900079.OpsCompleted
 
                 Case "152-970-0032"
-                    Dim oppExtract1529700032 As New Center1529700032(TB_WorkBookPath.Text.Trim(),
+                    Dim oppExtract1529700032 As New Center1529700032_NonFlsa(TB_WorkBookPath.Text.Trim(),
                                                                      TB_WorkSheet.Text.Trim(), _targetUsage,
                                                                      _iniDictionary, Me,
                                                                      DateTime.Parse(periodCbxItem.Value),

@@ -13,6 +13,14 @@ Public NotInheritable Class GLAccount
     Inherits EditableDataType
     Implements ISortable
 
+    ''' <summary>
+    ''' The side of a journal row's GlaccountType: -1 is the debit side.
+    ''' </summary>
+    Public Enum GLAccountTypeEnum
+        Debit = -1
+        Credit = 1
+    End Enum
+
 #Region "Member Variables"
 
     Private _gLAccountId As Integer

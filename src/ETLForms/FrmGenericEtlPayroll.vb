@@ -576,7 +576,7 @@ Friend NotInheritable Class FrmGenericEtlPayroll
                     Dim pr As New Center.Center2312525438(TBOutputFolder.Text.Trim(), TBFilename.Text.Trim(), targetUsage, iniDictionary, Date.Parse(selectedItem.Value), Date.Parse(selectedItem.Text), regionId)
 
                 Case "323-523-2226"
-                    Dim pr As New Center3235232226(TBOutputFolder.Text.Trim(), TBFilename.Text.Trim(), targetUsage, iniDictionary, Date.Parse(selectedItem.Value), Date.Parse(selectedItem.Text), regionId)
+                    Dim pr As New Center.Center3235232226(TBOutputFolder.Text.Trim(), TBFilename.Text.Trim(), targetUsage, iniDictionary, Date.Parse(selectedItem.Value), Date.Parse(selectedItem.Text), regionId)
                     pr.ProcessExtract()
 
                 Case "130-550-0074"

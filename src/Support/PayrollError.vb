@@ -7,5 +7,6 @@ Public Enum PayrollError
     Issue_With_UDF_Key = 2
     Issue_Verify_File = 3
     Issue_Other = 4
+    Employee_Workday_ID_Is_Not_Numeric = 5
 End Enum
 End Namespace

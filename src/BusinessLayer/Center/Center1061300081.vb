@@ -10,6 +10,7 @@ Namespace BusinessLayer.Center
     '''     Handles all business logic processing of extract.
     ''' </summary>
     Public Class Center1061300081
+        Implements IEtl
 
         Private _glFileKey As Integer
         Private ReadOnly _filename As String

@@ -609,8 +609,8 @@ Namespace BusinessLayer.Center
                     previousKey = key
 
                     ' Account Number or School Changed
-                    If item.GlaccountType = GLType.Expense Then
-                        ' Expense rows add to the debit side; every other GL type adds to the
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
+                        ' Debit rows add to the debit side; every other GL type adds to the
                         ' credit side.
                         debitAmount += item.Amount
                     Else

@@ -527,7 +527,7 @@ Namespace BusinessLayer.Center
                     lastRegionCode = row.RegionCode
                     lastSchoolCode = row.SchoolCode
 
-                    If row.GlaccountType = GlAccountType.Debit Then
+                    If row.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += row.Amount
                     Else
                         creditAmount += row.Amount

@@ -23,6 +23,7 @@ Namespace BusinessLayer.Center
     ''' the constructor.
     ''' </summary>
     Public Class Center1290300019
+        Implements IEtl
 
         Private ReadOnly _filename As String
         Private ReadOnly _folderName As String

@@ -103,8 +103,7 @@ Namespace BusinessLayer.Center
                 Return False
             End If
 
-            ' ReSharper disable once UnusedVariable
-            Dim skipCount As Integer = EtlSharedPayrollClass.MarkRecordsForEmployeeSkip(timeCardSummary, zalnevelPersonSsnKeyDict, Me.iniDictionary)
+            EtlSharedPayrollClass.MarkRecordsForEmployeeSkip(timeCardSummary, zalnevelPersonSsnKeyDict, Me.iniDictionary)
 
             Dim hasRecordToExport As Boolean = False
             ' One record that is not skipped is enough to go on, so the loop stops at the first

@@ -3,6 +3,13 @@ Imports System.ComponentModel
 Imports CorporateV10.Data
 Imports CorporateV10.Data.Collections
 Imports CorporateV10.Support
+Imports CorporateV10.BusinessLayer.EtlSharedPayrollClass
+Imports CorporateV10.BusinessLayer.EtlSharedClass
+Imports CorporateV10.BusinessLayer.EtlSharedGeneralLedger
+Imports CorporateV10.Data.Collections.Schools
+Imports CorporateV10.Data.Collections.TimeCardsPersonsSummaries
+Imports CorporateV10.Support.INI_SharedFileHander
+Imports CorporateV10.Support.FileHelper
 
 Namespace BusinessLayer.Center
 ''' <summary>

@@ -7,6 +7,7 @@ Namespace BusinessLayer.Center
 	''' deposit report, and shows a message.
 	''' </summary>
 	Friend NotInheritable Class Center2685205385
+		Implements IEtl
 
 #Region "Constructor and associated variables"
 

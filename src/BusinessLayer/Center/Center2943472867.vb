@@ -5,6 +5,7 @@ Imports CorporateV10.Support
 
 Namespace BusinessLayer.Center
     Friend NotInheritable Class Center2943472867
+        Implements IEtl
         Private ReadOnly _filename As String
         Private ReadOnly _folderName As String
         Private ReadOnly _startDate As Date = #1/1/1900#

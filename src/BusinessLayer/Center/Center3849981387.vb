@@ -402,7 +402,7 @@ Namespace BusinessLayer.Center
             ' endDate this is DateTime.MinValue.
             Dim formattedDate As String = Me.EndDate.ToString("MMddyyyy")
 
-            For Each data In records
+            For Each data As TCSummaryHoursByPayCodeItem In records
 
                 ' Uses the same lowercase-invariant key the validation checked. This lookup throws
                 ' if a department is unmapped, so validation must run first.

@@ -8,6 +8,7 @@ Imports CorporateV10.Support
 
 Namespace BusinessLayer.Center
 Public Class Center4401295702
+    Implements IEtl
     Private ReadOnly _filename As String
     Private ReadOnly _folderName As String
     Private ReadOnly _startDate As Date = #1/1/1900#

@@ -6,6 +6,7 @@ Imports CorporateV10.Data
 Namespace BusinessLayer.Center
 
 Friend NotInheritable Class Center4498385702
+	Implements IEtl
 	Private ReadOnly _filename As String
 	Private ReadOnly _folderName As String
 	Private ReadOnly _startDate As Date = #1/1/1900#

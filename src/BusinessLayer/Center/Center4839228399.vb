@@ -53,7 +53,7 @@ Public Class Center4839228399
 
 
     Private Sub ProcessPayroll()
-        Dim timeCardSummary As BindingList(Of TCSummaryHoursByPayCodeItem) = Data.Collections.TimeCardsPersonsSummaries.Load_PR_TC_PersonSummaryListByWorkAreaPayCode(regionid:=Me.regionId, startDate:=Me.startDate, endDate:=Me.endDate)
+        Dim timeCardSummary As BindingList(Of TCSummaryHoursByPayCodeItem) = Data.Collections.TimeCardsPersonsSummaries.Load_PR_TC_PersonSummaryListByWorkAreaPayCode(region:=Me.regionId, payPeriodStartDate:=Me.startDate, payPeriodEnddate:=Me.endDate)
         ' With no time cards, nothing is written, not even an error report.
         If timeCardSummary Is Nothing OrElse timeCardSummary.Count = 0 Then
             MessageBox.Show("No time cards to process in the selected date range.", "No Time Cards", MessageBoxButtons.OK, MessageBoxIcon.Information)

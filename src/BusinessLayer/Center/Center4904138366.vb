@@ -16,6 +16,7 @@ Namespace BusinessLayer.Center
   '''   Payroll and General Ledger data
   ''' </summary>
   Public Class Center4904138366
+    Implements IEtl
 
 
     Private ReadOnly _extractFilePath As String
@@ -725,6 +726,30 @@ Namespace BusinessLayer.Center
       End Try
     End Sub
 
+    ''' <summary>
+    ''' One payroll output row; ToString gives it as a line under the six-column header (no rate).
+    ''' </summary>
+    Private NotInheritable Class AcsType
+      Private ReadOnly _employeeKey As String
+      Private ReadOnly _payType As String
+      Private ReadOnly _costCenter As String
+      Private ReadOnly _revenueType As String
+
+      Public Property Hours As Decimal
+
+      Public Sub New(employeeKey As String, payType As String, hours As Decimal, costCenter As String, revenueType As String)
+        _employeeKey = employeeKey
+        _payType = payType
+        Me.Hours = hours
+        _costCenter = costCenter
+        _revenueType = revenueType
+      End Sub
+
+      Public Overrides Function ToString() As String
+        Return String.Format("{0},{1},{2},,{3},{4}{5}", _employeeKey, _payType, Hours.ToString("#0.00"), _costCenter,
+                             _revenueType, Environment.NewLine)
+      End Function
+    End Class
 
   End Class
 

@@ -13,6 +13,8 @@ Imports CorporateV10.GeneralData
 Imports CorporateV10.Support
 Imports CorporateV10.Support.FileHelper
 Imports CorporateV10.Support.INI_SharedFileHander
+Imports CorporateV10.BusinessLayer.EtlSharedPayrollClass
+Imports CorporateV10.BusinessLayer.EtlSharedClass
 
 Imports System.Text.RegularExpressions
 
@@ -430,7 +432,7 @@ Namespace BusinessLayer.Center
                 ' Totals are grouped only across consecutive rows with the same account number,
                 ' compared ignoring case. If rows for one account are not adjacent, that account
                 ' is written on more than one line.
-                For Each data In glJournalSummaryData
+                For Each data As GLJournalSummaryInfo In glJournalSummaryData
                     ' Region and school codes still hold the values from the last row of the
                     ' finished group, because they are reassigned only after this block.
                     If Not String.IsNullOrEmpty(accountNumber) AndAlso String.Compare(data.GlAccountNumber, accountNumber, True) <> 0 Then
@@ -453,7 +455,7 @@ Namespace BusinessLayer.Center
                         ' Exit For leaves the fifth group's totals in place, and the block after
                         ' the loop writes them. Demo output therefore has at most five account
                         ' lines.
-                        If IsDemo() Then             '  only 5 uploads under DEMO
+                        If IsDemo Then             '  only 5 uploads under DEMO
                             If loopCounter >= 5 Then
                                 Exit For
                             End If
@@ -532,7 +534,7 @@ Namespace BusinessLayer.Center
                 Dim loopCounter As Integer = 0
 
                 stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", "Region Code", "School Code", "GL Number", "Description", "Post Date", "Deposit Number", "Amount", "TE Batch", Environment.NewLine)
-                For Each data In glDepositReportSummaryData
+                For Each data As GLDepositReportSummaryInfo In glDepositReportSummaryData
                     loopCounter += 1
                     ' Lookups use the lowercased account number. Unmapped numbers are written
                     ' unchanged.
@@ -545,7 +547,7 @@ Namespace BusinessLayer.Center
                     stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", data.RegionCode, data.SchoolCode, accountNumber, data.Description, data.PostDate.ToString("dd MMM yyyy"), data.SchoolDepositNumber, data.Amount, data.IsTEBatch, Environment.NewLine)
 
                     ' The check comes after the append, so demo writes five deposit rows.
-                    If IsDemo() Then             '  only 5 uploads under DEMO
+                    If IsDemo Then             '  only 5 uploads under DEMO
                         If loopCounter >= 5 Then Exit For
                     End If
                 Next

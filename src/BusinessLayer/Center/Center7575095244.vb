@@ -16,6 +16,7 @@ Namespace BusinessLayer.Center
     ''' along with the processing date of the deposit report determine what records are exported.
     ''' </summary>
     Friend NotInheritable Class Center7575095244
+        Implements IEtl
 
         Private ReadOnly _regionId As Integer
         Private ReadOnly _filename As String

@@ -431,8 +431,8 @@ Friend NotInheritable Class Center7649530088
                 recordRegionCode = record.RegionCode
                 recordSchoolCode = record.SchoolCode
 
-                ' Revenue amounts go to the debit column; all other types go to the credit column.
-                If record.GlaccountType = Data.GLTypes.Revenue Then
+                ' Debit amounts go to the debit column; all other types go to the credit column.
+                If record.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     debitAmount += record.Amount
                 Else
                     creditAmount += record.Amount

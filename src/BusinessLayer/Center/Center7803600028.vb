@@ -12,6 +12,7 @@ Namespace BusinessLayer.Center
 ''' files. All work runs from the constructor, chosen by the usage passed in.
 ''' </summary>
 Public Class Center7803600028
+    Implements IEtl
 
 #Region "Private Variables"
 

@@ -8,6 +8,8 @@ Imports CorporateV10.Data
 Imports CorporateV10.Data.Collections
 Imports CorporateV10.Support
 Imports CorporateV10.Support.Logging
+Imports CorporateV10.BusinessLayer.EtlSharedPayrollClass
+Imports CorporateV10.BusinessLayer.EtlSharedClass
 
 Namespace BusinessLayer.Center
 

@@ -8,6 +8,7 @@ Imports System.IO
 
 Namespace BusinessLayer.Center
 	Public Class Center8852926458
+		Implements IEtl
 
 #Region " Private Members "
 		Private ReadOnly _filename As String

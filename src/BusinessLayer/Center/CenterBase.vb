@@ -12,9 +12,9 @@ Namespace BusinessLayer.Center
 
 	''' <summary>
 	''' Base for the regional period-end exports. Both constructors run the whole export through
-	''' ProcessExtract, so creating an instance writes files and shows message boxes. _targetUsage
-	''' picks payroll, general ledger or operations. Operations needs _parentForm, which only the
-	''' workbook constructor sets.
+	''' ProcessExtract (unless ExtractOnConstruction is False), so creating an instance writes
+	''' files and shows message boxes. _targetUsage picks payroll, general ledger or operations.
+	''' Operations needs _parentForm, which only the workbook constructor sets.
 	''' </summary>
 	Friend MustInherit Class CenterBase
 
@@ -43,6 +43,16 @@ Namespace BusinessLayer.Center
 		Public ReadOnly Property OpsCompleted As Boolean
 			Get
 				Return _opsCompleted
+			End Get
+		End Property
+
+		''' <summary>
+		''' True: the constructors run ProcessExtract. A subclass whose callers run the export
+		''' themselves returns False, so the constructors only store the arguments.
+		''' </summary>
+		Protected Overridable ReadOnly Property ExtractOnConstruction As Boolean
+			Get
+				Return True
 			End Get
 		End Property
 
@@ -76,7 +86,7 @@ Namespace BusinessLayer.Center
 				' index this dictionary by SchoolID.
 				_schoolsDict = Schools.LoadSchoolDetailsAllSchoolsDictionay()
 
-				ProcessExtract()
+				If ExtractOnConstruction Then ProcessExtract()
 
 			Catch ex As Exception
 				Throw
@@ -113,7 +123,7 @@ Namespace BusinessLayer.Center
 
 				_schoolsDict = Schools.LoadSchoolDetailsAllSchoolsDictionay()
 
-				ProcessExtract()
+				If ExtractOnConstruction Then ProcessExtract()
 
 			Catch ex As Exception
 

@@ -108,7 +108,7 @@ Public Class CenterCytato
         ' check to see that each paycode in overtime hours is in the CorporateV10.txt [PayCodeST] or [PayCodeOT]
         '[CompanyCode]
 
-        Dim regionsList As Dictionary(Of Integer, Region) = Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithRegionIDasKey
+        Dim regionsList As Dictionary(Of Integer, RegionBriefInfo) = Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithRegionIDasKey
         ' The indexer throws if the region id is not in the dictionary, including the default of
         ' 0.
         Dim thisRegionCode As String = regionsList(selectedRegionId)._regionCode

@@ -6,6 +6,8 @@ Imports System.ComponentModel
 Imports CorporateV10.Data
 Imports CorporateV10.Data.Collections
 Imports CorporateV10.Support
+Imports CorporateV10.BusinessLayer.EtlSharedPayrollClass
+Imports CorporateV10.BusinessLayer.EtlSharedClass
 
 Namespace BusinessLayer.Center
     ''' <summary>
@@ -27,6 +29,8 @@ Namespace BusinessLayer.Center
         Private _iniDictionary As Dictionary(Of String, Dictionary(Of String, String))
         Private _payrollErrorDict As Dictionary(Of PayrollError, List(Of String))
         Private _schoolsDict As Dictionary(Of Integer, School)
+        ' This extract's own flag, so that ProcessExtract does not switch the application's demo mode off.
+        Private IsDemo As Boolean
 #End Region
 
         ''' <summary>

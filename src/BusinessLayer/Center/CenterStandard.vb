@@ -5,6 +5,7 @@ Namespace BusinessLayer.Center
     ''' </summary>
     Friend NotInheritable Class CenterStandard
         Inherits CenterBase
+        Implements IEtl
 
         Sub New(ByVal folder As String, ByVal filename As String, ByVal targetUsage As Support.UsageContent, ByRef iniDictionary As Dictionary(Of String, Dictionary(Of String, String)), Optional ByVal startDate As Date = #1/1/1900#, Optional ByVal endDate As Date = #1/1/1900#, Optional regionid As Integer = 0, Optional ByVal optionalData As String = Nothing)
 

@@ -108,7 +108,7 @@ Namespace BusinessLayer.Center
                 Dim udfFile As Boolean = False
                 Dim badKeysDiscovered As Boolean = False
                 Dim paycodeDictionary As Dictionary(Of Integer, Data.PayCode) = Data.Collections.Paycodes.LoadPayCodeDictionary
-                Dim departments As Dictionary(Of Integer, String) = Data.Collections.Departments.LoadDepartmentDictionary
+                Dim departments As Dictionary(Of Integer, Data.Department) = Data.Collections.Departments.LoadDepartmentDictionary
                 ' Non-SSN keys map person IDs either by ID number or by the user-defined field
                 ' named by the key; udfFile tells the file builder which mapping it got.
                 If String.Compare(employeeKey.Trim, "ZalnevelSSN", True) <> 0 Then

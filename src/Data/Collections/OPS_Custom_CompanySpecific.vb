@@ -69,7 +69,7 @@ Public Class OPS_Custom_CompanySpecific
     ''' elapsed time is written to a log file.
     ''' </summary>
     Public Shared Sub LoadOPSCustomCompanySpecificBySchoolID(ByRef opsDictionary As Dictionary(Of String, Dictionary(Of String, String)), region As Integer, startDate As Date, endDate As Date, ByRef progressLabel As Label)
-        Dim updatePath As String = EtlSharedClass.NormetoOppsExcelFolderPath
+        Dim updatePath As String = EtlSharedClass.CniOppsExcelFolderPath
         ' The log sits in the parent of the Excel folder: "C:\Ops\Excel" gives
         ' "C:\Ops\TimingMetricsLog.txt". A path without a backslash makes Substring throw.
         updatePath = updatePath.Substring(0, updatePath.LastIndexOf("\", StringComparison.OrdinalIgnoreCase))

@@ -1,0 +1,41 @@
+Namespace BusinessLayer.Center
+
+    ''' <summary>
+    ''' Thin sealed wrapper over CenterBase for key 129-690-0079.
+    ''' The constructor does not run the export; ProcessExtract does.
+    ''' No layout of its own is known, so this is CenterBase's standard region export.
+    ''' </summary>
+    Friend NotInheritable Class Center1296900079
+        Inherits CenterBase
+
+        Sub New(ByVal folder As String, ByVal filename As String, ByVal targetUsage As Support.UsageContent, ByRef iniDictionary As Dictionary(Of String, Dictionary(Of String, String)), ByVal startDate As Date, ByVal endDate As Date, ByVal regionid As Integer)
+
+            MyBase.New(folder, filename, targetUsage, iniDictionary, startDate, endDate, regionid)
+
+        End Sub
+
+        ''' <summary>
+        ''' Workbook and worksheet form for Operations; OpsCompleted tells the form the workbook was saved.
+        ''' </summary>
+        Sub New(ByVal workBookPath As String, ByVal workSheetName As String, ByVal targetUsage As Support.UsageContent, ByRef iniDictionary As Dictionary(Of String, Dictionary(Of String, String)), ByRef parentForm As FrmGenericEtlOperations, ByVal startDate As Date, ByVal endDate As Date, ByVal regionid As Integer)
+
+            MyBase.New(workBookPath, workSheetName, targetUsage, iniDictionary, parentForm, startDate, endDate, regionid)
+
+        End Sub
+
+        Protected Overrides ReadOnly Property ExtractOnConstruction As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public Shadows Sub ProcessExtract()
+
+            MyBase.ProcessExtract()
+
+        End Sub
+
+
+    End Class
+
+End Namespace

@@ -1,0 +1,21 @@
+Namespace BusinessLayer.Center
+
+    ''' <summary>
+    ''' Thin sealed wrapper over CenterBase for key 621-420-0067.
+    ''' The constructor runs the export, as CenterBase's does.
+    ''' No layout of its own is known, so this is CenterBase's standard region export.
+    ''' </summary>
+    Friend NotInheritable Class Center6214200067
+        Inherits CenterBase
+        Implements IEtl
+
+        Sub New(ByVal folder As String, ByVal filename As String, ByVal targetUsage As Support.UsageContent, ByRef iniDictionary As Dictionary(Of String, Dictionary(Of String, String)), ByVal startDate As Date, ByVal endDate As Date, ByVal regionid As Integer)
+
+            MyBase.New(folder, filename, targetUsage, iniDictionary, startDate, endDate, regionid)
+
+        End Sub
+
+
+    End Class
+
+End Namespace
