@@ -339,15 +339,18 @@ CREATE TYPE pr_time_card_row AS (
     employeeschoolid integer, workareaid integer, departmentid integer, paycodeid integer,
     punchindatetime timestamp, punchoutdatetime timestamp,
     punchindatetimeround timestamp, punchoutdatetimeround timestamp,
-    payot boolean, totalminutes integer, sthours numeric(10,2), strate numeric(10,2),
-    othours numeric(10,2), otrate numeric(10,2),
-    halfotrate numeric(10,2), sthours_salary numeric(10,2), hothours_salary numeric(10,2),
-    fothours_salary numeric(10,2), issalariednonexempt boolean, contracthours integer);
+    payot boolean, totalminutes integer, sthours numeric, strate numeric,
+    othours numeric, otrate numeric,
+    halfotrate numeric, sthours_salary numeric, hothours_salary numeric,
+    fothours_salary numeric, issalariednonexempt boolean, contracthours integer);
 
+-- (plpgsql: planned on its own rather than inlined into the callers' parameterised queries.)
 CREATE FUNCTION pr_rounded_time_cards()
 RETURNS SETOF pr_time_card_row
-LANGUAGE sql STABLE AS $$
-    WITH rounded AS (
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN QUERY
+    WITH rounded AS MATERIALIZED (
         SELECT t.*, e.employee_school_id, e.primary_school_id, e.st_rate, e.salaried_non_exempt,
                e.contract_hours, w.department_id, pc.pay_ot,
                p.last_name || ', ' || p.first_name AS employee_name,
@@ -395,7 +398,8 @@ LANGUAGE sql STABLE AS $$
            CASE WHEN s.salaried_non_exempt THEN round(s.ot_minutes / 60.0, 2) ELSE 0 END,
            0::numeric,
            s.salaried_non_exempt, s.contract_hours
-    FROM split s
+    FROM split s;
+END
 $$;
 
 -- PR_TimeCard_RoundedTimeByPersonIDSchoolID_FLSA @PrimarySchoolID, @StartDate, @EndDate,
@@ -422,8 +426,8 @@ CREATE TYPE pr_time_card_row_basic AS (
     employeeschoolid integer, workareaid integer, departmentid integer, paycodeid integer,
     punchindatetime timestamp, punchoutdatetime timestamp,
     punchindatetimeround timestamp, punchoutdatetimeround timestamp,
-    payot boolean, totalminutes integer, sthours numeric(10,2), strate numeric(10,2),
-    othours numeric(10,2), otrate numeric(10,2));
+    payot boolean, totalminutes integer, sthours numeric, strate numeric,
+    othours numeric, otrate numeric);
 
 CREATE FUNCTION pr_timecard_roundedtimebypersonidschoolid(primaryschoolid integer, startdate timestamp,
                                                            enddate timestamp, paycodeids text, personid integer)
