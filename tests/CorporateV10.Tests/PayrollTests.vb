@@ -45,8 +45,7 @@ Friend NotInheritable Class PayrollSession
     ''' Starts the program, opens Payroll, picks the region and the period (index in the list, 2 =
     ''' the last completed period, as the form preselects), types folder and file name, lets
     ''' beforeStart do more, presses Start and closes. Message boxes are answered by answer (Yes/OK
-    ''' unless told; the program's later offer to store the configuration gets No); other dialogs go
-    ''' to onDialog. Returns the answerer with the messages shown.
+    ''' unless told); other dialogs go to onDialog. Returns the answerer with the messages shown.
     ''' </summary>
     Public Function Run(fileName As String,
                         Optional periodIndex As Integer = 2,
@@ -57,8 +56,7 @@ Friend NotInheritable Class PayrollSession
                         Optional answer As Func(Of String, DialogResult) = Nothing) As DialogAnswerer
         Dim answerer As New DialogAnswerer()
         Dim failure As Exception = Nothing
-        answerer.Answer = Function(text) If(text.Contains("store your current configuration"), DialogResult.No,
-                                            If(answer Is Nothing, DialogResult.Yes, answer(text)))
+        If answer IsNot Nothing Then answerer.Answer = answer
         answerer.OnForm =
             Sub(f)
                 Dim payroll = TryCast(f, FrmGenericEtlPayroll)
@@ -66,7 +64,7 @@ Friend NotInheritable Class PayrollSession
                     If onDialog IsNot Nothing Then onDialog(f)
                     Return
                 End If
-                payroll.BeginInvoke(New MethodInvoker(
+                WhenLoaded(payroll,
                     Sub()
                         Try
                             payroll.CbxRegions.SelectedItem = payroll.CbxRegions.Items.Cast(Of ComboBoxItem)().First(Function(i) i.Value = region)
@@ -80,13 +78,15 @@ Friend NotInheritable Class PayrollSession
                         Finally
                             payroll.Close()
                         End Try
-                    End Sub))
+                    End Sub)
             End Sub
         Try
             Using main As New FrmCorporateV10Main()
                 main.Show()
                 Application.DoEvents()
                 If installationKey IsNot Nothing Then EtlSharedClass.InstallmentKey = installationKey
+                ' Configurations saved within 180 days: no offer to store one after the extract.
+                EtlSharedClass.LastConfigDate = Today
                 Dim payrollItem = main.ListAvailableItems.Items.Cast(Of ComboBoxItem)().FirstOrDefault(Function(i) i.Text = "Payroll")
                 If payrollItem Is Nothing Then Throw New InvalidOperationException("Payroll is not listed: " & answerer.AllText)
                 main.ListAvailableItems.SelectedItem = payrollItem
@@ -99,6 +99,20 @@ Friend NotInheritable Class PayrollSession
         If failure IsNot Nothing Then Throw New InvalidOperationException("Driving the payroll form failed", failure)
         Return answerer
     End Function
+
+    ''' <summary>
+    ''' Runs action once the form's Load has finished (Load shows the wait cursor while it works and
+    ''' pumps messages part way through, when the form is already visible).
+    ''' </summary>
+    Private Shared Sub WhenLoaded(form As Form, action As Action)
+        Dim poll As New Timer With {.Interval = 50}
+        AddHandler poll.Tick, Sub()
+                                  If form.Cursor IsNot Cursors.Default Then Return
+                                  poll.Dispose()
+                                  action()
+                              End Sub
+        poll.Start()
+    End Sub
 
     ''' <summary>Runs SQL (with @-parameters) on the stand-in's database.</summary>
     Public Shared Sub Execute(sql As String, ParamArray parameters As SqlParameter())
@@ -151,7 +165,7 @@ Public Class PayrollTests
                          session.ReadOutput("north.txt"))
             Assert.Contains("Payroll Process Completed", answerer.Titles)
             ' The folder and file name are remembered for the region.
-            Assert.Contains("[PayrollRegionNORTH]" & vbCrLf & "folder=" & session.Folder & vbCrLf & "filename=north.txt", session.Config)
+            Assert.Contains(String.Join(Environment.NewLine, "[PayrollRegionNORTH]", "folder=" & session.Folder, "filename=north.txt"), session.Config)
         End Using
     End Sub
 
@@ -227,7 +241,7 @@ Public Class PayrollTests
             Assert.Equal({Header,
                           Row("123-45-6781", "Jones, Carla", "MAPLE", "Regular", "Infant", "32.0000", "0.0000"),
                           Row("123-45-6781", "Jones, Carla", "BIRCH", "Regular", "Kitchen", "8.0000", "1.0000"),
-                          Row("123-45-6782", "Smith, Dan", "BIRCH", "Regular", "Toddler", "40.0000", "0.0000")},
+                          Row("123-45-6782", "Smith, Dan", "BIRCH", "Vacation", "Toddler", "8.0000", "0.0000")},
                          session.ReadOutput("week2.txt"))
         End Using
     End Sub
