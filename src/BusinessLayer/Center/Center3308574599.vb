@@ -33,7 +33,7 @@ Public Class Center3308574599
             Me.targetUsage = targetUsage
             Me.startDate = startDate
             Me.endDate = endDate
-            regionId = regionid
+            Me.regionId = regionid
             Me.iniDictionary = iniDictionary
             ' All schools are loaded once so error messages can show a school code for each time
             ' card.

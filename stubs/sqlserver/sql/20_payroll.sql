@@ -219,11 +219,11 @@ CREATE TABLE person_udf_values (
 );
 
 INSERT INTO persons (person_id, first_name, middle_init, last_name, identification_number, dob) OVERRIDING SYSTEM VALUE VALUES
-    (11, 'Carla', 'J', 'Jones', 'E1011', '1985-03-02'),
-    (12, 'Dan', '', 'Smith', 'E1012', '1990-07-14'),
-    (13, 'Ana', 'M', 'Lee', 'E1013', '1979-11-30'),
-    (14, 'Eve', '', 'Park', 'E1014', '1995-01-21'),
-    (15, 'Tom', 'R', 'Ray', 'E1015', '1988-05-09');
+    (11, 'Carla', 'J', 'Jones', '1011', '1985-03-02'),
+    (12, 'Dan', '', 'Smith', '1012', '1990-07-14'),
+    (13, 'Ana', 'M', 'Lee', '1013', '1979-11-30'),
+    (14, 'Eve', '', 'Park', '1014', '1995-01-21'),
+    (15, 'Tom', 'R', 'Ray', '1015', '1988-05-09');
 SELECT setval(pg_get_serial_sequence('persons', 'person_id'), (SELECT max(person_id) FROM persons));
 
 INSERT INTO pr_employees (person_id, primary_school_id, st_rate) VALUES
