@@ -26,7 +26,8 @@ INSERT INTO options_default (description, value, tooltip, sys) VALUES
     ('PR_PayPeriodStart2', '2024-01-16', 'Second pay period start date (semi-monthly)', true),
     ('PR_RoundMinutes',    '15',         'Time-card punches are rounded to this many minutes', true);
 
--- NORTH pays bi-weekly (periods run Monday to Sunday two weeks later), SOUTH on custom pay periods.
+-- NORTH pays bi-weekly, SOUTH on custom pay periods. (The payroll form counts 14-day periods from
+-- PR_PayPeriodStart1 less 22 years, here 2001-12-31, a Monday: periods run Monday to Sunday.)
 INSERT INTO options_region (options_default_id, region_id, value, sys)
 SELECT o.options_default_id, r.region_id, v.value, true
 FROM (VALUES ('NORTH', 'PR_PayPeriodType', '26'),
