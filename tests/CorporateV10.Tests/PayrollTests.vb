@@ -9,7 +9,8 @@ Imports CorporateV10.Support
 ''' Runs the payroll extract as a user does: the program starts (main window, with the test's own
 ''' CorporateV10.txt beside it), Payroll is opened from its list, the payroll form is filled and
 ''' started, and the form and the program are closed again. The database is re-created first; the
-''' configuration file and the start-up state (installation key, demo flag) are put back on Dispose.
+''' configuration file and the start-up state (installation key, demo flag, last saved configuration
+''' date) are put back on Dispose.
 ''' A licensed run is begun behind the licence check: the test's configuration says isdemo=false
 ''' (read at start-up) and the test sets the installation key itself once the program has started.
 ''' </summary>
@@ -21,6 +22,7 @@ Friend NotInheritable Class PayrollSession
     Private ReadOnly _savedConfig As String
     Private ReadOnly _savedDemo As Boolean = EtlSharedClass.IsDemo
     Private ReadOnly _savedKey As String = EtlSharedClass.InstallmentKey
+    Private ReadOnly _savedConfigDate As Date = EtlSharedClass.LastConfigDate
 
     Public Sub New(config As String)
         TestDatabase.Reset()
@@ -129,6 +131,7 @@ Friend NotInheritable Class PayrollSession
         File.WriteAllText(_configPath, _savedConfig)
         EtlSharedClass.IsDemo = _savedDemo
         EtlSharedClass.InstallmentKey = _savedKey
+        EtlSharedClass.LastConfigDate = _savedConfigDate
         Directory.Delete(Folder, True)
     End Sub
 End Class
