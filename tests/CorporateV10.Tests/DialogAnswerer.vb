@@ -43,6 +43,20 @@ Public NotInheritable Class DialogAnswerer
         Next
     End Sub
 
+    ''' <summary>
+    ''' Runs action once the form's Load has finished (Load shows the wait cursor while it works and
+    ''' pumps messages part way through, when the form is already visible).
+    ''' </summary>
+    Public Shared Sub WhenLoaded(form As Form, action As Action)
+        Dim poll As New Timer With {.Interval = 50}
+        AddHandler poll.Tick, Sub()
+                                  If form.Cursor IsNot Cursors.Default Then Return
+                                  poll.Dispose()
+                                  action()
+                              End Sub
+        poll.Start()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _timer.Stop()
         _timer.Dispose()

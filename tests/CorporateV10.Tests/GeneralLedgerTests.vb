@@ -109,8 +109,8 @@ Public Class GeneralLedgerTests
         answerer.OnForm = Sub(f)
                               Dim gl = TryCast(f, FrmGenericEtlGeneralLedger)
                               If gl Is Nothing Then Return
-                              ' Run after the answerer's tick, so that it can answer the boxes Start shows.
-                              gl.BeginInvoke(Sub()
+                              ' Run once Load has finished, after the answerer's tick, so that it can answer the boxes Start shows.
+                              DialogAnswerer.WhenLoaded(gl, Sub()
                                                  gl.TBOutputFolder.Text = _folder
                                                  gl.TBFilename.Text = "ledger.txt"
                                                  gl.BtnStart.PerformClick()

@@ -66,7 +66,7 @@ Friend NotInheritable Class PayrollSession
                     If onDialog IsNot Nothing Then onDialog(f)
                     Return
                 End If
-                WhenLoaded(payroll,
+                DialogAnswerer.WhenLoaded(payroll,
                     Sub()
                         Try
                             payroll.CbxRegions.SelectedItem = payroll.CbxRegions.Items.Cast(Of ComboBoxItem)().First(Function(i) i.Value = region)
@@ -101,20 +101,6 @@ Friend NotInheritable Class PayrollSession
         If failure IsNot Nothing Then Throw New InvalidOperationException("Driving the payroll form failed", failure)
         Return answerer
     End Function
-
-    ''' <summary>
-    ''' Runs action once the form's Load has finished (Load shows the wait cursor while it works and
-    ''' pumps messages part way through, when the form is already visible).
-    ''' </summary>
-    Private Shared Sub WhenLoaded(form As Form, action As Action)
-        Dim poll As New Timer With {.Interval = 50}
-        AddHandler poll.Tick, Sub()
-                                  If form.Cursor IsNot Cursors.Default Then Return
-                                  poll.Dispose()
-                                  action()
-                              End Sub
-        poll.Start()
-    End Sub
 
     ''' <summary>Runs SQL (with @-parameters) on the stand-in's database.</summary>
     Public Shared Sub Execute(sql As String, ParamArray parameters As SqlParameter())
