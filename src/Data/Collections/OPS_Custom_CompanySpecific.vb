@@ -71,8 +71,8 @@ Public Class OPS_Custom_CompanySpecific
     Public Shared Sub LoadOPSCustomCompanySpecificBySchoolID(ByRef opsDictionary As Dictionary(Of String, Dictionary(Of String, String)), region As Integer, startDate As Date, endDate As Date, ByRef progressLabel As Label)
         Dim updatePath As String = EtlSharedClass.CniOppsExcelFolderPath
         ' The log sits in the parent of the Excel folder: "C:\Ops\Excel" gives
-        ' "C:\Ops\TimingMetricsLog.txt". A path without a backslash makes Substring throw.
-        updatePath = updatePath.Substring(0, updatePath.LastIndexOf("\", StringComparison.OrdinalIgnoreCase))
+        ' "C:\Ops\TimingMetricsLog.txt". A path without a folder separator makes Substring throw.
+        updatePath = updatePath.Substring(0, updatePath.LastIndexOfAny({"\"c, "/"c}))
         updatePath += "\TimingMetricsLog.txt"
         ' The log is recreated on each run, so it holds only the latest timing.
         If File.Exists(updatePath) Then

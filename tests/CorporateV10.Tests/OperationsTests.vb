@@ -1,0 +1,276 @@
+Imports System.Data.SqlClient
+Imports CorporateV10.BusinessLayer
+Imports CorporateV10.Support
+Imports NPOI.HSSF.UserModel
+Imports NPOI.SS.UserModel
+
+''' <summary>
+''' The Operations extract (FrmGenericEtlOperations) on the seed of sql/40_ops.sql: figures for
+''' MAPLE (North) and CEDAR (South) in March 2024, chosen with the form's custom date range. Each
+''' test starts from a fresh database and a workbook made for it, and puts CorporateV10.txt and the
+''' program's shared start-up state back afterwards.
+''' </summary>
+Public Class OperationsTests
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "ops-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _workbook As String
+    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
+    Private ReadOnly _config As String
+    Private ReadOnly _key As String = EtlSharedClass.InstallmentKey
+    Private ReadOnly _isDemo As Boolean = EtlSharedClass.IsDemo
+    Private ReadOnly _centerName As String = EtlSharedClass.CenterName
+
+    Public Sub New()
+        TestDatabase.Reset()
+        Directory.CreateDirectory(_folder)
+        _workbook = Path.Combine(_folder, "ops.xls")
+        ' An existing workbook with a cover sheet; the extract adds the sheet it is given.
+        Dim book As New HSSFWorkbook()
+        book.CreateSheet("Cover").CreateRow(0).CreateCell(0).SetCellValue("Operations figures")
+        Using fs As New FileStream(_workbook, FileMode.Create)
+            book.Write(fs)
+        End Using
+        _config = File.ReadAllText(_configPath)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.WriteAllText(_configPath, _config)
+        EtlSharedClass.InstallmentKey = _key
+        EtlSharedClass.IsDemo = _isDemo
+        EtlSharedClass.CenterName = _centerName
+        Directory.Delete(_folder, True)
+    End Sub
+
+    ''' <summary>What the main window's Load sets before an extract opens, for the key given (the
+    ''' program's own start-up code decides the demo flag and centre name from it).</summary>
+    Private Sub BeginWithKey(key As String)
+        EtlSharedClass.ConfigurationFilePath = _configPath
+        EtlSharedClass.InstallmentKey = key
+        EtlSharedClass.IsDemo = False
+        EtlSharedClass.LoadCenterNameOnStartup()
+        EtlSharedClass.RegionInfoDictionaryByCode = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithCodeAsKey()
+        EtlSharedClass.RegionInfoDictionaryById = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithRegionIDasKey()
+    End Sub
+
+    ''' <summary>Fills the open form as a user does: region (by name), the custom date range through
+    ''' the "..." button (the answerer's OnForm fills FrmDateRange), workbook and sheet, then Start.</summary>
+    Private Shared Sub FillAndStart(form As FrmGenericEtlOperations, answerer As DialogAnswerer, region As String,
+                                    first As Date, last As Date, workbook As String, sheet As String)
+        form.Cbx_Regions.SelectedItem = form.Cbx_Regions.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Text = region)
+        Dim previous = answerer.OnForm
+        answerer.OnForm = Sub(f)
+                              Dim range = TryCast(f, FrmDateRange)
+                              If range Is Nothing Then
+                                  previous?.Invoke(f)
+                                  Return
+                              End If
+                              range.DTPStart.Value = first
+                              range.DTPEnd.Value = last
+                              range.BtnExit.PerformClick()
+                          End Sub
+        form.BtnDate.PerformClick()
+        answerer.OnForm = previous
+        form.TB_WorkBookPath.Text = workbook
+        form.TB_WorkSheet.Text = sheet
+        form.BtnStart.PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Opens the form on its own (as the main window's Next does), runs it and closes it.</summary>
+    Private Function RunForm(region As String, first As Date, last As Date, workbook As String, sheet As String) As DialogAnswerer
+        Dim answerer As New DialogAnswerer()
+        Try
+            Using form As New FrmGenericEtlOperations(UsageContent.Operations)
+                form.Show()
+                Application.DoEvents()
+                FillAndStart(form, answerer, region, first, last, workbook, sheet)
+            End Using
+        Finally
+            answerer.Dispose()
+        End Try
+        Return answerer
+    End Function
+
+    ''' <summary>The sheet as saved: rows by their name in column A, columns by the school code in row 1.</summary>
+    Private NotInheritable Class OpsSheet
+        Public ReadOnly Titles As New List(Of String)
+        Public ReadOnly Codes As New List(Of String)
+        Public ReadOnly Sheet As ISheet
+
+        Public Sub New(workbook As String, name As String)
+            Using fs As New FileStream(workbook, FileMode.Open, FileAccess.Read)
+                Sheet = New HSSFWorkbook(fs).GetSheet(name)
+            End Using
+            Assert.NotNull(Sheet)
+            For r As Integer = 0 To Sheet.LastRowNum
+                Titles.Add(Sheet.GetRow(r)?.GetCell(0)?.StringCellValue)
+            Next
+            Dim header = Sheet.GetRow(0)
+            For c As Integer = 1 To header.LastCellNum - 1
+                Codes.Add(header.GetCell(c).StringCellValue)
+            Next
+        End Sub
+
+        ''' <summary>A cell's value: a Double for numbers, else its text.</summary>
+        Public Function Value(title As String, code As String) As Object
+            Dim cell = Sheet.GetRow(Titles.IndexOf(title)).GetCell(Codes.IndexOf(code) + 1)
+            If cell.CellType = CellType.Numeric Then Return cell.NumericCellValue
+            Return cell.StringCellValue
+        End Function
+
+        ''' <summary>The values of the named rows for one school, in the rows' order.</summary>
+        Public Function Column(code As String, ParamArray titles() As String) As Object()
+            Return titles.Select(Function(t) Value(t, code)).ToArray()
+        End Function
+    End Class
+
+    Private Shared Function ScalarInt(sql As String) As Integer
+        Using cn As New SqlConnection(TestDatabase.ConnectionString)
+            cn.Open()
+            Using cmd As New SqlCommand(sql, cn)
+                Return CInt(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
+    Private Shared ReadOnly ChargeRows As String() = {"Charges - Tuition", "Charges - Registration Fee", "Credits - Sibling Discount",
+                                                      "Deposits - Cash", "Deposits - Check", "Deposits - Credit Card"}
+    Private Shared ReadOnly AgingRows As String() = {"Account Aging 0-7 Days", "Account Aging 8-14 Days", "Account Aging 15-21 Days", "Account Aging Over 21 Days",
+                                                     "Agency Aging 0-30 Days", "Agency Aging 31-60 Days", "Agency Aging 61-90 Days", "Agency Aging Over 90 Days"}
+    Private Shared ReadOnly EnrolmentRows As String() = {"Children Enrolled", "New Enrollments", "Withdrawals"}
+
+    <Fact>
+    Public Sub UnlicensedRunFromTheMainWindowWritesTheDemoSheet()
+        Dim answerer As New DialogAnswerer()
+        answerer.Answer = Function(text) If(text.Contains("store your current configuration"), DialogResult.No, DialogResult.OK)
+        answerer.OnForm = Sub(f)
+                              Dim ops = TryCast(f, FrmGenericEtlOperations)
+                              If ops Is Nothing Then Return
+                              ' Posted, so the answerer's timer is free to answer the dialogs the run shows.
+                              ops.BeginInvoke(Sub()
+                                                  FillAndStart(ops, answerer, "All Regions", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
+                                                  ops.Close()
+                                              End Sub)
+                          End Sub
+        Try
+            Using main As New FrmCorporateV10Main()
+                main.Show()
+                Application.DoEvents()
+                main.ListAvailableItems.SelectedItem = main.ListAvailableItems.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Text = "Operations")
+                main.BtnNext.PerformClick()
+                Application.DoEvents()
+                main.Close()
+            End Using
+        Finally
+            answerer.Dispose()
+        End Try
+
+        Assert.True(EtlSharedClass.IsDemo)
+        Dim sheet As New OpsSheet(_workbook, "Ops")
+        ' Demo: only the first school's column, and DEMO in rows 6, 9, 12, ...
+        Assert.Equal({"MAPLE"}, sheet.Codes)
+        Assert.Equal({"School Code", "Region Code", "Start Date", "End Date"}, sheet.Titles.Take(4))
+        Assert.Equal(2070.0, sheet.Value("Charges - Tuition", "MAPLE"))
+        Assert.Equal("DEMO", sheet.Value("Charges - Registration Fee", "MAPLE"))
+        Assert.Equal(80.0, sheet.Value("Credits - Sibling Discount", "MAPLE"))
+        Assert.Equal({"FTE Information is only", "available for seven day periods."}, sheet.Titles.Skip(sheet.Titles.Count - 2))
+        Assert.Contains("workbookname=" & _workbook, File.ReadAllText(_configPath))
+    End Sub
+
+    <Fact>
+    Public Sub MonthWritesEverySchoolsFiguresAndTheTimingLog()
+        BeginWithKey("618-031-3785")
+        Dim answerer = RunForm("All Regions", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
+
+        Assert.Empty(answerer.Texts)
+        Dim sheet As New OpsSheet(_workbook, "Ops")
+        Assert.Equal({"MAPLE", "BIRCH", "CEDAR", "WILLOW"}, sheet.Codes)
+        Assert.Equal({"NORTH", "NORTH", "SOUTH", "SOUTH"}, sheet.Codes.Select(Function(c) sheet.Value("Region Code", c)))
+        Assert.Equal({"School Code", "Region Code", "Start Date", "End Date"}.Concat(ChargeRows).Concat(AgingRows).Concat(EnrolmentRows),
+                     sheet.Titles.Take(4 + ChargeRows.Length + AgingRows.Length + EnrolmentRows.Length))
+        Assert.Equal(New Object() {2070.0, 50.0, 80.0, 200.0, 700.0, 150.0}, sheet.Column("MAPLE", ChargeRows))
+        Assert.Equal(New Object() {2000.0, 75.0, 0.0, 0.0, 0.0, 975.0}, sheet.Column("CEDAR", ChargeRows))
+        Assert.Equal(New Object() {120.0, 0.0, 300.0, 570.0, 500.0, 450.0, 300.0, 150.0}, sheet.Column("MAPLE", AgingRows))
+        Assert.Equal(New Object() {0.0, 400.0, 0.0, 0.0, 700.0, 350.0, 0.0, 0.0}, sheet.Column("CEDAR", AgingRows))
+        Assert.Equal(New Object() {4.0, 1.0, 1.0}, sheet.Column("MAPLE", EnrolmentRows))
+        Assert.Equal(New Object() {2.0, 1.0, 0.0}, sheet.Column("CEDAR", EnrolmentRows))
+        Assert.Equal(New Object() {16.0, 2.0, 240.0, 45.0, 8.0, 200.0}, sheet.Column("MAPLE", "Infant ST Hours", "Infant OT Hours", "Infant ST Pay", "Infant OT Pay", "Administration ST Hours", "Administration ST Pay"))
+        Assert.Equal(New Object() {8.0, 1.5, 128.0, 36.0}, sheet.Column("CEDAR", "Preschool ST Hours", "Preschool OT Hours", "Preschool ST Pay", "Preschool OT Pay"))
+        Assert.Equal(New Object() {0.0, 0.0, 0.0}, sheet.Column("BIRCH", "Charges - Tuition", "Children Enrolled", "Infant ST Hours"))
+        ' This installation's own figures (by all schools); the by-region procedure is not installed and is skipped.
+        Assert.Equal(New Object() {126.0, 3.0}, sheet.Column("MAPLE", "Custom - Meals Served", "Custom - Parent Tours"))
+        Assert.Equal(New Object() {30.0, 3.0}, sheet.Column("CEDAR", "Custom - Meals Served", "Custom - Parent Tours"))
+        ' Not a week: no FTE rows, the red notice below the last row instead.
+        Assert.DoesNotContain(sheet.Titles, Function(t) t IsNot Nothing AndAlso t.StartsWith("FTE - "))
+        Assert.Equal({"FTE Information is only", "available for seven day periods."}, sheet.Titles.Skip(sheet.Titles.Count - 2))
+        Assert.True(sheet.Sheet.Protect)
+        ' The workbook keeps its other sheets; the form remembers the workbook and sheet.
+        Using fs As New FileStream(_workbook, FileMode.Open, FileAccess.Read)
+            Assert.NotNull(New HSSFWorkbook(fs).GetSheet("Cover"))
+        End Using
+        Dim config = File.ReadAllText(_configPath)
+        Assert.Contains("workbookname=" & _workbook, config)
+        Assert.Contains("worksheetname=Ops", config)
+        ' The by-school company figures' timing log, in the workbook's folder.
+        Dim log = File.ReadAllLines(Path.Combine(_folder, "TimingMetricsLog.txt"))
+        Assert.Equal("Log Start", log(0))
+        Assert.Matches("^\d+$", log(2))
+        Assert.Equal("End Log File", log(3))
+    End Sub
+
+    <Fact>
+    Public Sub WeekOfOneRegionAddsTheStagedFte()
+        BeginWithKey("618-031-3785")
+        Dim answerer = RunForm("North Region", #3/4/2024#, #3/10/2024#, _workbook, "Week")
+
+        Assert.Empty(answerer.Texts)
+        Dim sheet As New OpsSheet(_workbook, "Week")
+        Assert.Equal({"MAPLE", "BIRCH"}, sheet.Codes)
+        ' Enrolled weekdays over the week's five: Infant 1 + 3/5 (begun Wednesday), Toddler 4/5 (left Thursday) + 1.
+        Assert.Equal(New Object() {1.6, 1.8, 0.0}, sheet.Column("MAPLE", "FTE - Infant", "FTE - Toddler", "FTE - Preschool"))
+        Assert.Equal(New Object() {0.0, 0.0, 0.0}, sheet.Column("BIRCH", "FTE - Infant", "FTE - Toddler", "FTE - Preschool"))
+        Assert.DoesNotContain("FTE Information is only", sheet.Titles)
+        Assert.Equal(New Object() {200.0, 600.0, 0.0, 1.0}, sheet.Column("MAPLE", "Deposits - Cash", "Deposits - Check", "Charges - Tuition", "New Enrollments"))
+        Assert.Equal(New Object() {16.0, 0.0}, sheet.Column("MAPLE", "Infant ST Hours", "Toddler ST Hours"))
+        ' The staged rows and their report id are removed after the run.
+        Assert.Equal(0, ScalarInt("SELECT count(*) FROM rpt_fte_data"))
+        Assert.Equal(0, ScalarInt("SELECT count(*) FROM rpt_fte_reports"))
+    End Sub
+
+    <Theory>
+    <InlineData("", "Ops", "Workbook Path is a required field.  Please enter a workbook path.")>
+    <InlineData("ops.xls", "", "Worksheet name is a required field.  Please enter the worksheet name.")>
+    <InlineData("missing.xls", "Ops", "Excel Workbook {0} does not exist.")>
+    Public Sub StartChecksTheWorkbookAndSheet(workbook As String, sheet As String, message As String)
+        BeginWithKey("618-031-3785")
+        Dim path As String = If(workbook = "", "", IO.Path.Combine(_folder, workbook))
+        Dim answerer = RunForm("All Regions", #3/1/2024#, #3/31/2024#, path, sheet)
+
+        Assert.Equal({String.Format(message, path)}, answerer.Texts)
+        Assert.Equal(_config, File.ReadAllText(_configPath))
+        Using fs As New FileStream(_workbook, FileMode.Open, FileAccess.Read)
+            Assert.Equal(1, New HSSFWorkbook(fs).NumberOfSheets)
+        End Using
+    End Sub
+
+    ''' <summary>Customer classes with their own Operations run: Center652760034 and
+    ''' Center1529700032_NonFlsa (ProcessOperations of their own), Center1296900079 (CenterBase's,
+    ''' run by ProcessExtract after the workbook constructor).</summary>
+    <Theory>
+    <InlineData("652-760-0034")>
+    <InlineData("152-970-0032")>
+    <InlineData("129-690-0079")>
+    Public Sub CustomerClassWritesTheSheet(key As String)
+        BeginWithKey(key)
+        Dim answerer = RunForm("South Region", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
+
+        Assert.Empty(answerer.Texts)
+        Dim sheet As New OpsSheet(_workbook, "Ops")
+        Assert.Equal({"CEDAR", "WILLOW"}, sheet.Codes)
+        Assert.Equal(New Object() {2000.0, 975.0, 400.0, 700.0, 2.0, 8.0},
+                     sheet.Column("CEDAR", "Charges - Tuition", "Deposits - Credit Card", "Account Aging 8-14 Days", "Agency Aging 0-30 Days", "Children Enrolled", "Preschool ST Hours"))
+        ' OpsCompleted: the form remembers the workbook for the region.
+        Assert.Contains("[OpsRegionSOUTH]", File.ReadAllText(_configPath))
+    End Sub
+End Class
