@@ -25,12 +25,7 @@ Public Class OperationsTests
         TestDatabase.Reset()
         Directory.CreateDirectory(_folder)
         _workbook = Path.Combine(_folder, "ops.xls")
-        ' An existing workbook with a cover sheet; the extract adds the sheet it is given.
-        Dim book As New HSSFWorkbook()
-        book.CreateSheet("Cover").CreateRow(0).CreateCell(0).SetCellValue("Operations figures")
-        Using fs As New FileStream(_workbook, FileMode.Create)
-            book.Write(fs)
-        End Using
+        MakeWorkbook(_workbook)
         _config = File.ReadAllText(_configPath)
     End Sub
 
@@ -42,10 +37,19 @@ Public Class OperationsTests
         Directory.Delete(_folder, True)
     End Sub
 
+    ''' <summary>An existing workbook with a cover sheet; the extract adds the sheet it is given.</summary>
+    Friend Shared Sub MakeWorkbook(path As String)
+        Dim book As New HSSFWorkbook()
+        book.CreateSheet("Cover").CreateRow(0).CreateCell(0).SetCellValue("Operations figures")
+        Using fs As New FileStream(path, FileMode.Create)
+            book.Write(fs)
+        End Using
+    End Sub
+
     ''' <summary>What the main window's Load sets before an extract opens, for the key given (the
     ''' program's own start-up code decides the demo flag and centre name from it).</summary>
-    Private Sub BeginWithKey(key As String)
-        EtlSharedClass.ConfigurationFilePath = _configPath
+    Friend Shared Sub BeginWithKey(key As String)
+        EtlSharedClass.ConfigurationFilePath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
         EtlSharedClass.InstallmentKey = key
         EtlSharedClass.IsDemo = False
         EtlSharedClass.LoadCenterNameOnStartup()
@@ -55,7 +59,7 @@ Public Class OperationsTests
 
     ''' <summary>Fills the open form as a user does: region (by name), the custom date range through
     ''' the "..." button (the answerer's OnForm fills FrmDateRange), workbook and sheet, then Start.</summary>
-    Private Shared Sub FillAndStart(form As FrmGenericEtlOperations, answerer As DialogAnswerer, region As String,
+    Friend Shared Sub FillAndStart(form As FrmGenericEtlOperations, answerer As DialogAnswerer, region As String,
                                     first As Date, last As Date, workbook As String, sheet As String)
         form.Cbx_Regions.SelectedItem = form.Cbx_Regions.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Text = region)
         Dim previous = answerer.OnForm
@@ -78,7 +82,7 @@ Public Class OperationsTests
     End Sub
 
     ''' <summary>Opens the form on its own (as the main window's Next does), runs it and closes it.</summary>
-    Private Function RunForm(region As String, first As Date, last As Date, workbook As String, sheet As String) As DialogAnswerer
+    Friend Shared Function RunForm(region As String, first As Date, last As Date, workbook As String, sheet As String) As DialogAnswerer
         Dim answerer As New DialogAnswerer()
         Try
             Using form As New FrmGenericEtlOperations(UsageContent.Operations)
@@ -93,7 +97,7 @@ Public Class OperationsTests
     End Function
 
     ''' <summary>The sheet as saved: rows by their name in column A, columns by the school code in row 1.</summary>
-    Private NotInheritable Class OpsSheet
+    Friend NotInheritable Class OpsSheet
         Public ReadOnly Titles As New List(Of String)
         Public ReadOnly Codes As New List(Of String)
         Public ReadOnly Sheet As ISheet
@@ -115,6 +119,8 @@ Public Class OperationsTests
         ''' <summary>A cell's value: a Double for numbers, else its text.</summary>
         Public Function Value(title As String, code As String) As Object
             Dim cell = Sheet.GetRow(Titles.IndexOf(title)).GetCell(Codes.IndexOf(code) + 1)
+            If cell Is Nothing Then Return ""
+            If cell.CellType = CellType.Numeric AndAlso DateUtil.IsCellDateFormatted(cell) Then Return cell.DateCellValue
             If cell.CellType = CellType.Numeric Then Return cell.NumericCellValue
             Return cell.StringCellValue
         End Function
@@ -125,7 +131,7 @@ Public Class OperationsTests
         End Function
     End Class
 
-    Private Shared Function ScalarInt(sql As String) As Integer
+    Friend Shared Function ScalarInt(sql As String) As Integer
         Using cn As New SqlConnection(TestDatabase.ConnectionString)
             cn.Open()
             Using cmd As New SqlCommand(sql, cn)
