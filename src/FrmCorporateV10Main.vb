@@ -242,7 +242,7 @@ Friend NotInheritable Class FrmCorporateV10Main
             Using p As New Process
                 ' Notepad is started without waiting for it. Disposing the Process object releases
                 ' only the handle, so the editor stays open.
-                p.StartInfo = New ProcessStartInfo("notepad.exe", EtlSharedClass.ConfigurationFilePath)
+                p.StartInfo = New ProcessStartInfo("notepad.exe", """" & EtlSharedClass.ConfigurationFilePath & """")
                 p.Start()
             End Using
 
