@@ -16,8 +16,10 @@ Namespace LockScreenHelper
         Public Function RepositionOpenForms() As Size
             Dim bounds As Rectangle = Screen.PrimaryScreen.Bounds
             For Each f As Form In Application.OpenForms
+                ' The splash itself and forms already moved (a repeated lock) stay where they are.
+                If TypeOf f Is LockSplash OrElse _positions.ContainsKey(f) Then Continue For
                 bounds = Rectangle.Union(bounds, f.Bounds)
-                If f.Name <> _formName AndAlso Not _positions.ContainsKey(f) Then
+                If f.Name <> _formName Then
                     _positions(f) = f.Location
                     f.Location = New Point(-f.Width - bounds.Width, -f.Height - bounds.Height)
                 End If
