@@ -88,7 +88,7 @@ Public Class UdfTests
         Dim list As New List(Of String)
         Using cn As New SqlConnection(TestDatabase.ConnectionString)
             cn.Open()
-            Using cmd As New SqlCommand("SELECT description, data_class, tooltip FROM user_defined_fields ORDER BY sort_order, user_defined_field_id", cn)
+            Using cmd As New SqlCommand("SELECT f.description, f.data_class, f.tooltip FROM user_defined_fields f JOIN types_table t ON t.type_id = f.user_defined_ex_tid WHERE t.type_description = 'CorporateOrganizer' ORDER BY f.sort_order, f.user_defined_field_id", cn)
                 Using r = cmd.ExecuteReader()
                     While r.Read()
                         list.Add($"{r(0)}|{r(1)}|{r(2)}")
