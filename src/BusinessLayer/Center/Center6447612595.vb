@@ -1,13 +1,13 @@
 Namespace BusinessLayer.Center
 
     ''' <summary>
-    ''' Thin sealed wrapper over CenterBase for key 644-761-2595,
+    ''' Thin sealed wrapper over CenterBaseOnDemand for key 644-761-2595,
     ''' general ledger only (no usage argument). The constructor does not run the export;
     ''' StartGlExport does.
     ''' No layout of its own is known, so this is CenterBase's standard region export.
     ''' </summary>
     Friend NotInheritable Class Center6447612595
-        Inherits CenterBase
+        Inherits CenterBaseOnDemand
 
         Sub New(ByVal folder As String, ByVal filename As String, ByRef iniDictionary As Dictionary(Of String, Dictionary(Of String, String)), ByVal startDate As Date, ByVal endDate As Date, ByVal regionid As Integer)
 
@@ -15,18 +15,11 @@ Namespace BusinessLayer.Center
 
         End Sub
 
-        Protected Overrides ReadOnly Property ExtractOnConstruction As Boolean
-            Get
-                Return False
-            End Get
-        End Property
-
         Public Sub StartGlExport()
 
             MyBase.ProcessExtract()
 
         End Sub
-
 
     End Class
 
