@@ -106,6 +106,51 @@ LANGUAGE sql STABLE AS $$
     WHERE b.balance > 0
 $$;
 
+-- ---------------------------------------------------------------- reports with a column per title
+-- What the OPS_ procedures with a column per title return. Table 0: the titles in fieldid order, as
+-- the columns titlecolumns lists. Table 1: one row per school in schools, in id order: SchoolID,
+-- then per title the sum of its values at the school (0 where none) as valuetype, in a column
+-- named after its fieldname (lower case) or else its title.
+CREATE TYPE ops_title AS (fieldid integer, opsrpttitle text, fieldname text);
+CREATE TYPE ops_value AS (fieldid integer, schoolid integer, value numeric);
+CREATE FUNCTION ops_columns_report(titlecolumns text, titles ops_title[], vals ops_value[], schools integer[], valuetype text)
+RETURNS SETOF refcursor
+LANGUAGE plpgsql AS $$
+DECLARE
+    titlecursor refcursor;
+    datacursor  refcursor;
+BEGIN
+    OPEN titlecursor FOR EXECUTE format('SELECT %s FROM unnest($1) ORDER BY fieldid', titlecolumns) USING titles;
+    RETURN NEXT titlecursor;
+    OPEN datacursor FOR EXECUTE format(
+        'SELECT s.id AS schoolid%s
+         FROM unnest($1) AS s (id)
+         LEFT JOIN unnest($2) v ON v.schoolid = s.id
+         GROUP BY s.id ORDER BY s.id',
+        (SELECT string_agg(format(', coalesce(sum(v.value) FILTER (WHERE v.fieldid = %s), 0)::%s AS %I',
+                                  t.fieldid, valuetype, coalesce(lower(t.fieldname), t.opsrpttitle)), '' ORDER BY t.fieldid)
+         FROM unnest(titles) t))
+        USING schools, vals;
+    RETURN NEXT datacursor;
+END
+$$;
+
+-- The aging procedures: what the school's family accounts (agency false) or agencies owe on
+-- asofdate by age in four steps of p days (FieldName field1..4, OpsRptTitle "<title> Aging ...").
+CREATE FUNCTION ops_aging_report(asofdate date, p integer, schoolid integer, agency boolean, field text, title text)
+RETURNS SETOF refcursor
+LANGUAGE sql AS $$
+    SELECT ops_columns_report('fieldname, opsrpttitle, fieldid',
+        ARRAY[(1, format('%s Aging 0-%s Days', title, p), field || '1'),
+              (2, format('%s Aging %s-%s Days', title, p + 1, 2 * p), field || '2'),
+              (3, format('%s Aging %s-%s Days', title, 2 * p + 1, 3 * p), field || '3'),
+              (4, format('%s Aging Over %s Days', title, 3 * p), field || '4')]::ops_title[],
+        ARRAY(SELECT (CASE WHEN o.age <= p THEN 1 WHEN o.age <= 2 * p THEN 2 WHEN o.age <= 3 * p THEN 3
+                           WHEN o.age > 3 * p THEN 4 END, ops_aging_report.schoolid, o.amount)::ops_value
+              FROM ar_open_charges(asofdate, ops_aging_report.schoolid, agency) o),
+        ARRAY[ops_aging_report.schoolid], 'numeric(12,2)')
+$$;
+
 -- OPS_TotalChargeCreditSummary @StartDate, @EndDate: table 0 the charge and credit categories
 -- (FieldID, OpsRptTitle); table 1 their totals per school for the period (FieldID, SchoolID, Amount).
 CREATE FUNCTION ops_totalchargecreditsummary(startdate timestamp, enddate timestamp)
@@ -136,87 +181,35 @@ $$;
 -- deposits of that kind.
 CREATE FUNCTION ops_depositsummary(startdate timestamp, enddate timestamp)
 RETURNS SETOF refcursor
-LANGUAGE plpgsql AS $$
-DECLARE
-    titles refcursor;
-    data   refcursor;
-    cols   text;
-BEGIN
-    OPEN titles FOR
-        SELECT (row_number() OVER (ORDER BY c.category_id))::integer AS fieldid, c.ops_title AS opsrpttitle
-        FROM ar_ledger_categories c WHERE c.kind = 'P' ORDER BY c.category_id;
-    RETURN NEXT titles;
-    SELECT string_agg(format(', coalesce(sum(l.amount) FILTER (WHERE l.category_id = %s), 0)::numeric(12,2) AS %I',
-                             c.category_id, c.ops_title), '' ORDER BY c.category_id)
-    INTO cols
-    FROM ar_ledger_categories c WHERE c.kind = 'P';
-    OPEN data FOR EXECUTE format(
-        'SELECT s.school_id AS schoolid%s
-         FROM schools s
-         LEFT JOIN ar_accounts a ON a.school_id = s.school_id
-         LEFT JOIN ar_ledger l ON l.account_id = a.account_id AND l.post_date BETWEEN $1 AND $2
-         GROUP BY s.school_id ORDER BY s.school_id', coalesce(cols, ''))
-        USING startdate::date, enddate::date;
-    RETURN NEXT data;
-END
+LANGUAGE sql AS $$
+    WITH kinds AS (
+        SELECT c.category_id, (row_number() OVER (ORDER BY c.category_id))::integer AS fieldid, c.ops_title
+        FROM ar_ledger_categories c WHERE c.kind = 'P')
+    SELECT ops_columns_report('fieldid, opsrpttitle',
+        ARRAY(SELECT (k.fieldid, k.ops_title, NULL)::ops_title FROM kinds k),
+        ARRAY(SELECT (k.fieldid, a.school_id, l.amount)::ops_value
+              FROM kinds k
+              JOIN ar_ledger l ON l.category_id = k.category_id
+              JOIN ar_accounts a ON a.account_id = l.account_id
+              WHERE l.post_date BETWEEN startdate::date AND enddate::date),
+        ARRAY(SELECT s.school_id FROM schools s), 'numeric(12,2)')
 $$;
 
 -- OPS_AccountXXDayAging_BySchoolID @AsOfDate, @AgingPeriod, @schoolid: what the school's family
--- accounts owe on the date, by age in steps of @AgingPeriod days: table 0 the four steps
--- (FieldName, OpsRptTitle, FieldID 1..4); table 1 one row, SchoolID and a column per FieldName.
+-- accounts owe, in steps of @AgingPeriod days: table 0 (FieldName, OpsRptTitle, FieldID 1..4);
+-- table 1 one row, SchoolID and a column per FieldName.
 CREATE FUNCTION ops_accountxxdayaging_byschoolid(asofdate timestamp, agingperiod integer, schoolid integer)
 RETURNS SETOF refcursor
-LANGUAGE plpgsql AS $$
-DECLARE
-    titles refcursor;
-    data   refcursor;
-    p      integer := agingperiod;
-BEGIN
-    OPEN titles FOR
-        SELECT t.fieldname, t.opsrpttitle, t.fieldid FROM (VALUES
-            ('Aging1', format('Account Aging 0-%s Days', p), 1),
-            ('Aging2', format('Account Aging %s-%s Days', p + 1, 2 * p), 2),
-            ('Aging3', format('Account Aging %s-%s Days', 2 * p + 1, 3 * p), 3),
-            ('Aging4', format('Account Aging Over %s Days', 3 * p), 4)) AS t (fieldname, opsrpttitle, fieldid)
-        ORDER BY t.fieldid;
-    RETURN NEXT titles;
-    OPEN data FOR
-        SELECT ops_accountxxdayaging_byschoolid.schoolid AS schoolid,
-               coalesce(sum(o.amount) FILTER (WHERE o.age <= p), 0)::numeric(12,2) AS aging1,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > p AND o.age <= 2 * p), 0)::numeric(12,2) AS aging2,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > 2 * p AND o.age <= 3 * p), 0)::numeric(12,2) AS aging3,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > 3 * p), 0)::numeric(12,2) AS aging4
-        FROM ar_open_charges(asofdate::date, ops_accountxxdayaging_byschoolid.schoolid, false) o;
-    RETURN NEXT data;
-END
+LANGUAGE sql AS $$
+    SELECT ops_aging_report(asofdate::date, agingperiod, schoolid, false, 'Aging', 'Account')
 $$;
 
 -- OPS_Agency30DayAging_BySchoolID @AsOfDate, @Schoolid: what the school's agencies owe on the
 -- date, in 30-day steps: table 0 (FieldName, OpsRptTitle, FieldID 1..4); table 1 one row.
 CREATE FUNCTION ops_agency30dayaging_byschoolid(asofdate timestamp, schoolid integer)
 RETURNS SETOF refcursor
-LANGUAGE plpgsql AS $$
-DECLARE
-    titles refcursor;
-    data   refcursor;
-BEGIN
-    OPEN titles FOR
-        SELECT t.fieldname, t.opsrpttitle, t.fieldid FROM (VALUES
-            ('Agency1', 'Agency Aging 0-30 Days', 1),
-            ('Agency2', 'Agency Aging 31-60 Days', 2),
-            ('Agency3', 'Agency Aging 61-90 Days', 3),
-            ('Agency4', 'Agency Aging Over 90 Days', 4)) AS t (fieldname, opsrpttitle, fieldid)
-        ORDER BY t.fieldid;
-    RETURN NEXT titles;
-    OPEN data FOR
-        SELECT ops_agency30dayaging_byschoolid.schoolid AS schoolid,
-               coalesce(sum(o.amount) FILTER (WHERE o.age <= 30), 0)::numeric(12,2) AS agency1,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > 30 AND o.age <= 60), 0)::numeric(12,2) AS agency2,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > 60 AND o.age <= 90), 0)::numeric(12,2) AS agency3,
-               coalesce(sum(o.amount) FILTER (WHERE o.age > 90), 0)::numeric(12,2) AS agency4
-        FROM ar_open_charges(asofdate::date, ops_agency30dayaging_byschoolid.schoolid, true) o;
-    RETURN NEXT data;
-END
+LANGUAGE sql AS $$
+    SELECT ops_aging_report(asofdate::date, 30, schoolid, true, 'Agency', 'Agency')
 $$;
 
 -- ---------------------------------------------------------------- children, classrooms, enrolments
@@ -288,28 +281,16 @@ $$;
 -- enrolled in the period, places begun in it, places ended in it.
 CREATE FUNCTION ops_childenrollment(startdate timestamp, enddate timestamp)
 RETURNS SETOF refcursor
-LANGUAGE plpgsql AS $$
-DECLARE
-    titles refcursor;
-    data   refcursor;
-BEGIN
-    OPEN titles FOR
-        SELECT t.opsrpttitle, t.fieldid FROM (VALUES
-            ('Children Enrolled', 1), ('New Enrollments', 2), ('Withdrawals', 3)) AS t (opsrpttitle, fieldid)
-        ORDER BY t.fieldid;
-    RETURN NEXT titles;
-    OPEN data FOR EXECUTE format(
-        'SELECT s.school_id AS schoolid,
-                count(DISTINCT e.child_id)::integer AS %I,
-                count(DISTINCT e.child_id) FILTER (WHERE e.start_date >= $1)::integer AS %I,
-                count(DISTINCT e.child_id) FILTER (WHERE e.end_date <= $2)::integer AS %I
-         FROM schools s
-         LEFT JOIN ar_enrolled_in($1, $2) e ON e.school_id = s.school_id
-         GROUP BY s.school_id ORDER BY s.school_id',
-        'Children Enrolled', 'New Enrollments', 'Withdrawals')
-        USING startdate::date, enddate::date;
-    RETURN NEXT data;
-END
+LANGUAGE sql AS $$
+    SELECT ops_columns_report('opsrpttitle, fieldid',
+        ARRAY[(1, 'Children Enrolled', NULL), (2, 'New Enrollments', NULL), (3, 'Withdrawals', NULL)]::ops_title[],
+        ARRAY(SELECT (c.fieldid, e.school_id, count(DISTINCT e.child_id))::ops_value
+              FROM ar_enrolled_in(startdate::date, enddate::date) e
+              CROSS JOIN LATERAL (VALUES (1, true), (2, e.start_date >= startdate::date),
+                                         (3, e.end_date <= enddate::date)) AS c (fieldid, counted)
+              WHERE c.counted
+              GROUP BY c.fieldid, e.school_id),
+        ARRAY(SELECT s.school_id FROM schools s), 'integer')
 $$;
 
 -- ---------------------------------------------------------------- employee time
