@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Reflection
 Imports CorporateV10.BusinessLayer
 Imports CorporateV10.Support
@@ -10,56 +9,41 @@ Imports CorporateV10.Support
 ''' setting that key itself.
 ''' </summary>
 Public Class AccountsPayableTests
-    Implements IDisposable
+    Inherits ProgramTest
 
     Private Const ApKey As String = "152-970-0032"
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "ap-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-    Private ReadOnly _configText As String
     ' The form's default period: the month before the current one.
     Private ReadOnly _start As Date = New Date(Today.Year, Today.Month, 1).AddMonths(-1)
     Private ReadOnly _end As Date = _start.AddMonths(1).AddDays(-1)
 
     Public Sub New()
-        TestDatabase.Reset()
-        Directory.CreateDirectory(_folder)
-        _configText = File.ReadAllText(_configPath)
-        EtlSharedClass.ConfigurationFilePath = _configPath
-        EtlSharedClass.InstallmentKey = ApKey
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(_configPath, _configText)
-        Directory.Delete(_folder, True)
+        BeginWithKey(ApKey)
     End Sub
 
     <Fact>
     Public Sub ExportFromTheMainWindowWritesAFilePerSchoolAndMarksTheChecksReconciled()
-        Using answerer As New DialogAnswerer(), main As New FrmCorporateV10Main()
-            main.Show()
-            Application.DoEvents()
-            ' The main window read the database's key in Load; with the AP key set here it lists its
-            ' extracts again, now with Accounts Payable.
-            EtlSharedClass.InstallmentKey = ApKey
-            main.ListAvailableItems.Items.Clear()
-            GetType(FrmCorporateV10Main).GetMethod("LoadList", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, Nothing)
-            main.ListAvailableItems.SelectedIndex = main.ListAvailableItems.FindStringExact("Accounts Payable")
-            Assert.NotEqual(-1, main.ListAvailableItems.SelectedIndex)
-            EtlSharedClass.LastConfigDate = Today ' no 180-day prompt after the dialog
+        Using answerer As New DialogAnswerer()
             Dim school As String = Nothing
             answerer.OnForm = Sub(f)
                                   Dim ap = DirectCast(f, FrmGenericEtlAccountPayable)
                                   Dim run = Sub() ap.BeginInvoke(Sub()
                                                                      school = ap.Cbx_Schools.Text
-                                                                     ap.TB_OutputFolder.Text = _folder
+                                                                     ap.TB_OutputFolder.Text = Folder
                                                                      ap.BtnStart.PerformClick()
                                                                      ap.Close()
                                                                  End Sub)
                                   ' The form's Load pumps messages before it fills the period list.
                                   If ap.Cbx_PeriodEndingDate.SelectedItem Is Nothing Then AddHandler ap.Shown, Sub() run() Else run()
                               End Sub
-            main.BtnNext.PerformClick()
-            main.Close()
+            RunExtract(answerer, "Accounts Payable",
+                Sub(main)
+                    ' The main window read the database's key in Load; with the AP key set here it lists its
+                    ' extracts again, now with Accounts Payable.
+                    EtlSharedClass.InstallmentKey = ApKey
+                    main.ListAvailableItems.Items.Clear()
+                    GetType(FrmCorporateV10Main).GetMethod("LoadList", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, Nothing)
+                    EtlSharedClass.LastConfigDate = Today ' no 180-day prompt after the dialog
+                End Sub)
             Assert.Equal(" All Schools", school)
 
             ' Mono 6.8 cannot open Results.txt: its shell execute finds xdg-open but never runs it, so
@@ -70,7 +54,7 @@ Public Class AccountsPayableTests
 
         Dim e = _end.ToString("MM/dd/yy")
         Assert.Equal({"AP101" & _end.ToString("MMddyyyy") & ".del", "AP201" & _end.ToString("MMddyyyy") & ".del", "Results.txt"},
-                     Directory.GetFiles(_folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
+                     Directory.GetFiles(Folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
         Assert.Equal({
             $"B;;;MAPLE {e};;401;0;;;{e};CNI;;0;;0;;;",
             $"V;;;OFF100;;;;;;;;;;;;;;;;;;;;USD;0;;;;OFF100;;;;;;;;0;;;;;;;;;;;;;;;;;;;101-5001 Paper and toner;{Day(1)};INV-1001;401;;1;;;;;0000;;;;;;;;;;",
@@ -81,14 +65,14 @@ Public Class AccountsPayableTests
             "D;CNI;0;;-5.00;0000;;;;;1;;5210101;;;;;;;;;;;;;;;;;0;0;;;;;;;;",
             $"V;;;FOOD200;;;;;;;;;;;;;;;;;;;;USD;0;;;;FOOD200;;;;;;;;0;;;;;;;;;;;;;;;;;;;101-5003 Weekly produce;{Day(18)};INV-2210;401;;1;;;;;0000;;;;;;;;;;",
             "D;CNI;0;;310.25;0000;;;;;1;;5200101;;;;;;;;;;;;;;;;;0;0;;;;;;;;"},
-            File.ReadAllLines(Path.Combine(_folder, "AP101" & _end.ToString("MMddyyyy") & ".del")))
+            ReadOutput("AP101" & _end.ToString("MMddyyyy") & ".del"))
         ' The description is cut to 50 characters with its "number-entry " prefix.
         Assert.Equal({
             $"B;;;CEDAR {e};;401;0;;;{e};CNI;;0;;0;;;",
             $"V;;;CLEAN300;;;;;;;;;;;;;;;;;;;;USD;0;;;;CLEAN300;;;;;;;;0;;;;;;;;;;;;;;;;;;;201-7001 Monthly cleaning service for all classroo;{Day(2)};SC-31;401;;1;;;;;0000;;;;;;;;;;",
             "D;CNI;0;;400.00;0000;;;;;1;;5300201;;;;;;;;;;;;;;;;;0;0;;;;;;;;",
             "D;CNI;0;;62.40;0000;;;;;1;;5310201;;;;;;;;;;;;;;;;;0;0;;;;;;;;"},
-            File.ReadAllLines(Path.Combine(_folder, "AP201" & _end.ToString("MMddyyyy") & ".del")))
+            ReadOutput("AP201" & _end.ToString("MMddyyyy") & ".del"))
         ' Schools in code order; "Entry Number" shows the check's id (CheckSummaryID).
         Dim d = _end.ToShortDateString
         Assert.Equal({
@@ -116,18 +100,18 @@ Public Class AccountsPayableTests
             $"   Invoice Date: {Day(18)}    Post Date: {Day(19)}    Type: Standard",
             "   Entry Number: 3    Value: 310.25    Description: Weekly produce",
             "       GL: 5200      Amount: 310.25"},
-            File.ReadAllLines(Path.Combine(_folder, "Results.txt")))
+            ReadOutput("Results.txt"))
         ' Checks 1-3 and 5 are now reconciled; 4 (two months back) is not; 6 was already.
-        Assert.Equal("1:True 2:True 3:True 4:False 5:True 6:True", Query("SELECT check_summary_id, reconciled FROM ap_checks ORDER BY 1"))
+        Assert.Equal("1:True 2:True 3:True 4:False 5:True 6:True", Reconciled())
     End Sub
 
     <Fact>
     Public Sub UnmarkChecksClearsTheMarkOfTheSelectedSchoolsChecksInThePeriodAfterConfirmation()
-        Query("UPDATE ap_checks SET reconciled = true")
+        Execute("UPDATE ap_checks SET reconciled = true")
         Using answerer As New DialogAnswerer(), ap = OpenForm("Cedar Road School")
             answerer.Answer = Function(t) DialogResult.No
             ap.BtnUnreconcile.PerformClick()
-            Assert.Equal("1:True 2:True 3:True 4:True 5:True 6:True", Query("SELECT check_summary_id, reconciled FROM ap_checks ORDER BY 1"))
+            Assert.Equal("1:True 2:True 3:True 4:True 5:True 6:True", Reconciled())
 
             answerer.Answer = Function(t) DialogResult.Yes
             ap.BtnUnreconcile.PerformClick()
@@ -135,7 +119,7 @@ Public Class AccountsPayableTests
             Assert.Equal($"Are you sure you want to unreconcile AP Vender Items for 'Cedar Road School' between {_start.ToShortDateString} and {_end.ToShortDateString}?", answerer.Texts(0))
             Assert.Equal($"AP Vender Items for 'Cedar Road School' between {_start.ToShortDateString} and {_end.ToShortDateString} have been successfully unreconcile", answerer.Texts(2))
         End Using
-        Assert.Equal("1:True 2:True 3:True 4:True 5:False 6:False", Query("SELECT check_summary_id, reconciled FROM ap_checks ORDER BY 1"))
+        Assert.Equal("1:True 2:True 3:True 4:True 5:False 6:False", Reconciled())
     End Sub
 
     <Fact>
@@ -163,14 +147,14 @@ Public Class AccountsPayableTests
     <InlineData(" All Schools", False, "Missing Folder", "Output Folder is required. Please enter the Output Folder.")>
     Public Sub NextWritesAndMarksNothingWhen(school As String, withFolder As Boolean, title As String, text As String)
         Using answerer As New DialogAnswerer(), ap = OpenForm(school)
-            If withFolder Then ap.TB_OutputFolder.Text = _folder
+            If withFolder Then ap.TB_OutputFolder.Text = Folder
             ap.BtnStart.PerformClick()
             Assert.Equal({title}, answerer.Titles)
             Assert.Equal(String.Format(text, _start.ToShortDateString, _end.ToShortDateString), answerer.Texts.Single())
         End Using
-        Assert.Empty(Directory.GetFiles(_folder))
-        Assert.Equal(_configText, File.ReadAllText(_configPath))
-        Assert.Equal("1:False 2:False 3:False 4:False 5:False 6:True", Query("SELECT check_summary_id, reconciled FROM ap_checks ORDER BY 1"))
+        Assert.Empty(Directory.GetFiles(Folder))
+        Assert.Equal(Config, CurrentConfig())
+        Assert.Equal("1:False 2:False 3:False 4:False 5:False 6:True", Reconciled())
     End Sub
 
     ''' <summary>Opens the form (as the main window would) and selects the school by its text.</summary>
@@ -189,17 +173,13 @@ Public Class AccountsPayableTests
         Return _start.AddDays(n).ToShortDateString
     End Function
 
-    ''' <summary>Runs SQL on the stand-in; the rows come back as "a:b c:d".</summary>
+    ''' <summary>The query's rows as "a:b c:d".</summary>
     Private Shared Function Query(sql As String) As String
-        Using cn As New SqlConnection(TestDatabase.ConnectionString), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            Dim rows As New List(Of String)
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    rows.Add(String.Join(":", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r(i)))))
-                End While
-            End Using
-            Return String.Join(" ", rows)
-        End Using
+        Return String.Join(" ", Rows(sql).Select(Function(r) String.Join(":", r.Select(Function(v) Convert.ToString(v)))))
+    End Function
+
+    ''' <summary>Each check's id and whether it is reconciled, as "1:True 2:False ...".</summary>
+    Private Shared Function Reconciled() As String
+        Return Query("SELECT check_summary_id, reconciled FROM ap_checks ORDER BY 1")
     End Function
 End Class

@@ -7,10 +7,10 @@ Imports CorporateV10.Data.Collections
 ''' a transaction that returns the new id, and an update whose zero affected rows the caller reports.
 ''' </summary>
 Public Class DataAccessTests
+    Inherits ProgramTest
 
     <Fact>
     Public Sub ReadGivesTheOptionRowOnlyWhenExactlyOneMatches()
-        TestDatabase.Reset()
         Dim status = OptionsDefault.LoadDefaultOption_ByDescription("CorpOrgStatus")
 
         Assert.True(status.OptionsDefaultId > 0)
@@ -21,7 +21,6 @@ Public Class DataAccessTests
 
     <Fact>
     Public Sub InsertReturnsTheNewIdAndTheRowReadsBack()
-        TestDatabase.Reset()
         Dim savedAt = New Date(2024, 3, 31, 17, 45, 10)
         Dim first As New Configuration(EtlSharedClass.UserId, savedAt, "Quarter end", "[Options]" & vbCrLf & "cname=Test Centre" & vbCrLf)
         Dim second As New Configuration(EtlSharedClass.UserId, savedAt.AddDays(1), "Next day", "[Options]" & vbCrLf)
@@ -39,7 +38,6 @@ Public Class DataAccessTests
 
     <Fact>
     Public Sub UpdateOfARowChangedMeanwhileIsReportedAndNotCommitted()
-        TestDatabase.Reset()
         Dim mine = ZalneVelUser.Load(2)
         Dim theirs = ZalneVelUser.Load(2)
         theirs.BeginEdit()

@@ -7,28 +7,22 @@
 ''' standard export is written, once.
 ''' </summary>
 Public Class ExtractClassTests
+    Inherits ProgramTest
+
     <Theory>
     <InlineData("134-609-4506", "")>
     <InlineData(Nothing, "prname=paychex1")>
     Public Sub WrapperClassWritesTheStandardExportOnce(installationKey As String, prname As String)
-        Using session As New PayrollSession("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & prname & vbCrLf)
-            Dim log = $"/tmp/sqlstandin-{If(Environment.GetEnvironmentVariable("TDS_PORT"), "14330")}.log"
-            Dim callsBefore = SsnLoads(log)
+        WriteConfig("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & prname & vbCrLf)
+        Dim log = $"/tmp/sqlstandin-{If(Environment.GetEnvironmentVariable("TDS_PORT"), "14330")}.log"
+        Dim callsBefore = SsnLoads(log)
 
-            Dim answerer = session.Run("wrapped.txt", installationKey:=installationKey)
+        Dim answerer = PayrollTests.RunPayroll(Folder, "wrapped.txt", installationKey:=installationKey)
 
-            Dim tab = vbTab
-            Assert.Equal({$"Employee Key{tab}Employee Name{tab}SchoolCode{tab}Pay Code{tab}Department{tab}ST HRS{tab}OT Hrs",
-                          $"123-45-6781{tab}Jones, Carla{tab}MAPLE{tab}Regular{tab}Infant{tab}72.0000{tab}5.0000",
-                          $"123-45-6781{tab}Jones, Carla{tab}BIRCH{tab}Regular{tab}Kitchen{tab}8.0000{tab}1.0000",
-                          $"123-45-6782{tab}Smith, Dan{tab}BIRCH{tab}Regular{tab}Toddler{tab}80.0000{tab}0.0000",
-                          $"123-45-6782{tab}Smith, Dan{tab}BIRCH{tab}Vacation{tab}Toddler{tab}8.0000{tab}0.0000",
-                          $"123-45-6783{tab}Lee, Ana{tab}MAPLE{tab}Regular{tab}Administration{tab}60.0000{tab}0.0000"},
-                         session.ReadOutput("wrapped.txt"))
-            ' One export: one success message, and the SSNs were read from the database once.
-            Assert.Equal({"Payroll Process Completed"}, answerer.Titles)
-            Assert.Equal(1, SsnLoads(log) - callsBefore)
-        End Using
+        Assert.Equal(PayrollTests.StandardExport, ReadOutput("wrapped.txt"))
+        ' One export: one success message, and the SSNs were read from the database once.
+        Assert.Equal({"Payroll Process Completed"}, answerer.Titles)
+        Assert.Equal(1, SsnLoads(log) - callsBefore)
     End Sub
 
     ''' <summary>How often the SQL Server stand-in's log shows G_PersonConfidential_All called.</summary>

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports CorporateV10.BusinessLayer
 Imports CorporateV10.Support
 Imports NPOI.SS.UserModel
@@ -9,44 +8,12 @@ Imports NPOI.SS.UserModel
 ''' puts CorporateV10.txt and the program's shared start-up state back afterwards.
 ''' </summary>
 Public Class GeneralLedgerTests
-    Implements IDisposable
+    Inherits ProgramTest
 
     Private Const Tab As String = vbTab
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "gl-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-    Private ReadOnly _config As String
-    Private ReadOnly _key As String = EtlSharedClass.InstallmentKey
-    Private ReadOnly _isDemo As Boolean = EtlSharedClass.IsDemo
-    Private ReadOnly _centerName As String = EtlSharedClass.CenterName
     ' The seed's period: the previous calendar month.
     Private ReadOnly _start As Date = New Date(Today.Year, Today.Month, 1).AddMonths(-1)
     Private ReadOnly _end As Date = New Date(Today.Year, Today.Month, 1).AddDays(-1)
-
-    Public Sub New()
-        TestDatabase.Reset()
-        Directory.CreateDirectory(_folder)
-        _config = File.ReadAllText(_configPath)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(_configPath, _config)
-        EtlSharedClass.InstallmentKey = _key
-        EtlSharedClass.IsDemo = _isDemo
-        EtlSharedClass.CenterName = _centerName
-        Directory.Delete(_folder, True)
-    End Sub
-
-    ''' <summary>What the main window's Load sets before an extract opens, for the key given (the
-    ''' program's own start-up code decides the demo flag and centre name from it).</summary>
-    Private Sub BeginWithKey(key As String, Optional config As String = Nothing)
-        If config IsNot Nothing Then File.WriteAllText(_configPath, config)
-        EtlSharedClass.ConfigurationFilePath = _configPath
-        EtlSharedClass.InstallmentKey = key
-        EtlSharedClass.IsDemo = False
-        EtlSharedClass.LoadCenterNameOnStartup()
-        EtlSharedClass.RegionInfoDictionaryByCode = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithCodeAsKey()
-        EtlSharedClass.RegionInfoDictionaryById = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithRegionIDasKey()
-    End Sub
 
     ''' <summary>Opens the form, picks the region (by code; Nothing keeps All Regions), fills the
     ''' folder and file name, lets setUp change more, presses Start and closes the form.</summary>
@@ -58,7 +25,7 @@ Public Class GeneralLedgerTests
             If regionCode IsNot Nothing Then
                 form.CbxRegions.SelectedItem = form.CbxRegions.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Value = regionCode)
             End If
-            form.TBOutputFolder.Text = _folder
+            form.TBOutputFolder.Text = Folder
             form.TBFilename.Text = filename
             setUp?.Invoke(form)
             form.BtnStart.PerformClick()
@@ -83,23 +50,39 @@ Public Class GeneralLedgerTests
     Private Shared ReadOnly GlHeader As String = String.Join(vbTab, "Region Code", "School Code", "GL Number", "Debits", "Credits")
     Private Shared ReadOnly DepositHeader As String = String.Join(vbTab, "Region Code", "School Code", "GL Number", "Post Date", "Deposit Number", "Amount", "TE Batch")
 
-    Private Function ReadLines(filename As String) As String()
-        Return File.ReadAllText(Path.Combine(_folder, filename)).Split({Environment.NewLine}, StringSplitOptions.None)
+    ''' <summary>The standard export's file: the ledger lines and the deposit lines under their headings.</summary>
+    Private Shared Function Export(ledger As IEnumerable(Of String), deposits As IEnumerable(Of String)) As String()
+        Return {GlHeader}.Concat(ledger).Concat({"", DepositHeader}).Concat(deposits).Concat({""}).ToArray()
     End Function
 
-    Private Shared Function LedgerPostDates() As Object()
-        Using cn As New SqlConnection(TestDatabase.ConnectionString)
-            cn.Open()
-            Using cmd As New SqlCommand("SELECT ledger_post_date FROM regions ORDER BY region_id", cn)
-                Dim dates As New List(Of Object)
-                Using r = cmd.ExecuteReader()
-                    While r.Read()
-                        dates.Add(r(0))
-                    End While
-                End Using
-                Return dates.ToArray()
-            End Using
-        End Using
+    ''' <summary>MAPLE's accounts in the seed's period, as the standard export writes them.</summary>
+    Private Function MapleLedger() As String()
+        Return {GlLine("NORTH", "MAPLE", "1010", 1800D, 0D),
+                GlLine("NORTH", "MAPLE", "1020", 500D, 0D),
+                GlLine("NORTH", "MAPLE", "1200", 2550D, 2420D),
+                GlLine("NORTH", "MAPLE", "2100", 0D, 3200D),
+                GlLine("NORTH", "MAPLE", "2200", 0D, 275.5D),
+                GlLine("NORTH", "MAPLE", "4000", 0D, 2400D),
+                GlLine("NORTH", "MAPLE", "4100", 0D, 150D),
+                GlLine("NORTH", "MAPLE", "4900", 120D, 0D),
+                GlLine("NORTH", "MAPLE", "6100", 3200D, 0D),
+                GlLine("NORTH", "MAPLE", "6500", 275.5D, 0D)}
+    End Function
+
+    ''' <summary>NORTH's deposits in the seed's period, as the standard export writes them.</summary>
+    Private Function NorthDeposits() As String()
+        Return {DepositLine("NORTH", "MAPLE", "1010", _start.AddDays(4), 101, "1800.00", False),
+                DepositLine("NORTH", "MAPLE", "1020", _start.AddDays(9), 102, "500.00", True),
+                DepositLine("NORTH", "BIRCH", "1010", _start.AddDays(6), 201, "1500.00", False),
+                DepositLine("NORTH", "BIRCH", "1010", _end, 202, "250.00", False)}
+    End Function
+
+    Private Function Saved(filename As String) As String
+        Return $"Results successfully saved to {Folder}\{filename}"
+    End Function
+
+    Private Function ReadLines(filename As String) As String()
+        Return File.ReadAllText(Path.Combine(Folder, filename)).Split({Environment.NewLine}, StringSplitOptions.None)
     End Function
 
     <Fact>
@@ -111,46 +94,23 @@ Public Class GeneralLedgerTests
                               If gl Is Nothing Then Return
                               ' Run once Load has finished, after the answerer's tick, so that it can answer the boxes Start shows.
                               DialogAnswerer.WhenLoaded(gl, Sub()
-                                                 gl.TBOutputFolder.Text = _folder
+                                                 gl.TBOutputFolder.Text = Folder
                                                  gl.TBFilename.Text = "ledger.txt"
                                                  gl.BtnStart.PerformClick()
                                                  gl.Close()
                                              End Sub)
                           End Sub
-        Try
-            Using main As New FrmCorporateV10Main()
-                main.Show()
-                Application.DoEvents()
-                Assert.True(main.ListAvailableItems.Items.Count > 0, answerer.AllText)
-                main.ListAvailableItems.SelectedItem = main.ListAvailableItems.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Text = "General Ledger")
-                main.BtnNext.PerformClick()
-                Application.DoEvents()
-                main.Close()
-            End Using
-        Finally
-            answerer.Dispose()
-        End Try
+        Using answerer
+            RunExtract(answerer, "General Ledger")
+        End Using
 
         Assert.True(EtlSharedClass.IsDemo)
-        Assert.Contains($"Results successfully saved to {_folder}\ledger.txt", answerer.Texts)
+        Assert.Contains(Saved("ledger.txt"), answerer.Texts)
         ' Demo: All Regions (the default), the first five account groups and five deposits only.
-        Assert.Equal({GlHeader,
-                      GlLine("NORTH", "MAPLE", "1010", 1800D, 0D),
-                      GlLine("NORTH", "MAPLE", "1020", 500D, 0D),
-                      GlLine("NORTH", "MAPLE", "1200", 2550D, 2420D),
-                      GlLine("NORTH", "MAPLE", "2100", 0D, 3200D),
-                      GlLine("NORTH", "MAPLE", "2200", 0D, 275.5D),
-                      "",
-                      DepositHeader,
-                      DepositLine("NORTH", "MAPLE", "1010", _start.AddDays(4), 101, "1800.00", False),
-                      DepositLine("NORTH", "MAPLE", "1020", _start.AddDays(9), 102, "500.00", True),
-                      DepositLine("NORTH", "BIRCH", "1010", _start.AddDays(6), 201, "1500.00", False),
-                      DepositLine("NORTH", "BIRCH", "1010", _end, 202, "250.00", False),
-                      DepositLine("SOUTH", "CEDAR", "1010", _start.AddDays(11), 301, "900.00", False),
-                      ""}, ReadLines("ledger.txt"))
+        Assert.Equal(Export(MapleLedger().Take(5), NorthDeposits().Concat({DepositLine("SOUTH", "CEDAR", "1010", _start.AddDays(11), 301, "900.00", False)})),
+                     ReadLines("ledger.txt"))
         ' The folder and file name are remembered for the region.
-        Dim saved = File.ReadAllText(_configPath)
-        Assert.Contains($"folder={_folder}{Environment.NewLine}filename=ledger.txt", saved)
+        Assert.Contains($"folder={Folder}{Environment.NewLine}filename=ledger.txt", CurrentConfig())
     End Sub
 
     <Fact>
@@ -159,31 +119,14 @@ Public Class GeneralLedgerTests
         BeginWithKey("100-183-4215")
         Dim answerer = RunForm("NORTH", "north.txt")
 
-        Assert.Equal({$"Results successfully saved to {_folder}\north.txt"}, answerer.Texts)
-        Assert.Equal({GlHeader,
-                      GlLine("NORTH", "MAPLE", "1010", 1800D, 0D),
-                      GlLine("NORTH", "MAPLE", "1020", 500D, 0D),
-                      GlLine("NORTH", "MAPLE", "1200", 2550D, 2420D),
-                      GlLine("NORTH", "MAPLE", "2100", 0D, 3200D),
-                      GlLine("NORTH", "MAPLE", "2200", 0D, 275.5D),
-                      GlLine("NORTH", "MAPLE", "4000", 0D, 2400D),
-                      GlLine("NORTH", "MAPLE", "4100", 0D, 150D),
-                      GlLine("NORTH", "MAPLE", "4900", 120D, 0D),
-                      GlLine("NORTH", "MAPLE", "6100", 3200D, 0D),
-                      GlLine("NORTH", "MAPLE", "6500", 275.5D, 0D),
-                      GlLine("NORTH", "BIRCH", "1010", 1500D, 0D),
-                      GlLine("NORTH", "BIRCH", "1200", 1725D, 1500D),
-                      GlLine("NORTH", "BIRCH", "2100", 0D, 2100D),
-                      GlLine("NORTH", "BIRCH", "4000", 0D, 1800D),
-                      GlLine("NORTH", "BIRCH", "4100", 75D, 0D),
-                      GlLine("NORTH", "BIRCH", "6100", 2100D, 0D),
-                      "",
-                      DepositHeader,
-                      DepositLine("NORTH", "MAPLE", "1010", _start.AddDays(4), 101, "1800.00", False),
-                      DepositLine("NORTH", "MAPLE", "1020", _start.AddDays(9), 102, "500.00", True),
-                      DepositLine("NORTH", "BIRCH", "1010", _start.AddDays(6), 201, "1500.00", False),
-                      DepositLine("NORTH", "BIRCH", "1010", _end, 202, "250.00", False),
-                      ""}, ReadLines("north.txt"))
+        Assert.Equal({Saved("north.txt")}, answerer.Texts)
+        Assert.Equal(Export(MapleLedger().Concat({GlLine("NORTH", "BIRCH", "1010", 1500D, 0D),
+                                                  GlLine("NORTH", "BIRCH", "1200", 1725D, 1500D),
+                                                  GlLine("NORTH", "BIRCH", "2100", 0D, 2100D),
+                                                  GlLine("NORTH", "BIRCH", "4000", 0D, 1800D),
+                                                  GlLine("NORTH", "BIRCH", "4100", 75D, 0D),
+                                                  GlLine("NORTH", "BIRCH", "6100", 2100D, 0D)}), NorthDeposits()),
+                     ReadLines("north.txt"))
     End Sub
 
     <Theory>
@@ -193,17 +136,18 @@ Public Class GeneralLedgerTests
     <InlineData("[GLRegionNORTH]", "true", False)>
     Public Sub LedgerPostDateIsStoredOnlyWhenTheRegionsSettingIsTrue(section As String, value As String, stored As Boolean)
         ' updateledgerpostinglimit is read from [GLRegion<region id>], else [GLRegionMaster].
-        Dim config = _config
+        Dim text = Config
         If section = "[GLRegionMaster]" Then
-            config = _config.Replace("updateledgerpostinglimit=false", "updateledgerpostinglimit=" & value)
+            text = Config.Replace("updateledgerpostinglimit=false", "updateledgerpostinglimit=" & value)
         Else
-            config &= Environment.NewLine & section & Environment.NewLine & "updateledgerpostinglimit=" & value & Environment.NewLine
+            text &= Environment.NewLine & section & Environment.NewLine & "updateledgerpostinglimit=" & value & Environment.NewLine
         End If
-        BeginWithKey("100-183-4215", config)
+        BeginWithKey("100-183-4215", text)
         RunForm("NORTH", "north.txt")
 
-        Assert.Equal(If(stored, CObj(_end.AddDays(1)), DBNull.Value), LedgerPostDates()(0))
-        Assert.Equal(DBNull.Value, LedgerPostDates()(1))
+        Dim postDates = Rows("SELECT ledger_post_date FROM regions ORDER BY region_id")
+        Assert.Equal(If(stored, CObj(_end.AddDays(1)), DBNull.Value), postDates(0)(0))
+        Assert.Equal(DBNull.Value, postDates(1)(0))
     End Sub
 
     <Fact>
@@ -212,7 +156,7 @@ Public Class GeneralLedgerTests
         ' The first MONTHLY period, three months back, has no journal lines and no deposits.
         Dim answerer = RunForm(Nothing, "empty.txt", Sub(f) f.CbxPeriodEndingDate.SelectedIndex = 0)
 
-        Assert.Equal({$"Results successfully saved to {_folder}\empty.txt"}, answerer.Texts)
+        Assert.Equal({Saved("empty.txt")}, answerer.Texts)
         Assert.Equal({GlHeader, "", DepositHeader, ""}, ReadLines("empty.txt"))
     End Sub
 
@@ -236,16 +180,16 @@ Public Class GeneralLedgerTests
         Assert.Single(answerer.Texts)
         Assert.StartsWith("Error -- Charge Credit Description Late Fee does not have a valid GL Assignment", answerer.Texts(0))
         ' Only the file check's test write reached the file.
-        Assert.Equal("Test", File.ReadAllText(Path.Combine(_folder, "late.txt")))
+        Assert.Equal("Test", File.ReadAllText(Path.Combine(Folder, "late.txt")))
     End Sub
 
     <Fact>
     Public Sub ExcelFormatWritesTheLedgerWorkbook()
         ' Behind the licence check: key 109-934-8634 (Center1099348634) writes a workbook and a CSV copy.
-        BeginWithKey("109-934-8634", _config & "[ReferenceNumber]" & Environment.NewLine & "refnumber=JE77" & Environment.NewLine)
+        BeginWithKey("109-934-8634", Config & "[ReferenceNumber]" & Environment.NewLine & "refnumber=JE77" & Environment.NewLine)
         Dim answerer = RunForm("NORTH", "ledger.xls")
 
-        Assert.Contains($"Results successfully saved to {_folder}\ledger.xls", answerer.Texts)
+        Assert.Contains(Saved("ledger.xls"), answerer.Texts)
         Dim description = "AR-Zalnevel Import " & _end.ToString("MM/dd/yyyy")
         Dim postDate = _end.ToString("MM/dd/yyyy")
         ' One row per run of an account number; the -1 rows' total is the debit column.
@@ -254,7 +198,7 @@ Public Class GeneralLedgerTests
             {"JE77", "AR", description, postDate, "1020", "Card Clearing", "", "500.00", "0.00"},
             {"JE77", "AR", description, postDate, "1200", "Accounts Receivable", "", "2550.00", "2420.00"},
             {"JE77", "AR", description, postDate, "6100", "Wages", "", "2100.00", "0.00"}}
-        Using fs = File.OpenRead(Path.Combine(_folder, "ledger.xls"))
+        Using fs = File.OpenRead(Path.Combine(Folder, "ledger.xls"))
             Dim sheet = WorkbookFactory.Create(fs).GetSheet("Sheet1")
             For Each r In {0, 1, 2, 15}
                 For c = 0 To expected.GetLength(1) - 1
@@ -263,17 +207,17 @@ Public Class GeneralLedgerTests
             Next
             Assert.Equal("", sheet.GetRow(16).GetCell(0).StringCellValue)
         End Using
-        Assert.Equal(16, File.ReadAllLines(Path.Combine(_folder, "ledger.xls.csv")).Length)
+        Assert.Equal(16, ReadOutput("ledger.xls.csv").Length)
     End Sub
 
     <Fact>
     Public Sub SplitFollowsTheDebitTypeInCenter1076900047()
         ' Behind the licence check: key 107-690-0047; its output keys are account+region+school,
         ' with the region and school codes mapped through [RegionCode] and [SchoolCode].
-        BeginWithKey("107-690-0047", _config & String.Join(Environment.NewLine, "[RegionCode]", "north=N1", "", "[SchoolCode]", "maple=M01", "birch=B02", ""))
+        BeginWithKey("107-690-0047", Config & String.Join(Environment.NewLine, "[RegionCode]", "north=N1", "", "[SchoolCode]", "maple=M01", "birch=B02", ""))
         Dim answerer = RunForm("NORTH", "split.txt")
 
-        Assert.Contains($"Results successfully saved to {_folder}\split.txt", answerer.Texts)
+        Assert.Contains(Saved("split.txt"), answerer.Texts)
         Dim day = FormatDateTime(_end, DateFormat.ShortDate)
         Dim lines = ReadLines("split.txt")
         Assert.Equal(String.Join(Tab, day, "1200N1M01", "2550.00", "2420.00"), lines(2))
@@ -310,14 +254,11 @@ Public Class GeneralLedgerTests
         BeginWithKey("644-761-2595")
         Dim answerer = RunForm("SOUTH", "south.txt")
 
-        Assert.Equal({$"Results successfully saved to {_folder}\south.txt"}, answerer.Texts)
-        Assert.Equal({GlHeader,
-                      GlLine("SOUTH", "CEDAR", "1200", 900D, 0D),
-                      GlLine("SOUTH", "CEDAR", "4000", 0D, 900D),
-                      "",
-                      DepositHeader,
-                      DepositLine("SOUTH", "CEDAR", "1010", _start.AddDays(11), 301, "900.00", False),
-                      DepositLine("SOUTH", "WILLOW", "1020", _start.AddDays(12), 401, "300.00", True),
-                      ""}, ReadLines("south.txt"))
+        Assert.Equal({Saved("south.txt")}, answerer.Texts)
+        Assert.Equal(Export({GlLine("SOUTH", "CEDAR", "1200", 900D, 0D),
+                             GlLine("SOUTH", "CEDAR", "4000", 0D, 900D)},
+                            {DepositLine("SOUTH", "CEDAR", "1010", _start.AddDays(11), 301, "900.00", False),
+                             DepositLine("SOUTH", "WILLOW", "1020", _start.AddDays(12), 401, "300.00", True)}),
+                     ReadLines("south.txt"))
     End Sub
 End Class

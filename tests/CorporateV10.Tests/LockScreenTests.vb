@@ -6,6 +6,7 @@ Imports LockScreenHelper
 ''' (unlock). They are delivered here as Windows would, through the main window's WndProc.
 ''' </summary>
 Public Class LockScreenTests
+    Inherits ProgramTest
 
     Private Shared Sub Send(main As FrmCorporateV10Main, msg As Integer)
         Dim m = Message.Create(main.Handle, msg, IntPtr.Zero, IntPtr.Zero)
@@ -14,8 +15,7 @@ Public Class LockScreenTests
 
     <Fact>
     Public Sub LockShowsTheSplashAndHidesOtherFormsUnlockPutsThemBack()
-        TestDatabase.Reset()
-        Dim main = MainWindow.Open()
+        Dim main = OpenMainWindow()
         Dim other As New Form With {.Text = "Other window", .StartPosition = FormStartPosition.Manual,
                                     .Location = New Point(140, 90), .Size = New Size(220, 130)}
         other.Show()
@@ -29,7 +29,7 @@ Public Class LockScreenTests
                                       shown.Add(f)
                                       f.BeginInvoke(Sub()
                                                         otherWhileLocked = other.Bounds
-                                                        statusWhileLocked = MainWindow.CorpOrgStatus()
+                                                        statusWhileLocked = CorpOrgStatus()
                                                         Send(main, 33360)
                                                         splashesAfterSecondLock = Application.OpenForms.OfType(Of LockSplash)().Count()
                                                         splashAfterSecondLock = f.Bounds
@@ -47,7 +47,7 @@ Public Class LockScreenTests
             Assert.Equal(1, splashesAfterSecondLock)
             Assert.True(splashAfterSecondLock.Contains(Screen.PrimaryScreen.Bounds), "The splash no longer covers the screen: " & splashAfterSecondLock.ToString())
             Assert.Equal(home, other.Location)
-            Assert.Equal("open", MainWindow.CorpOrgStatus())
+            Assert.Equal("open", CorpOrgStatus())
         Finally
             other.Close()
             main.Close()

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports CorporateV10.BusinessLayer
 Imports CorporateV10.Support
 Imports NPOI.HSSF.UserModel
@@ -11,30 +10,13 @@ Imports NPOI.SS.UserModel
 ''' program's shared start-up state back afterwards.
 ''' </summary>
 Public Class OperationsTests
-    Implements IDisposable
+    Inherits ProgramTest
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "ops-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _workbook As String
-    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-    Private ReadOnly _config As String
-    Private ReadOnly _key As String = EtlSharedClass.InstallmentKey
-    Private ReadOnly _isDemo As Boolean = EtlSharedClass.IsDemo
-    Private ReadOnly _centerName As String = EtlSharedClass.CenterName
 
     Public Sub New()
-        TestDatabase.Reset()
-        Directory.CreateDirectory(_folder)
-        _workbook = Path.Combine(_folder, "ops.xls")
+        _workbook = Path.Combine(Folder, "ops.xls")
         MakeWorkbook(_workbook)
-        _config = File.ReadAllText(_configPath)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(_configPath, _config)
-        EtlSharedClass.InstallmentKey = _key
-        EtlSharedClass.IsDemo = _isDemo
-        EtlSharedClass.CenterName = _centerName
-        Directory.Delete(_folder, True)
     End Sub
 
     ''' <summary>An existing workbook with a cover sheet; the extract adds the sheet it is given.</summary>
@@ -44,17 +26,6 @@ Public Class OperationsTests
         Using fs As New FileStream(path, FileMode.Create)
             book.Write(fs)
         End Using
-    End Sub
-
-    ''' <summary>What the main window's Load sets before an extract opens, for the key given (the
-    ''' program's own start-up code decides the demo flag and centre name from it).</summary>
-    Friend Shared Sub BeginWithKey(key As String)
-        EtlSharedClass.ConfigurationFilePath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-        EtlSharedClass.InstallmentKey = key
-        EtlSharedClass.IsDemo = False
-        EtlSharedClass.LoadCenterNameOnStartup()
-        EtlSharedClass.RegionInfoDictionaryByCode = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithCodeAsKey()
-        EtlSharedClass.RegionInfoDictionaryById = Data.Collections.Regions.LoadBriefInfoAllRegionsDictionaryWithRegionIDasKey()
     End Sub
 
     ''' <summary>Fills the open form as a user does: region (by name), the custom date range through
@@ -96,6 +67,14 @@ Public Class OperationsTests
         Return answerer
     End Function
 
+    ''' <summary>Runs the form (see RunForm) behind the licence check with the key given, expects no
+    ''' message and returns the sheet written.</summary>
+    Friend Shared Function RunSheet(key As String, region As String, first As Date, last As Date, workbook As String, sheet As String) As OpsSheet
+        BeginWithKey(key)
+        Assert.Empty(RunForm(region, first, last, workbook, sheet).Texts)
+        Return New OpsSheet(workbook, sheet)
+    End Function
+
     ''' <summary>The sheet as saved: rows by their name in column A, columns by the school code in row 1.</summary>
     Friend NotInheritable Class OpsSheet
         Public ReadOnly Titles As New List(Of String)
@@ -131,15 +110,6 @@ Public Class OperationsTests
         End Function
     End Class
 
-    Friend Shared Function ScalarInt(sql As String) As Integer
-        Using cn As New SqlConnection(TestDatabase.ConnectionString)
-            cn.Open()
-            Using cmd As New SqlCommand(sql, cn)
-                Return CInt(cmd.ExecuteScalar())
-            End Using
-        End Using
-    End Function
-
     Private Shared ReadOnly ChargeRows As String() = {"Charges - Tuition", "Charges - Registration Fee", "Credits - Sibling Discount",
                                                       "Deposits - Cash", "Deposits - Check", "Deposits - Credit Card"}
     Private Shared ReadOnly AgingRows As String() = {"Account Aging 0-7 Days", "Account Aging 8-14 Days", "Account Aging 15-21 Days", "Account Aging Over 21 Days",
@@ -159,18 +129,9 @@ Public Class OperationsTests
                                                   ops.Close()
                                               End Sub)
                           End Sub
-        Try
-            Using main As New FrmCorporateV10Main()
-                main.Show()
-                Application.DoEvents()
-                main.ListAvailableItems.SelectedItem = main.ListAvailableItems.Items.Cast(Of ComboBoxItem)().Single(Function(i) i.Text = "Operations")
-                main.BtnNext.PerformClick()
-                Application.DoEvents()
-                main.Close()
-            End Using
-        Finally
-            answerer.Dispose()
-        End Try
+        Using answerer
+            RunExtract(answerer, "Operations")
+        End Using
 
         Assert.True(EtlSharedClass.IsDemo)
         Dim sheet As New OpsSheet(_workbook, "Ops")
@@ -181,16 +142,13 @@ Public Class OperationsTests
         Assert.Equal("DEMO", sheet.Value("Charges - Registration Fee", "MAPLE"))
         Assert.Equal(80.0, sheet.Value("Credits - Sibling Discount", "MAPLE"))
         Assert.Equal({"FTE Information is only", "available for seven day periods."}, sheet.Titles.Skip(sheet.Titles.Count - 2))
-        Assert.Contains("workbookname=" & _workbook, File.ReadAllText(_configPath))
+        Assert.Contains("workbookname=" & _workbook, CurrentConfig())
     End Sub
 
     <Fact>
     Public Sub MonthWritesEverySchoolsFiguresAndTheTimingLog()
-        BeginWithKey("618-031-3785")
-        Dim answerer = RunForm("All Regions", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
+        Dim sheet = RunSheet("618-031-3785", "All Regions", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
 
-        Assert.Empty(answerer.Texts)
-        Dim sheet As New OpsSheet(_workbook, "Ops")
         Assert.Equal({"MAPLE", "BIRCH", "CEDAR", "WILLOW"}, sheet.Codes)
         Assert.Equal({"NORTH", "NORTH", "SOUTH", "SOUTH"}, sheet.Codes.Select(Function(c) sheet.Value("Region Code", c)))
         Assert.Equal({"School Code", "Region Code", "Start Date", "End Date"}.Concat(ChargeRows).Concat(AgingRows).Concat(EnrolmentRows),
@@ -215,11 +173,11 @@ Public Class OperationsTests
         Using fs As New FileStream(_workbook, FileMode.Open, FileAccess.Read)
             Assert.NotNull(New HSSFWorkbook(fs).GetSheet("Cover"))
         End Using
-        Dim config = File.ReadAllText(_configPath)
-        Assert.Contains("workbookname=" & _workbook, config)
-        Assert.Contains("worksheetname=Ops", config)
+        Dim saved = CurrentConfig()
+        Assert.Contains("workbookname=" & _workbook, saved)
+        Assert.Contains("worksheetname=Ops", saved)
         ' The by-school company figures' timing log, in the workbook's folder.
-        Dim log = File.ReadAllLines(Path.Combine(_folder, "TimingMetricsLog.txt"))
+        Dim log = ReadOutput("TimingMetricsLog.txt")
         Assert.Equal("Log Start", log(0))
         Assert.Matches("^\d+$", log(2))
         Assert.Equal("End Log File", log(3))
@@ -227,11 +185,8 @@ Public Class OperationsTests
 
     <Fact>
     Public Sub WeekOfOneRegionAddsTheStagedFte()
-        BeginWithKey("618-031-3785")
-        Dim answerer = RunForm("North Region", #3/4/2024#, #3/10/2024#, _workbook, "Week")
+        Dim sheet = RunSheet("618-031-3785", "North Region", #3/4/2024#, #3/10/2024#, _workbook, "Week")
 
-        Assert.Empty(answerer.Texts)
-        Dim sheet As New OpsSheet(_workbook, "Week")
         Assert.Equal({"MAPLE", "BIRCH"}, sheet.Codes)
         ' Enrolled weekdays over the week's five: Infant 1 + 3/5 (begun Wednesday), Toddler 4/5 (left Thursday) + 1.
         Assert.Equal(New Object() {1.6, 1.8, 0.0}, sheet.Column("MAPLE", "FTE - Infant", "FTE - Toddler", "FTE - Preschool"))
@@ -250,11 +205,11 @@ Public Class OperationsTests
     <InlineData("missing.xls", "Ops", "Excel Workbook {0} does not exist.")>
     Public Sub StartChecksTheWorkbookAndSheet(workbook As String, sheet As String, message As String)
         BeginWithKey("618-031-3785")
-        Dim path As String = If(workbook = "", "", IO.Path.Combine(_folder, workbook))
+        Dim path As String = If(workbook = "", "", IO.Path.Combine(Folder, workbook))
         Dim answerer = RunForm("All Regions", #3/1/2024#, #3/31/2024#, path, sheet)
 
         Assert.Equal({String.Format(message, path)}, answerer.Texts)
-        Assert.Equal(_config, File.ReadAllText(_configPath))
+        Assert.Equal(Config, CurrentConfig())
         Using fs As New FileStream(_workbook, FileMode.Open, FileAccess.Read)
             Assert.Equal(1, New HSSFWorkbook(fs).NumberOfSheets)
         End Using
@@ -268,15 +223,12 @@ Public Class OperationsTests
     <InlineData("152-970-0032")>
     <InlineData("129-690-0079")>
     Public Sub CustomerClassWritesTheSheet(key As String)
-        BeginWithKey(key)
-        Dim answerer = RunForm("South Region", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
+        Dim sheet = RunSheet(key, "South Region", #3/1/2024#, #3/31/2024#, _workbook, "Ops")
 
-        Assert.Empty(answerer.Texts)
-        Dim sheet As New OpsSheet(_workbook, "Ops")
         Assert.Equal({"CEDAR", "WILLOW"}, sheet.Codes)
         Assert.Equal(New Object() {2000.0, 975.0, 400.0, 700.0, 2.0, 8.0},
                      sheet.Column("CEDAR", "Charges - Tuition", "Deposits - Credit Card", "Account Aging 8-14 Days", "Agency Aging 0-30 Days", "Children Enrolled", "Preschool ST Hours"))
         ' OpsCompleted: the form remembers the workbook for the region.
-        Assert.Contains("[OpsRegionSOUTH]", File.ReadAllText(_configPath))
+        Assert.Contains("[OpsRegionSOUTH]", CurrentConfig())
     End Sub
 End Class

@@ -6,56 +6,52 @@ Imports CorporateV10.ETLForms
 Imports CorporateV10.Support
 
 ''' <summary>
-''' Runs the payroll extract as a user does: the program starts (main window, with the test's own
-''' CorporateV10.txt beside it), Payroll is opened from its list, the payroll form is filled and
-''' started, and the form and the program are closed again. The database is re-created first; the
-''' configuration file and the start-up state (installation key, demo flag, last saved configuration
-''' date) are put back on Dispose.
-''' A licensed run is begun behind the licence check: the test's configuration says isdemo=false
-''' (read at start-up) and the test sets the installation key itself once the program has started.
+''' The payroll extract (Payroll in the main window, FrmGenericEtlPayroll) on the seeded region NORTH:
+''' bi-weekly pay periods; in the last completed one Carla Jones (MAPLE) works 45 hours in week 1
+''' and 32 hours plus 9 at BIRCH's kitchen in week 2, Dan Smith (BIRCH) 40 hours a week with a
+''' vacation day, Ana Lee (MAPLE office) 30 hours a week. Each test writes its own CorporateV10.txt
+''' (read at start-up); a licensed run is begun behind the licence check: the configuration says
+''' isdemo=false and the test sets the installation key itself once the program has started.
 ''' </summary>
-Friend NotInheritable Class PayrollSession
-    Implements IDisposable
+Public Class PayrollTests
+    Inherits ProgramTest
 
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "payroll-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-    Private ReadOnly _savedConfig As String
-    Private ReadOnly _savedDemo As Boolean = EtlSharedClass.IsDemo
-    Private ReadOnly _savedKey As String = EtlSharedClass.InstallmentKey
-    Private ReadOnly _savedConfigDate As Date = EtlSharedClass.LastConfigDate
+    Private Const Header As String = "Employee Key" & vbTab & "Employee Name" & vbTab & "SchoolCode" & vbTab & "Pay Code" & vbTab & "Department" & vbTab & "ST HRS" & vbTab & "OT Hrs"
+    Private Const Unlicensed As String = "[Options]" & vbCrLf & "prcustomdate=true" & vbCrLf
+    Private Const AdpSections As String =
+        "[ADPFormat]" & vbCrLf & "hours3=1" & vbCrLf & "hours4=0" & vbCrLf & vbCrLf &
+        "[ADPExtraHours]" & vbCrLf & "vacation=3/1/VAC" & vbCrLf & vbCrLf &
+        "[ADPCompanyCode]" & vbCrLf & "north=ABC" & vbCrLf & vbCrLf &
+        "[ADPDepartmentCode]" & vbCrLf & "maple=101" & vbCrLf & "birch=102" & vbCrLf
 
-    Public Sub New(config As String)
-        TestDatabase.Reset()
-        Directory.CreateDirectory(Folder)
-        _savedConfig = File.ReadAllText(_configPath)
-        File.WriteAllText(_configPath, config)
-        ' As a fresh start of the program: only its start-up sets the demo flag.
-        EtlSharedClass.IsDemo = False
-    End Sub
-
-    Public ReadOnly Property Config As String
-        Get
-            Return File.ReadAllText(_configPath)
-        End Get
-    End Property
-
-    Public Function ReadOutput(fileName As String) As String()
-        Return File.ReadAllLines(Path.Combine(Folder, fileName))
+    Private Shared Function Row(ParamArray cells As String()) As String
+        Return String.Join(vbTab, cells)
     End Function
 
+    ''' <summary>NORTH's standard export of the last completed period.</summary>
+    Friend Shared ReadOnly StandardExport As String() = {
+        Header,
+        Row("123-45-6781", "Jones, Carla", "MAPLE", "Regular", "Infant", "72.0000", "5.0000"),
+        Row("123-45-6781", "Jones, Carla", "BIRCH", "Regular", "Kitchen", "8.0000", "1.0000"),
+        Row("123-45-6782", "Smith, Dan", "BIRCH", "Regular", "Toddler", "80.0000", "0.0000"),
+        Row("123-45-6782", "Smith, Dan", "BIRCH", "Vacation", "Toddler", "8.0000", "0.0000"),
+        Row("123-45-6783", "Lee, Ana", "MAPLE", "Regular", "Administration", "60.0000", "0.0000")}
+
     ''' <summary>
-    ''' Starts the program, opens Payroll, picks the region and the period (index in the list, 2 =
-    ''' the last completed period, as the form preselects), types folder and file name, lets
-    ''' beforeStart do more, presses Start and closes. Message boxes are answered by answer (Yes/OK
-    ''' unless told); other dialogs go to onDialog. Returns the answerer with the messages shown.
+    ''' Runs Payroll as a user does: starts the program, opens Payroll from its list, picks the
+    ''' region and the period (index in the list, 2 = the last completed period, as the form
+    ''' preselects), types folder and file name, lets beforeStart do more, presses Start and closes.
+    ''' The installation key, where given, is set once the program has started. Message boxes are
+    ''' answered by answer (Yes/OK unless told); other dialogs go to onDialog. Returns the answerer
+    ''' with the messages shown.
     ''' </summary>
-    Public Function Run(fileName As String,
-                        Optional periodIndex As Integer = 2,
-                        Optional region As String = "NORTH",
-                        Optional installationKey As String = Nothing,
-                        Optional beforeStart As Action(Of FrmGenericEtlPayroll) = Nothing,
-                        Optional onDialog As Action(Of Form) = Nothing,
-                        Optional answer As Func(Of String, DialogResult) = Nothing) As DialogAnswerer
+    Friend Shared Function RunPayroll(folder As String, fileName As String,
+                                      Optional periodIndex As Integer = 2,
+                                      Optional region As String = "NORTH",
+                                      Optional installationKey As String = Nothing,
+                                      Optional beforeStart As Action(Of FrmGenericEtlPayroll) = Nothing,
+                                      Optional onDialog As Action(Of Form) = Nothing,
+                                      Optional answer As Func(Of String, DialogResult) = Nothing) As DialogAnswerer
         Dim answerer As New DialogAnswerer()
         Dim failure As Exception = Nothing
         If answer IsNot Nothing Then answerer.Answer = answer
@@ -71,7 +67,7 @@ Friend NotInheritable Class PayrollSession
                         Try
                             payroll.CbxRegions.SelectedItem = payroll.CbxRegions.Items.Cast(Of ComboBoxItem)().First(Function(i) i.Value = region)
                             payroll.CbxPeriodEndingDate.SelectedIndex = periodIndex
-                            payroll.TBOutputFolder.Text = Folder
+                            payroll.TBOutputFolder.Text = folder
                             payroll.TBFilename.Text = fileName
                             If beforeStart IsNot Nothing Then beforeStart(payroll)
                             payroll.BtnStart.PerformClick()
@@ -82,202 +78,141 @@ Friend NotInheritable Class PayrollSession
                         End Try
                     End Sub)
             End Sub
-        Try
-            Using main As New FrmCorporateV10Main()
-                main.Show()
-                Application.DoEvents()
-                If installationKey IsNot Nothing Then EtlSharedClass.InstallmentKey = installationKey
-                ' Configurations saved within 180 days: no offer to store one after the extract.
-                EtlSharedClass.LastConfigDate = Today
-                Dim payrollItem = main.ListAvailableItems.Items.Cast(Of ComboBoxItem)().FirstOrDefault(Function(i) i.Text = "Payroll")
-                If payrollItem Is Nothing Then Throw New InvalidOperationException("Payroll is not listed: " & answerer.AllText)
-                main.ListAvailableItems.SelectedItem = payrollItem
-                main.BtnNext.PerformClick()
-                main.Close()
-            End Using
-        Finally
-            answerer.Dispose()
-        End Try
+        Using answerer
+            RunExtract(answerer, "Payroll",
+                Sub(main)
+                    If installationKey IsNot Nothing Then EtlSharedClass.InstallmentKey = installationKey
+                    ' Configurations saved within 180 days: no offer to store one after the extract.
+                    EtlSharedClass.LastConfigDate = Today
+                End Sub)
+        End Using
         If failure IsNot Nothing Then Throw New InvalidOperationException("Driving the payroll form failed", failure)
         Return answerer
     End Function
 
-    ''' <summary>Runs SQL (with @-parameters) on the stand-in's database.</summary>
-    Public Shared Sub Execute(sql As String, ParamArray parameters As SqlParameter())
-        Using connection As New SqlConnection(TestDatabase.ConnectionString)
-            connection.Open()
-            Using command As New SqlCommand(sql, connection)
-                command.Parameters.AddRange(parameters)
-                command.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(_configPath, _savedConfig)
-        EtlSharedClass.IsDemo = _savedDemo
-        EtlSharedClass.InstallmentKey = _savedKey
-        EtlSharedClass.LastConfigDate = _savedConfigDate
-        Directory.Delete(Folder, True)
-    End Sub
-End Class
-
-''' <summary>
-''' The payroll extract (Payroll in the main window, FrmGenericEtlPayroll) on the seeded region NORTH:
-''' bi-weekly pay periods; in the last completed one Carla Jones (MAPLE) works 45 hours in week 1
-''' and 32 hours plus 9 at BIRCH's kitchen in week 2, Dan Smith (BIRCH) 40 hours a week with a
-''' vacation day, Ana Lee (MAPLE office) 30 hours a week.
-''' </summary>
-Public Class PayrollTests
-    Private Const Header As String = "Employee Key" & vbTab & "Employee Name" & vbTab & "SchoolCode" & vbTab & "Pay Code" & vbTab & "Department" & vbTab & "ST HRS" & vbTab & "OT Hrs"
-    Private Const Unlicensed As String = "[Options]" & vbCrLf & "prcustomdate=true" & vbCrLf
-    Private Const AdpSections As String =
-        "[ADPFormat]" & vbCrLf & "hours3=1" & vbCrLf & "hours4=0" & vbCrLf & vbCrLf &
-        "[ADPExtraHours]" & vbCrLf & "vacation=3/1/VAC" & vbCrLf & vbCrLf &
-        "[ADPCompanyCode]" & vbCrLf & "north=ABC" & vbCrLf & vbCrLf &
-        "[ADPDepartmentCode]" & vbCrLf & "maple=101" & vbCrLf & "birch=102" & vbCrLf
-
-    Private Shared Function Row(ParamArray cells As String()) As String
-        Return String.Join(vbTab, cells)
-    End Function
-
     <Fact>
     Public Sub NewUserRunsTheStandardExportFromTheMainWindow()
-        Using session As New PayrollSession(Unlicensed)
-            Dim answerer = session.Run("north.txt")
+        WriteConfig(Unlicensed)
+        Dim answerer = RunPayroll(Folder, "north.txt")
 
-            ' Unlicensed: the standard export, cut short after three rows.
-            Assert.Equal({Header,
-                          Row("123-45-6781", "Jones, Carla", "MAPLE", "Regular", "Infant", "72.0000", "5.0000"),
-                          Row("123-45-6781", "Jones, Carla", "BIRCH", "Regular", "Kitchen", "8.0000", "1.0000"),
-                          Row("123-45-6782", "Smith, Dan", "BIRCH", "Regular", "Toddler", "80.0000", "0.0000")},
-                         session.ReadOutput("north.txt"))
-            Assert.Contains("Payroll Process Completed", answerer.Titles)
-            ' The folder and file name are remembered for the region.
-            Assert.Contains(String.Join(Environment.NewLine, "[PayrollRegionNORTH]", "folder=" & session.Folder, "filename=north.txt"), session.Config)
-        End Using
+        ' Unlicensed: the standard export, cut short after three rows.
+        Assert.Equal(StandardExport.Take(4), ReadOutput("north.txt"))
+        Assert.Contains("Payroll Process Completed", answerer.Titles)
+        ' The folder and file name are remembered for the region.
+        Assert.Contains(String.Join(Environment.NewLine, "[PayrollRegionNORTH]", "folder=" & Folder, "filename=north.txt"), CurrentConfig())
     End Sub
 
     <Fact>
     Public Sub StartStopsBeforeTheExportWithoutTimeCardsOrWithAnInvalidFileName()
-        Using session As New PayrollSession(Unlicensed)
-            ' Three periods back nobody worked: the file holds only the form's test write.
-            Dim answerer = session.Run("empty.txt", periodIndex:=0)
-            Assert.Equal({"No time cards to process in the selected date range"}, answerer.Texts)
-            Assert.Equal({"Test"}, session.ReadOutput("empty.txt"))
+        WriteConfig(Unlicensed)
+        ' Three periods back nobody worked: the file holds only the form's test write.
+        Dim answerer = RunPayroll(Folder, "empty.txt", periodIndex:=0)
+        Assert.Equal({"No time cards to process in the selected date range"}, answerer.Texts)
+        Assert.Equal({"Test"}, ReadOutput("empty.txt"))
 
-            answerer = session.Run("bad/name.txt")
-            Assert.Equal({"This filename contains invalid character /.  Please correct file name. "}, answerer.Texts)
-            Assert.Empty(Directory.GetFiles(session.Folder, "*", SearchOption.AllDirectories).Where(Function(f) Not f.EndsWith("empty.txt")))
-        End Using
+        answerer = RunPayroll(Folder, "bad/name.txt")
+        Assert.Equal({"This filename contains invalid character /.  Please correct file name. "}, answerer.Texts)
+        Assert.Empty(Directory.GetFiles(Folder, "*", SearchOption.AllDirectories).Where(Function(f) Not f.EndsWith("empty.txt")))
     End Sub
 
     <Theory>
     <InlineData("blank")>
     <InlineData("duplicate")>
     Public Sub AnEmployeesBlankOrDuplicateSsnGivesTheErrorReport(problem As String)
-        Using session As New PayrollSession(Unlicensed)
-            Dim expected As String()
-            If problem = "blank" Then
-                PayrollSession.Execute("UPDATE person_confidential SET encrypted_ssn = NULL WHERE person_id = 12")
-                expected = {"BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Zalnevel SS Number is Blank"}
-            Else
-                ' Dan's SSN made Carla's, encrypted under his id as the system stores it.
-                Dim carlasSsn = EncryptionHelper.Encrypt(Encoding.ASCII.GetBytes("123-45-6781"), 12)
-                PayrollSession.Execute("UPDATE person_confidential SET encrypted_ssn = @ssn WHERE person_id = 12", New SqlParameter("@ssn", carlasSsn))
-                expected = {"MAPLE" & vbTab & "Jones, Carla        " & vbTab & "Duplicate Zalnevel SS Number (123-45-6781)",
-                            "BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Duplicate Zalnevel SS Number (123-45-6781)"}
-            End If
+        WriteConfig(Unlicensed)
+        Dim expected As String()
+        If problem = "blank" Then
+            Execute("UPDATE person_confidential SET encrypted_ssn = NULL WHERE person_id = 12")
+            expected = {"BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Zalnevel SS Number is Blank"}
+        Else
+            ' Dan's SSN made Carla's, encrypted under his id as the system stores it.
+            Dim carlasSsn = EncryptionHelper.Encrypt(Encoding.ASCII.GetBytes("123-45-6781"), 12)
+            Execute("UPDATE person_confidential SET encrypted_ssn = @ssn WHERE person_id = 12", New SqlParameter("@ssn", carlasSsn))
+            expected = {"MAPLE" & vbTab & "Jones, Carla        " & vbTab & "Duplicate Zalnevel SS Number (123-45-6781)",
+                        "BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Duplicate Zalnevel SS Number (123-45-6781)"}
+        End If
 
-            Dim answerer = session.Run("north.txt")
+        Dim answerer = RunPayroll(Folder, "north.txt")
 
-            Assert.Equal(expected, session.ReadOutput("north.txt"))
-            Assert.Equal({"Payroll Run Aborted"}, answerer.Titles)
-            Assert.StartsWith("Errors have been discovered which prevent further processing", answerer.Texts.Single())
-        End Using
+        Assert.Equal(expected, ReadOutput("north.txt"))
+        Assert.Equal({"Payroll Run Aborted"}, answerer.Titles)
+        Assert.StartsWith("Errors have been discovered which prevent further processing", answerer.Texts.Single())
     End Sub
 
     <Fact>
     Public Sub CustomDateRangeReplacesThePeriod()
-        Using session As New PayrollSession(Unlicensed)
-            Dim period, range As ComboBoxItem
-            Dim answerer = session.Run("week2.txt",
-                beforeStart:=Sub(form)
-                                 period = DirectCast(form.CbxPeriodEndingDate.SelectedItem, ComboBoxItem)
-                                 form.BtnDate.PerformClick()
-                                 Assert.Equal(1, form.CbxPeriodEndingDate.Items.Count)
-                                 range = DirectCast(form.CbxPeriodEndingDate.SelectedItem, ComboBoxItem)
-                             End Sub,
-                onDialog:=Sub(dialog)
-                              Dim dates = DirectCast(dialog, FrmDateRange)
-                              dates.BeginInvoke(New MethodInvoker(
-                                  Sub()
-                                      ' Preset to the selected period; an end before the start is refused.
-                                      Dim periodStart = dates.DTPStart.Value.Date
-                                      dates.DTPStart.Value = periodStart.AddDays(8)
-                                      dates.DTPEnd.Value = periodStart.AddDays(7)
-                                      dates.BtnExit.PerformClick()
-                                      ' Week 2 of the period.
-                                      dates.DTPEnd.Value = periodStart.AddDays(13)
-                                      dates.DTPStart.Value = periodStart.AddDays(7)
-                                      dates.BtnExit.PerformClick()
-                                  End Sub))
-                          End Sub)
+        WriteConfig(Unlicensed)
+        Dim period, range As ComboBoxItem
+        Dim answerer = RunPayroll(Folder, "week2.txt",
+            beforeStart:=Sub(form)
+                             period = DirectCast(form.CbxPeriodEndingDate.SelectedItem, ComboBoxItem)
+                             form.BtnDate.PerformClick()
+                             Assert.Equal(1, form.CbxPeriodEndingDate.Items.Count)
+                             range = DirectCast(form.CbxPeriodEndingDate.SelectedItem, ComboBoxItem)
+                         End Sub,
+            onDialog:=Sub(dialog)
+                          Dim dates = DirectCast(dialog, FrmDateRange)
+                          dates.BeginInvoke(New MethodInvoker(
+                              Sub()
+                                  ' Preset to the selected period; an end before the start is refused.
+                                  Dim periodStart = dates.DTPStart.Value.Date
+                                  dates.DTPStart.Value = periodStart.AddDays(8)
+                                  dates.DTPEnd.Value = periodStart.AddDays(7)
+                                  dates.BtnExit.PerformClick()
+                                  ' Week 2 of the period.
+                                  dates.DTPEnd.Value = periodStart.AddDays(13)
+                                  dates.DTPStart.Value = periodStart.AddDays(7)
+                                  dates.BtnExit.PerformClick()
+                              End Sub))
+                      End Sub)
 
-            Assert.Equal({"Start Date must be before End Date."}, answerer.Texts.Take(1))
-            Assert.Equal(Date.Parse(period.Value).AddDays(7), Date.Parse(range.Value))
-            Assert.Equal(period.Text, range.Text)
-            Assert.Equal({Header,
-                          Row("123-45-6781", "Jones, Carla", "MAPLE", "Regular", "Infant", "32.0000", "0.0000"),
-                          Row("123-45-6781", "Jones, Carla", "BIRCH", "Regular", "Kitchen", "8.0000", "1.0000"),
-                          Row("123-45-6782", "Smith, Dan", "BIRCH", "Vacation", "Toddler", "8.0000", "0.0000")},
-                         session.ReadOutput("week2.txt"))
-        End Using
+        Assert.Equal({"Start Date must be before End Date."}, answerer.Texts.Take(1))
+        Assert.Equal(Date.Parse(period.Value).AddDays(7), Date.Parse(range.Value))
+        Assert.Equal(period.Text, range.Text)
+        Assert.Equal({Header,
+                      Row("123-45-6781", "Jones, Carla", "MAPLE", "Regular", "Infant", "32.0000", "0.0000"),
+                      Row("123-45-6781", "Jones, Carla", "BIRCH", "Regular", "Kitchen", "8.0000", "1.0000"),
+                      Row("123-45-6782", "Smith, Dan", "BIRCH", "Vacation", "Toddler", "8.0000", "0.0000")},
+                     ReadOutput("week2.txt"))
     End Sub
 
     <Fact>
     Public Sub Adp1WritesItsCsvBehindTheLicenceCheck()
-        Using session As New PayrollSession("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & "prname=ADP1" & vbCrLf & vbCrLf &
-                                            "[PayrollRegionNORTH]" & vbCrLf & "employeekey=ZalnevelSSN" & vbCrLf & vbCrLf & AdpSections)
-            Dim answerer = session.Run("adp.csv")
+        WriteConfig("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & "prname=ADP1" & vbCrLf & vbCrLf &
+                    "[PayrollRegionNORTH]" & vbCrLf & "employeekey=ZalnevelSSN" & vbCrLf & vbCrLf & AdpSections)
+        Dim answerer = RunPayroll(Folder, "adp.csv")
 
-            ' One row per employee, primary school and worked school; vacation in the Hours 3 slot.
-            Assert.Equal({"Co Code,Batch ID,File #,Reg Hours,O/T Hours,Temp Dept,Hours 3 Code,Hours 3 Amount",
-                          "ABC,102,123-45-6782,80.00,0.00,,VAC,8.00",
-                          "ABC,101,123-45-6781,8.00,1.00,102,,",
-                          "ABC,101,123-45-6781,72.00,5.00,,,",
-                          "ABC,101,123-45-6783,60.00,0.00,,,"},
-                         session.ReadOutput("adp.csv"))
-            Assert.Contains("Payroll Process Completed", answerer.Titles)
-        End Using
+        ' One row per employee, primary school and worked school; vacation in the Hours 3 slot.
+        Assert.Equal({"Co Code,Batch ID,File #,Reg Hours,O/T Hours,Temp Dept,Hours 3 Code,Hours 3 Amount",
+                      "ABC,102,123-45-6782,80.00,0.00,,VAC,8.00",
+                      "ABC,101,123-45-6781,8.00,1.00,102,,",
+                      "ABC,101,123-45-6781,72.00,5.00,,,",
+                      "ABC,101,123-45-6783,60.00,0.00,,,"},
+                     ReadOutput("adp.csv"))
+        Assert.Contains("Payroll Process Completed", answerer.Titles)
     End Sub
 
     <Theory>
     <InlineData("PX-12")>
     <InlineData("PX-99")>
     Public Sub RnprReadsTheEmployeeKeyFromAPayrollUdfCheckedAgainstTheVerifyFile(dansVerifiedKey As String)
-        Dim verifyFile = Path.Combine(Path.GetTempPath(), "verify-" & Guid.NewGuid().ToString("N") & ".txt")
-        Using session As New PayrollSession("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & "prname=rnpr" & vbCrLf & vbCrLf &
-                                            "[PayrollRegionNORTH]" & vbCrLf & "employeekey=PayrollID" & vbCrLf & "verifyfilepath=" & verifyFile & vbCrLf & vbCrLf & AdpSections)
-            Try
-                File.WriteAllLines(verifyFile, {"123-45-6781   PX-11", "123-45-6782" & vbTab & dansVerifiedKey, "123-45-6783 PX-13"})
+        Dim verifyFile = Path.Combine(Folder, "verify.txt")
+        WriteConfig("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & "prname=rnpr" & vbCrLf & vbCrLf &
+                    "[PayrollRegionNORTH]" & vbCrLf & "employeekey=PayrollID" & vbCrLf & "verifyfilepath=" & verifyFile & vbCrLf & vbCrLf & AdpSections)
+        File.WriteAllLines(verifyFile, {"123-45-6781   PX-11", "123-45-6782" & vbTab & dansVerifiedKey, "123-45-6783 PX-13"})
 
-                Dim answerer = session.Run("rnpr.csv")
+        Dim answerer = RunPayroll(Folder, "rnpr.csv")
 
-                If dansVerifiedKey = "PX-12" Then
-                    Assert.Equal({"Emp #,Pay,First Name,Last Name,Dept.,Default Rate,Reg Hours,OT Hours,Amount,VAC",
-                                  "PX-12,, Dan,Smith,,,80.00,0.00,,8.00",
-                                  "PX-11,, Carla,Jones,,,80.00,6.00,,",
-                                  "PX-13,, Ana,Lee,,,60.00,0.00,,"},
-                                 session.ReadOutput("rnpr.csv"))
-                Else
-                    Assert.Equal({"BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Mismatch PayrollID Zalnevel: PX-12 Verify File: PX-99"},
-                                 session.ReadOutput("rnpr.csv"))
-                    Assert.Equal({"Payroll Run Aborted"}, answerer.Titles)
-                End If
-            Finally
-                File.Delete(verifyFile)
-            End Try
-        End Using
+        If dansVerifiedKey = "PX-12" Then
+            Assert.Equal({"Emp #,Pay,First Name,Last Name,Dept.,Default Rate,Reg Hours,OT Hours,Amount,VAC",
+                          "PX-12,, Dan,Smith,,,80.00,0.00,,8.00",
+                          "PX-11,, Carla,Jones,,,80.00,6.00,,",
+                          "PX-13,, Ana,Lee,,,60.00,0.00,,"},
+                         ReadOutput("rnpr.csv"))
+        Else
+            Assert.Equal({"BIRCH" & vbTab & "Smith, Dan          " & vbTab & "Mismatch PayrollID Zalnevel: PX-12 Verify File: PX-99"},
+                         ReadOutput("rnpr.csv"))
+            Assert.Equal({"Payroll Run Aborted"}, answerer.Titles)
+        End If
     End Sub
 End Class

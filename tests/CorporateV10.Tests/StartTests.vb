@@ -6,6 +6,7 @@ Imports CorporateV10.Data
 ''' start-up error paths its code checks.
 ''' </summary>
 Public Class StartTests
+    Inherits ProgramTest
 
     Private Shared Sub SetLock(value As String)
         OptionsDefault.LoadDefaultOption_ByDescription("CorpOrgStatus").UpdateDefaultCorpOrgStatus(value)
@@ -13,66 +14,58 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartShowsKeyAndExtractsAndHoldsTheLockUntilExit()
-        TestDatabase.Reset()
         Dim started = Date.Now.AddSeconds(-1)
-        Dim main = MainWindow.Open()
-        Try
-            Assert.Equal("Installation Key: 901-234-5678", main.LblKey.Text)
-            Assert.Equal("Unlicensed Corporate Organizer", main.LblIsLicensed.Text)
-            Assert.Equal({"Payroll", "General Ledger", "Operations"}, main.ListAvailableItems.Items.Cast(Of Object)().Select(Function(item) item.ToString()))
-            Dim lock = MainWindow.CorpOrgStatus().Split("|"c)
-            Assert.Equal("1", lock(0))
-            Assert.InRange(Date.Parse(lock(1)), started, Date.Now)
+        WithMainWindow(
+            Sub(main)
+                Assert.Equal("Installation Key: 901-234-5678", main.LblKey.Text)
+                Assert.Equal("Unlicensed Corporate Organizer", main.LblIsLicensed.Text)
+                Assert.Equal({"Payroll", "General Ledger", "Operations"}, main.ListAvailableItems.Items.Cast(Of Object)().Select(Function(item) item.ToString()))
+                Dim lock = CorpOrgStatus().Split("|"c)
+                Assert.Equal("1", lock(0))
+                Assert.InRange(Date.Parse(lock(1)), started, Date.Now)
 
-            main.BtnExit.PerformClick()
+                main.BtnExit.PerformClick()
 
-            Assert.True(main.IsDisposed)
-            Assert.Equal("open", MainWindow.CorpOrgStatus())
-        Finally
-            If Not main.IsDisposed Then main.Close()
-        End Try
+                Assert.True(main.IsDisposed)
+                Assert.Equal("open", CorpOrgStatus())
+            End Sub)
     End Sub
 
     <Theory>
     <InlineData(1, True)>
     <InlineData(25, False)>
     Public Sub AnotherUsersLockStopsTheStartUnlessOlderThan24Hours(hoursAgo As Integer, refused As Boolean)
-        TestDatabase.Reset()
         SetLock(String.Format("2|{0}", Date.Now.AddHours(-hoursAgo).ToString()))
         Using answerer As New DialogAnswerer()
-            Dim main = MainWindow.Open(answerer)
-            Try
-                If refused Then
-                    Assert.Equal("Corporate Organizer Locked", Assert.Single(answerer.Titles))
-                    Assert.StartsWith("Ben Bookkeeper locked this screen 01:00:", answerer.Texts(0))
-                    Assert.True(main.IsDisposed OrElse Not main.Visible)
-                Else
-                    Assert.Empty(answerer.Texts)
-                    Assert.True(main.Visible)
-                    Assert.StartsWith("1|", MainWindow.CorpOrgStatus())
-                End If
-            Finally
-                If Not main.IsDisposed Then main.Close()
-            End Try
+            WithMainWindow(
+                Sub(main)
+                    If refused Then
+                        Assert.Equal("Corporate Organizer Locked", Assert.Single(answerer.Titles))
+                        Assert.StartsWith("Ben Bookkeeper locked this screen 01:00:", answerer.Texts(0))
+                        Assert.True(main.IsDisposed OrElse Not main.Visible)
+                    Else
+                        Assert.Empty(answerer.Texts)
+                        Assert.True(main.Visible)
+                        Assert.StartsWith("1|", CorpOrgStatus())
+                    End If
+                End Sub, answerer)
         End Using
     End Sub
 
     <Fact>
     Public Sub StartWithoutTheConfigurationFileSaysSoAndCloses()
-        TestDatabase.Reset()
-        Dim configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-        File.Move(configFile, configFile & ".away")
+        File.Move(ConfigPath, ConfigPath & ".away")
         Try
             Using answerer As New DialogAnswerer()
-                Dim main = MainWindow.Open(answerer)
+                Dim main = OpenMainWindow(answerer)
 
                 Assert.Equal("Startup Error", Assert.Single(answerer.Titles))
                 Assert.Contains("CorporateV10.txt does not exist" & Environment.NewLine & "This CorporateV10.txt file must exist in order to continue.", answerer.Texts(0))
                 Assert.True(main.IsDisposed)
-                Assert.Equal("open", MainWindow.CorpOrgStatus())
+                Assert.Equal("open", CorpOrgStatus())
             End Using
         Finally
-            File.Move(configFile & ".away", configFile)
+            File.Move(ConfigPath & ".away", ConfigPath)
         End Try
     End Sub
 End Class

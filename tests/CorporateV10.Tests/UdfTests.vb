@@ -11,28 +11,10 @@ Imports CorporateV10.BusinessLayer
 ''' Each test starts from a fresh database, in which the Corporate Organizer's type does not exist yet.
 ''' </summary>
 Public Class UdfTests
-    Implements IDisposable
+    Inherits ProgramTest
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "udf-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _configPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CorporateV10.txt")
-    Private ReadOnly _config As String
-    Private ReadOnly _key As String = EtlSharedClass.InstallmentKey
-    Private ReadOnly _isDemo As Boolean = EtlSharedClass.IsDemo
-    Private ReadOnly _centerName As String = EtlSharedClass.CenterName
-
-    Public Sub New()
-        TestDatabase.Reset()
-        Directory.CreateDirectory(_folder)
-        _config = File.ReadAllText(_configPath)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(_configPath, _config)
-        EtlSharedClass.InstallmentKey = _key
-        EtlSharedClass.IsDemo = _isDemo
-        EtlSharedClass.CenterName = _centerName
-        Directory.Delete(_folder, True)
-    End Sub
+    ''' <summary>The two records the form's first open creates.</summary>
+    Private Shared ReadOnly FirstRecords As String() = {"Instructions|txt|", "ModifiedDate|dat|Date Last Modified"}
 
     ''' <summary>Opens the form, lets work use it, then closes it; the answerer answers its messages.</summary>
     Private Shared Function WithForm(work As Action(Of FrmUDF), Optional answer As DialogResult = DialogResult.Yes) As DialogAnswerer
@@ -50,6 +32,16 @@ Public Class UdfTests
         End Try
         Return answerer
     End Function
+
+    ''' <summary>Types the fields (name, tool tip) into the form and saves them.</summary>
+    Private Shared Sub SaveFields(ParamArray fields() As (Name As String, ToolTip As String))
+        WithForm(Sub(f)
+                     For Each field In fields
+                         TypeField(f, field.Name, field.ToolTip)
+                     Next
+                     f.BtnSave.PerformClick()
+                 End Sub)
+    End Sub
 
     ''' <summary>What the grid raises as the user types into it; Mono's DataGridView raises neither
     ''' CurrentCellDirtyStateChanged nor RowValidating, so the test raises them as Windows does.</summary>
@@ -85,18 +77,8 @@ Public Class UdfTests
     End Function
 
     Private Shared Function SavedFields() As String()
-        Dim list As New List(Of String)
-        Using cn As New SqlConnection(TestDatabase.ConnectionString)
-            cn.Open()
-            Using cmd As New SqlCommand("SELECT f.description, f.data_class, f.tooltip FROM user_defined_fields f JOIN types_table t ON t.type_id = f.user_defined_ex_tid WHERE t.type_description = 'CorporateOrganizer' ORDER BY f.sort_order, f.user_defined_field_id", cn)
-                Using r = cmd.ExecuteReader()
-                    While r.Read()
-                        list.Add($"{r(0)}|{r(1)}|{r(2)}")
-                    End While
-                End Using
-            End Using
-        End Using
-        Return list.ToArray()
+        Return Rows("SELECT f.description, f.data_class, f.tooltip FROM user_defined_fields f JOIN types_table t ON t.type_id = f.user_defined_ex_tid WHERE t.type_description = 'CorporateOrganizer' ORDER BY f.sort_order, f.user_defined_field_id").
+            Select(Function(r) $"{r(0)}|{r(1)}|{r(2)}").ToArray()
     End Function
 
     <Fact>
@@ -106,32 +88,23 @@ Public Class UdfTests
         answerer.OnForm = Sub(f)
                               If TypeOf f Is FrmUDF Then opened += 1 : f.BeginInvoke(Sub() f.Close())
                           End Sub
-        Try
-            Using main As New FrmCorporateV10Main()
-                main.Show()
-                Application.DoEvents()
-                main.ToolStripMenuItemOperationsUserDefindFields.PerformClick()
-                main.ToolStripMenuItemOperationsUserDefindFields.PerformClick()
-                main.Close()
-            End Using
-        Finally
-            answerer.Dispose()
-        End Try
+        Using answerer
+            WithMainWindow(Sub(main)
+                               main.ToolStripMenuItemOperationsUserDefindFields.PerformClick()
+                               main.ToolStripMenuItemOperationsUserDefindFields.PerformClick()
+                           End Sub, answerer)
+        End Using
 
         Assert.Equal(2, opened)
-        Assert.Equal(1, OperationsTests.ScalarInt("SELECT count(*) FROM types_table WHERE group_name = 'UserDefinedEx' AND type_description = 'CorporateOrganizer' AND sort_order = 4 AND comment = 'Reserved for Corporate Organizer' AND active AND NOT sys_item"))
-        Assert.Equal({"Instructions|txt|", "ModifiedDate|dat|Date Last Modified"}, SavedFields())
+        Assert.Equal(1, ScalarInt("SELECT count(*) FROM types_table WHERE group_name = 'UserDefinedEx' AND type_description = 'CorporateOrganizer' AND sort_order = 4 AND comment = 'Reserved for Corporate Organizer' AND active AND NOT sys_item"))
+        Assert.Equal(FirstRecords, SavedFields())
         Assert.Empty(answerer.Texts)
     End Sub
 
     <Fact>
     Public Sub TwoFieldsComeBackInTheirOrderAndMovingOneUpSwapsThem()
-        WithForm(Sub(f)
-                     TypeField(f, "Square Feet", "Building area")
-                     TypeField(f, "Staff Rooms", "Rooms for staff")
-                     f.BtnSave.PerformClick()
-                 End Sub)
-        Assert.Equal({"Instructions|txt|", "ModifiedDate|dat|Date Last Modified", "Square Feet|dec|Building area", "Staff Rooms|dec|Rooms for staff"}, SavedFields())
+        SaveFields(("Square Feet", "Building area"), ("Staff Rooms", "Rooms for staff"))
+        Assert.Equal(FirstRecords.Concat({"Square Feet|dec|Building area", "Staff Rooms|dec|Rooms for staff"}), SavedFields())
 
         WithForm(Sub(f) Assert.Equal({"Square Feet|Building area", "Staff Rooms|Rooms for staff"}, Fields(f)))
 
@@ -199,50 +172,32 @@ Public Class UdfTests
 
     <Fact>
     Public Sub DeleteRemovesASavedField()
-        WithForm(Sub(f)
-                     TypeField(f, "Square Feet", "")
-                     TypeField(f, "Staff Rooms", "")
-                     f.BtnSave.PerformClick()
-                 End Sub)
+        SaveFields(("Square Feet", ""), ("Staff Rooms", ""))
         ' Removed from the database at once, without Save.
         WithForm(Sub(f)
                      f.DGView.CurrentCell = f.DGView.Rows(0).Cells("ColDescription")
                      f.BtnDelete.PerformClick()
-                     Assert.Equal({"Instructions|txt|", "ModifiedDate|dat|Date Last Modified", "Staff Rooms|dec|"}, SavedFields())
+                     Assert.Equal(FirstRecords.Concat({"Staff Rooms|dec|"}), SavedFields())
                  End Sub, DialogResult.No)
         WithForm(Sub(f) Assert.Equal({"Staff Rooms|"}, Fields(f)))
     End Sub
 
     <Fact>
     Public Sub SavedFieldsValuesAppearInTheOperationsSheet()
-        WithForm(Sub(f)
-                     TypeField(f, "Square Feet", "Building area")
-                     TypeField(f, "Staff Rooms", "")
-                     f.BtnSave.PerformClick()
-                 End Sub)
+        SaveFields(("Square Feet", "Building area"), ("Staff Rooms", ""))
         ' The schools' values, as the childcare system stores them.
-        Using cn As New SqlConnection(TestDatabase.ConnectionString)
-            cn.Open()
-            For Each v In {("ModifiedDate", 1, "2024-03-15"), ("Square Feet", 1, "1200"), ("Square Feet", 3, "950.5"), ("Staff Rooms", 3, "2")}
-                Using cmd As New SqlCommand("INSERT INTO user_defined_data (user_defined_field_id, target_id, txt_value) SELECT user_defined_field_id, @school, @value FROM user_defined_fields WHERE description = @name", cn)
-                    cmd.Parameters.AddWithValue("@name", v.Item1)
-                    cmd.Parameters.AddWithValue("@school", v.Item2)
-                    cmd.Parameters.AddWithValue("@value", v.Item3)
-                    Assert.Equal(1, cmd.ExecuteNonQuery())
-                End Using
-            Next
-        End Using
-        Dim workbook = Path.Combine(_folder, "ops.xls")
+        For Each v In {("ModifiedDate", 1, "2024-03-15"), ("Square Feet", 1, "1200"), ("Square Feet", 3, "950.5"), ("Staff Rooms", 3, "2")}
+            Assert.Equal(1, Execute("INSERT INTO user_defined_data (user_defined_field_id, target_id, txt_value) SELECT user_defined_field_id, @school, @value FROM user_defined_fields WHERE description = @name",
+                                    New SqlParameter("@name", v.Item1), New SqlParameter("@school", v.Item2), New SqlParameter("@value", v.Item3)))
+        Next
+        Dim workbook = Path.Combine(Folder, "ops.xls")
         OperationsTests.MakeWorkbook(workbook)
-        OperationsTests.BeginWithKey("618-031-3785")
 
-        Dim answerer = OperationsTests.RunForm("All Regions", #3/1/2024#, #3/31/2024#, workbook, "Ops")
+        Dim sheet = OperationsTests.RunSheet("618-031-3785", "All Regions", #3/1/2024#, #3/31/2024#, workbook, "Ops")
 
-        Assert.Empty(answerer.Texts)
-        Dim sheet As New OperationsTests.OpsSheet(workbook, "Ops")
-        Dim rows = {"UDF_Modified Date", "UDF_Square Feet", "UDF_Staff Rooms"}
-        Assert.Equal(rows, sheet.Titles.SkipWhile(Function(t) t <> rows(0)).Take(3))
-        Assert.Equal(New Object() {#3/15/2024#, 1200.0, 0.0}, sheet.Column("MAPLE", rows))
-        Assert.Equal(New Object() {"", 950.5, 2.0}, sheet.Column("CEDAR", rows))
+        Dim udfRows = {"UDF_Modified Date", "UDF_Square Feet", "UDF_Staff Rooms"}
+        Assert.Equal(udfRows, sheet.Titles.SkipWhile(Function(t) t <> udfRows(0)).Take(3))
+        Assert.Equal(New Object() {#3/15/2024#, 1200.0, 0.0}, sheet.Column("MAPLE", udfRows))
+        Assert.Equal(New Object() {"", 950.5, 2.0}, sheet.Column("CEDAR", udfRows))
     End Sub
 End Class
