@@ -157,6 +157,14 @@ $$;
 
 -- ---------------------------------------------------------------- procedures: reports
 
+-- The journal summaries' row.
+CREATE TYPE journal_summary_row AS (
+    companyname text, regionid integer, regioncode text, regionname text, regionsortorder integer,
+    schoolid integer, schoolcode text, schoolname text, schoolsortorder integer,
+    glaccounttypeid integer, gltype text, glcategorysortid integer, glcategory text,
+    glaccountnumber text, gldescription text, chargecreditdesc text, glaccounttype integer,
+    total numeric, glaccountid integer, isgoodreport integer);
+
 -- RPT_CORP_JournalSummary_AR_PR_AP_GL @StartDate, @EndDate, @ZalnevelUserID, @RegionID: the journal
 -- lines posted from StartDate to EndDate (whole days) by the region's schools (0 = every region),
 -- summed per school, account, side and charge/credit. -1 as user = no user's school list applies
@@ -166,11 +174,7 @@ $$;
 -- assigned); those rows come first.
 CREATE FUNCTION rpt_corp_journalsummary_ar_pr_ap_gl(startdate timestamp, enddate timestamp,
                                                     zalneveluserid integer, regionid integer)
-RETURNS TABLE (companyname text, regionid integer, regioncode text, regionname text, regionsortorder integer,
-               schoolid integer, schoolcode text, schoolname text, schoolsortorder integer,
-               glaccounttypeid integer, gltype text, glcategorysortid integer, glcategory text,
-               glaccountnumber text, gldescription text, chargecreditdesc text, glaccounttype integer,
-               total numeric, glaccountid integer, isgoodreport integer)
+RETURNS SETOF journal_summary_row
 LANGUAGE sql STABLE AS $$
     WITH lines AS (
         SELECT r.region_id, r.code AS region_code, r.region_name,
@@ -210,11 +214,7 @@ $$;
 -- columns and order as the corporate one (the customer's own selection rules are not known).
 CREATE FUNCTION rpt_custom_normeto_journalsummary(startdate timestamp, enddate timestamp,
                                                   zalneveluserid integer, regionid integer)
-RETURNS TABLE (companyname text, regionid integer, regioncode text, regionname text, regionsortorder integer,
-               schoolid integer, schoolcode text, schoolname text, schoolsortorder integer,
-               glaccounttypeid integer, gltype text, glcategorysortid integer, glcategory text,
-               glaccountnumber text, gldescription text, chargecreditdesc text, glaccounttype integer,
-               total numeric, glaccountid integer, isgoodreport integer)
+RETURNS SETOF journal_summary_row
 LANGUAGE sql STABLE AS $$
     SELECT * FROM rpt_corp_journalsummary_ar_pr_ap_gl($1, $2, $3, $4)
 $$;
