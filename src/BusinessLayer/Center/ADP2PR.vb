@@ -88,8 +88,8 @@ Namespace BusinessLayer.Center
         Private Sub ProcessPayroll()
             Try
 
-                ' An empty _schoolGroup still splits into one empty string, so the final "No Time
-                ' Cards" loop runs once on the region path too.
+                ' An empty _schoolGroup still splits into one empty string; the final "No Time
+                ' Cards" loop skips it.
                 Dim schoolCodeArray = _schoolGroup.Split(","c)
                 Dim prTimeCardSummaryListByDeptSchool As ComponentModel.BindingList(Of TCSummaryHoursByPayCodeItem)
 
@@ -347,7 +347,7 @@ Namespace BusinessLayer.Center
                 ' skip filters.
                 For Each school As String In schoolCodeArray
                     Dim deptCode As String = INI_SharedFileHander.RetrieveBaseValue("[ADPDepartmentCode]", school.ToLower.Trim, _iniDictionary).Trim
-                    If Not prTimeCardDictByDeptNumber.ContainsKey(deptCode) Then messageText &= "No Time Cards for: " & deptCode & vbNewLine
+                    If _schoolGroup.Length > 0 AndAlso Not prTimeCardDictByDeptNumber.ContainsKey(deptCode) Then messageText &= "No Time Cards for: " & deptCode & vbNewLine
                 Next
 
                 If messageText.Length > 0 Then MessageBox.Show(messageText, "Custom ADP Payroll Files", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -384,9 +384,9 @@ Namespace BusinessLayer.Center
                     While sr.Peek() <> -1
 
 
-                        ' This is the Visual Basic Split with a space delimiter, so a line
-                        ' starting with whitespace gives an empty first token.
-                        Dim data() As String = Split(rgx.Replace(sr.ReadLine, " "))
+                        ' This is the Visual Basic Split with a space delimiter, after leading
+                        ' whitespace is trimmed.
+                        Dim data() As String = Split(rgx.Replace(sr.ReadLine, " ").Trim)
 
                         If data.Length > 1 Then
 
@@ -446,14 +446,14 @@ Namespace BusinessLayer.Center
 
                 Dim numberOfhours3Columns As Integer
                 Dim hour3 As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-                ' IsNumeric returns False for an empty string, so a missing hours3 setting throws
-                ' here.
-                If Not IsNumeric(hour3) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
+                ' IsNumeric returns False for an empty string, so a missing hours3 setting is
+                ' let through here and taken as zero below.
+                If hour3.Length > 0 AndAlso Not IsNumeric(hour3) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 If hour3.Length = 0 Then numberOfhours3Columns = 0 Else numberOfhours3Columns = Integer.Parse(hour3)
 
                 Dim numberOfhours4Columns As Integer
                 Dim hour4 As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-                If Not IsNumeric(hour4) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
+                If hour4.Length > 0 AndAlso Not IsNumeric(hour4) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 If hour4.Length = 0 Then numberOfhours4Columns = 0 Else numberOfhours4Columns = Integer.Parse(hour4)
 
                 ' Each hours3 and hours4 column adds a code/amount pair after the six fixed
