@@ -344,7 +344,7 @@ Namespace BusinessLayer.Center
                 ' had time cards left after filtering.
                 For Each schoolCode2 As String In strsplitSchoolGroupColumn
                     Dim adpdepartmentcode As String = INI_SharedFileHander.RetrieveBaseValue("[ADPDepartmentCode]", schoolCode2.ToLower.Trim, _iniDictionary).Trim()
-                    If Not custFormatDataDict.ContainsKey(adpdepartmentcode) Then
+                    If _schoolGroup.Length > 0 AndAlso Not custFormatDataDict.ContainsKey(adpdepartmentcode) Then
                         labelsNotCreatedList = labelsNotCreatedList & "No Time Cards for: " & adpdepartmentcode & vbCrLf
                     End If
                 Next
@@ -387,9 +387,9 @@ Namespace BusinessLayer.Center
             Try
                 While sr.Peek <> -1
                     ' Each run of whitespace collapses to one space before splitting. "111   A7 x"
-                    ' gives SSN "111" and key "A7", and extra tokens are ignored. A line starting
-                    ' with whitespace gives an empty SSN field.
-                    row = Split(regex.Replace(sr.ReadLine(), " "), " ")
+                    ' gives SSN "111" and key "A7", and extra tokens are ignored. Leading
+                    ' whitespace is trimmed first.
+                    row = Split(regex.Replace(sr.ReadLine(), " ").Trim, " ")
                     ' Lines with fewer than two fields are skipped silently.
                     If row.Length > 1 Then
 
@@ -447,9 +447,8 @@ Namespace BusinessLayer.Center
             Dim hours3Cols As Integer
             Dim hours4Cols As Integer
             Dim numCols As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-            ' IsNumeric is False for an empty value, so both keys must be present under
-            ' [ADPFormat] or the run throws.
-            If Not IsNumeric(numCols) Then
+            ' A blank or missing key counts as 0; a non-numeric one throws.
+            If numCols.Length > 0 AndAlso Not IsNumeric(numCols) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             Else
                 If numCols.Length = 0 Then
@@ -460,7 +459,7 @@ Namespace BusinessLayer.Center
             End If
 
             numCols = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-            If Not IsNumeric(numCols) Then
+            If numCols.Length > 0 AndAlso Not IsNumeric(numCols) Then
                 Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             Else
                 If numCols.Length = 0 Then
