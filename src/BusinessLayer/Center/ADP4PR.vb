@@ -354,6 +354,7 @@ Namespace BusinessLayer.Center
 
                 'Output what department codes were not created due to missing from the time cards 
                 For Each item In schoolsList
+                    If _schoolGroup.Length = 0 Then Exit For
                     Dim departmentCode As String = Support.INI_SharedFileHander.RetrieveBaseValue("[ADPDepartmentCode]",
                                                                                                   item.ToLower.Trim, _iniDictionary).Trim()
                     ' Groups are keyed by department code rather than school code, so a school is
@@ -393,7 +394,7 @@ Namespace BusinessLayer.Center
             Using sr As New IO.StreamReader(filePath)
                 Try
                     While sr.Peek() <> -1
-                        Dim row As String() = Strings.Split(regex.Replace(sr.ReadLine, " "), " ")
+                        Dim row As String() = Strings.Split(regex.Replace(sr.ReadLine, " ").Trim, " ")
                         ' Lines with fewer than two columns are skipped without an error.
                         If row.Length > 1 Then
                             Dim ssn As String = row(0)
@@ -443,14 +444,14 @@ Namespace BusinessLayer.Center
             Dim readValue As String = Support.INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim()
             ' The value must be numeric. For example, hours3=2 and hours4=1 add three Code/Amount
             ' pairs, which gives 12 columns in total. A value of 0 adds no pairs.
-            If Not IsNumeric(readValue) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
+            If readValue.Length > 0 AndAlso Not IsNumeric(readValue) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             If readValue.Length = 0 Then
                 max3 = 0
             Else
                 max3 = Integer.Parse(readValue)
             End If
             readValue = Support.INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim()
-            If Not IsNumeric(readValue) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
+            If readValue.Length > 0 AndAlso Not IsNumeric(readValue) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             If readValue.Length = 0 Then
                 max4 = 0
             Else
