@@ -226,10 +226,8 @@ Friend NotInheritable Class CHDPR
             Try
                 While sr.Peek <> -1
                     ' Runs of spaces or tabs collapse to one space first, so "AAA<tab><tab>BBB"
-                    ' splits into exactly two items. A line that starts with whitespace gives an
-                    ' empty first item, so its SSN is read as empty and its key as the first
-                    ' token.
-                    line = regEx1.Replace(sr.ReadLine, " ")
+                    ' splits into exactly two items. Leading whitespace is trimmed first.
+                    line = regEx1.Replace(sr.ReadLine, " ").Trim
                     lineItems = Split(line, " ")
 
                     If lineItems.Length > 1 Then
@@ -283,10 +281,9 @@ Friend NotInheritable Class CHDPR
         ' get numbers of hour3s
         Dim hours3Count As Integer
         Dim hours4Count As Integer
-        ' IsNumeric returns False for an empty string, so a missing or blank hours3 throws here
-        ' rather than counting as 0.
+        ' A missing or blank hours3 counts as 0; any other non-numeric value throws here.
         Dim value As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-        If Not IsNumeric(value) Then
+        If value.Length > 0 AndAlso Not IsNumeric(value) Then
             Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
         Else
             If value.Length = 0 Then
@@ -299,7 +296,7 @@ Friend NotInheritable Class CHDPR
 
         ' get numbers of hours4
         value = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-        If Not IsNumeric(value) Then
+        If value.Length > 0 AndAlso Not IsNumeric(value) Then
             Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
         Else
             If value.Length = 0 Then
