@@ -532,14 +532,14 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
 
             Case "100-550-0053"
                 ' Inserts the suffix before every dot. "gl.txt" becomes "gl_GL.txt" and
-                ' "gl_DR.txt", "a.b.txt" becomes "a_GL.b_GL.txt", and a name without a dot is
-                ' checked unchanged both times.
-                Dim GLFileName As String = TBFilename.Text.Trim.Replace(".", "_GL.")
+                ' "gl_DR.txt", "a.b.txt" becomes "a_GL.b_GL.txt", and a name without a dot gets
+                ' the suffix at the end, as the extract names its files.
+                Dim GLFileName As String = If(TBFilename.Text.Trim.Contains("."), TBFilename.Text.Trim.Replace(".", "_GL."), TBFilename.Text.Trim & "_GL")
                 If FileHelper.ValidateFileInfo(GLFileName, $"{TBOutputFolder.Text.Trim()}\{GLFileName}") = False Then
                     Return False
                 End If
 
-                Dim DRFileName As String = TBFilename.Text.Trim.Replace(".", "_DR.")
+                Dim DRFileName As String = If(TBFilename.Text.Trim.Contains("."), TBFilename.Text.Trim.Replace(".", "_DR."), TBFilename.Text.Trim & "_DR")
                 If FileHelper.ValidateFileInfo(DRFileName, $"{TBOutputFolder.Text.Trim()}\{DRFileName}") = False Then
                     Return False
                 End If

@@ -150,9 +150,8 @@ Namespace BusinessLayer.Center
                     ' Time to save the GL results and update the Ledger Posting Limit
                     Dim pathName As String = Path.GetFullPath(_extractFilePath).Replace(_filename, "")
                     ' Every dot in _filename gets the suffix, so "Export.txt" becomes
-                    ' "Export_GL.txt". A name with no dot gets no suffix, and the GL and DR files
-                    ' then share one path.
-                    Dim fileName As String = pathName & _filename.Replace(".", "_GL.")
+                    ' "Export_GL.txt". A name with no dot gets the suffix appended at the end.
+                    Dim fileName As String = pathName & If(_filename.Contains("."), _filename.Replace(".", "_GL."), _filename & "_GL")
 
                     If Not Support.FileHelper.SaveDataToFile(_outputDataSB.ToString, fileName) Then
                         'A problem has been encountered with saving to the designated file
@@ -169,7 +168,7 @@ Namespace BusinessLayer.Center
 
                     ' With the routine below we copy insert the results into _outputDataSB so the file can be saved
                     ProcessDepositReports()
-                    fileName = pathName & _filename.Replace(".", "_DR.")
+                    fileName = pathName & If(_filename.Contains("."), _filename.Replace(".", "_DR."), _filename & "_DR")
                     If Not Support.FileHelper.SaveDataToFile(_outputDataSB.ToString, fileName) Then
                         MessageBox.Show($"Attempt to save file to {fileName} has failed.", "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
@@ -339,9 +338,9 @@ Namespace BusinessLayer.Center
                     ' Read line and split each line out to look for key
                     While dataReader.Peek <> -1
                         ' Runs of whitespace, tabs included, collapse to one space, so columns may
-                        ' be separated by tabs or spaces. A line with leading whitespace gives an
-                        ' empty first token, and lines with fewer than two tokens are skipped.
-                        fileRow = Split(regEx.Replace(dataReader.ReadLine(), " "), " ")
+                        ' be separated by tabs or spaces. Leading whitespace is trimmed, and lines
+                        ' with fewer than two tokens are skipped.
+                        fileRow = Split(regEx.Replace(dataReader.ReadLine(), " ").Trim, " ")
                         If fileRow.Length >= 2 Then
                             ssn = fileRow(0)
                             keyid = fileRow(1)
@@ -412,10 +411,10 @@ Namespace BusinessLayer.Center
                 End If
 
                 If String.Compare(useWorkAreaForSchoolCode, "true", True) = 0 Then
-                    ' Substring(0, 3) throws when a work area name is shorter than three
-                    ' characters. A work area ID missing from _workareaDict throws
+                    ' A work area name shorter than three characters is used whole. A work
+                    ' area ID missing from _workareaDict throws
                     ' KeyNotFoundException.
-                    schoolCode = _workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName.Substring(0, 3)
+                    schoolCode = Strings.Left(_workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName, 3)
                 Else
                     schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(timeCardSummaryItem.SchoolID).Code.ToLower, _iniDictionary).Trim
                     If schoolCode.Trim.Length = 0 Then
@@ -504,7 +503,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If String.Compare(useWorkAreaForSchoolCode, "true", True) = 0 Then
-                        schoolCode = _workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName.Substring(0, 3)
+                        schoolCode = Strings.Left(_workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName, 3)
                     Else
                         schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(timeCardSummaryItem.SchoolID).Code.ToLower, _iniDictionary).Trim
                         If schoolCode.Trim.Length = 0 Then
@@ -512,11 +511,11 @@ Namespace BusinessLayer.Center
                         End If
                     End If
 
-                    ' The dictionary key is "employeeKey schoolCode payCode", so token 2 is the
-                    ' pay code only while the employee key and school code contain no spaces. A
+                    ' The dictionary key is "employeeKey schoolCode payCode", so the pay code is
+                    ' the text after the last space. A
                     ' key whose code matches the ST code writes STHours; every other key writes
                     ' OTHours.
-                    If String.Compare(Split(timeCardItem, " ")(2).Trim, wageCode, True) = 0 Then
+                    If String.Compare(timeCardItem.Substring(timeCardItem.LastIndexOf(" "c) + 1).Trim, wageCode, True) = 0 Then
                         ' Fixed-width payroll record of 127 characters before the newline when no
                         ' value is too long. The fields are: record id "01C901" in 7, company code
                         ' in 5, period end as yyyyMMdd in 8, employee key right-aligned in 30,
@@ -600,11 +599,11 @@ Namespace BusinessLayer.Center
                             ' to account for this difference.
 
                             If debitAmount < 0 Then
-                                creditAmount = Math.Abs(debitAmount)
+                                creditAmount += Math.Abs(debitAmount)
                                 debitAmount = 0
                             Else
                                 If creditAmount < 0 Then
-                                    debitAmount = Math.Abs(creditAmount)
+                                    debitAmount += Math.Abs(creditAmount)
                                     creditAmount = 0
                                 End If
                             End If
@@ -673,11 +672,11 @@ Namespace BusinessLayer.Center
                     End If
 
                     If debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0
                     Else
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0
                         End If
                     End If
