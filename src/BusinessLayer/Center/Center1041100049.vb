@@ -200,9 +200,8 @@ Namespace BusinessLayer.Center
             'Adding in user requested Hours3 and Hours4 override below
             Dim hoursValue As String
             hoursValue = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-            ' The value is trimmed first, so a missing or blank entry fails IsNumeric and throws
-            ' here.
-            If Not IsNumeric(hoursValue) Then
+            ' The value is trimmed first, so a missing or blank entry defaults to zero below.
+            If hoursValue.Length > 0 AndAlso Not IsNumeric(hoursValue) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             End If
 
@@ -214,7 +213,7 @@ Namespace BusinessLayer.Center
 
             hoursValue = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
 
-            If Not IsNumeric(hoursValue) Then
+            If hoursValue.Length > 0 AndAlso Not IsNumeric(hoursValue) Then
                 Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             End If
 
@@ -310,11 +309,11 @@ Namespace BusinessLayer.Center
 
                 For Each Item As GLJournalSummaryInfo In glJournalSummaryInfoList
                     ' Rows are grouped only while consecutive items share a GL number (compared
-                    ' ignoring case), so the list must arrive ordered by GL number or one account
-                    ' is written on several rows. Region and school codes on a written row are
-                    ' those of the group's last item.
-                    If (Not String.IsNullOrEmpty(currentGLNumber)) AndAlso (String.Compare(Item.GlAccountNumber, currentGLNumber, True) <> 0) Then
-                        ' GL Number changed, so write out previous GL data if any
+                    ' ignoring case), region and school code, so the list must arrive ordered by GL
+                    ' number or one account is written on several rows. Region and school codes on a
+                    ' written row are those of the group.
+                    If (Not String.IsNullOrEmpty(currentGLNumber)) AndAlso (String.Compare(Item.GlAccountNumber, currentGLNumber, True) <> 0 OrElse Item.SchoolCode <> currentSchoolCode OrElse Item.RegionCode <> currentRegionCode) Then
+                        ' GL Number, school or region changed, so write out previous GL data if any
 
                         extractedRecordCount += 1
 
@@ -328,10 +327,10 @@ Namespace BusinessLayer.Center
                         ' A negative net total moves to the other column. For example, credits of
                         ' -50.00 are written as debit 50.00 and credit 0.00.
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0
                         ElseIf debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0
                         End If
 
@@ -376,10 +375,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0
                     End If
 
