@@ -316,7 +316,7 @@ Friend NotInheritable Class Center1085900053
                 While sr.Peek <> -1
                     ' Runs of spaces or tabs are collapsed to one space first, so Split gives one
                     ' field per token. For example, "123<tab><tab>A9" gives "123" and "A9".
-                    fields = Split(rgx.Replace(sr.ReadLine(), " "), " ")
+                    fields = Split(rgx.Replace(sr.ReadLine(), " ").Trim, " ")
                     If fields.Length > 1 Then
                         ssn = fields(0)
                         empKey = fields(1)
@@ -418,9 +418,9 @@ Friend NotInheritable Class Center1085900053
 
         For Each itm As KeyValuePair(Of String, PayComPayrollItem) In groupedTimeCardsItem
             Dim item As PayComPayrollItem = itm.Value
-            ' Each line has ten comma-separated fields and carries its own newline: employee,
-            ' school, date, two blanks, pay code, three blanks, hours. For example,
-            ' "E1,S2,MM/dd/yyyy,,,REG,,,,7.5".
+            ' Each line has eleven comma-separated fields, the last empty, and carries its own
+            ' newline: employee, school, date, two blanks, pay code, three blanks, hours. For
+            ' example, "E1,S2,MM/dd/yyyy,,,REG,,,,7.5,".
             myOutputData.Add(String.Format("{0},{1},{2},,,{3},,,,{4},{5}",
                                            item.EmployeeId, item.School, item.PayrollDate, item.Paycode,
                                            item.Hours, Environment.NewLine))
@@ -457,9 +457,9 @@ Friend NotInheritable Class Center1085900053
             Dim item As New PayComPayrollItem()
             item.EmployeeId = employeeId
             item.School = school
-            ' Every item is dated with the end date. In a custom format "/" is replaced by the
-            ' current culture's date separator.
-            item.PayrollDate = _endDate.ToString("MM/dd/yyyy")
+            ' Every item is dated with the end date. The invariant culture keeps "/" as the
+            ' date separator.
+            item.PayrollDate = _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             item.Paycode = paycode
             item.Hours = hours
             payrollDict.Add(key, item)
@@ -566,10 +566,10 @@ Friend NotInheritable Class Center1085900053
                     ' A negative total is moved to the other column as a positive amount. For
                     ' example, a credit of -25 becomes a debit of 25.00 and a credit of 0.00.
                     If currentCreditAmount < 0 Then
-                        currentDebitAmount = Math.Abs(currentCreditAmount)
+                        currentDebitAmount += Math.Abs(currentCreditAmount)
                         currentCreditAmount = 0
                     ElseIf currentDebitAmount < 0 Then
-                        currentCreditAmount = Math.Abs(currentDebitAmount)
+                        currentCreditAmount += Math.Abs(currentDebitAmount)
                         currentDebitAmount = 0
                     End If
 
@@ -605,10 +605,10 @@ Friend NotInheritable Class Center1085900053
                 End If
 
                 If currentCreditAmount < 0 Then
-                    currentDebitAmount = Math.Abs(currentCreditAmount)
+                    currentDebitAmount += Math.Abs(currentCreditAmount)
                     currentCreditAmount = 0
                 ElseIf currentDebitAmount < 0 Then
-                    currentCreditAmount = Math.Abs(currentDebitAmount)
+                    currentCreditAmount += Math.Abs(currentDebitAmount)
                     currentDebitAmount = 0
                 End If
 
