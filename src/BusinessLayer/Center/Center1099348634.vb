@@ -165,7 +165,7 @@ Friend NotInheritable Class Center1099348634
                 While sr.Peek <> -1
                     ' Runs of whitespace collapse to one space before splitting, so token 0 is the
                     ' SSN and token 1 the key value. Lines with fewer than two tokens are ignored.
-                    Dim line() = Split(regexPattern.Replace(sr.ReadLine(), " "), " ")
+                    Dim line() = Split(regexPattern.Replace(sr.ReadLine(), " ").Trim, " ")
                     If line.Length > 1 Then
                         Dim ssn = line(0)
                         Dim employeekeydata = line(1)
@@ -204,7 +204,7 @@ Friend NotInheritable Class Center1099348634
         Dim hoursFieldsCount = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
         ' Header example: hours3 = 2 and hours4 = 1 give the 6 base columns plus 4 and 2 more, 12
         ' in all.
-        If Not IsNumeric(hoursFieldsCount) Then
+        If hoursFieldsCount.Length > 0 AndAlso Not IsNumeric(hoursFieldsCount) Then
             Throw New ArgumentException($"Under [ADPFormat], Hours3 must have a numeric value of 0-99")
         End If
         Dim hoursFieldsCount3 As Integer
@@ -214,7 +214,7 @@ Friend NotInheritable Class Center1099348634
             hoursFieldsCount3 = Integer.Parse(hoursFieldsCount)
         End If
         hoursFieldsCount = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-        If Not IsNumeric(hoursFieldsCount) Then
+        If hoursFieldsCount.Length > 0 AndAlso Not IsNumeric(hoursFieldsCount) Then
             Throw New ArgumentException($"Under [ADPFormat], hours4 must have a numeric value of 0-99")
         End If
         Dim hoursFieldsCount4 As Integer
@@ -278,19 +278,19 @@ Friend NotInheritable Class Center1099348634
                     'Going To New Account Number write record
                     If debitAmount < 0 Then
                         'Debit Amount shoud not be negative flip sign and add to Credit Amount
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0D
                     ElseIf creditAmount < 0 Then
                         'credit amount shoud not be negative flip sign and add to debit Amount
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0D
                     End If
                     ' An account whose totals net to zero on both sides produces no row.
                     If debitAmount <> 0 OrElse creditAmount <> 0 Then
                         ' "#0.00" always gives two decimals and at least one integer digit, so
-                        ' 1234.5 becomes "1234.50" and 0.5 becomes "0.50". The "/" in the date
-                        ' format is the current culture's date separator.
-                        _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy"), _endDate.ToString("MM/dd/yyyy"), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
+                        ' 1234.5 becomes "1234.50" and 0.5 becomes "0.50". The invariant culture
+                        ' keeps "/" as the date separator.
+                        _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
                     End If
 
                     creditAmount = 0D
@@ -316,28 +316,36 @@ Friend NotInheritable Class Center1099348634
                 'Going To New Account Number write record
                 If debitAmount < 0 Then
                     'Debit Amount shoud not be negative flip sign and add to Credit Amount
-                    creditAmount = Math.Abs(debitAmount)
+                    creditAmount += Math.Abs(debitAmount)
                     debitAmount = 0D
                 ElseIf creditAmount < 0 Then
                     'credit amount shoud not be negative flip sign and add to debit Amount
-                    debitAmount = Math.Abs(creditAmount)
+                    debitAmount += Math.Abs(creditAmount)
                     creditAmount = 0D
                 End If
                 If debitAmount <> 0 OrElse creditAmount <> 0 Then
-                    _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy"), _endDate.ToString("MM/dd/yyyy"), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
+                    _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
                 End If
             End If
 
             For Each glOutputRecord In _glOutputList
                 ' Placeholder {9} is the comma and {10} the line break, so each record is nine
                 ' comma-separated fields, with the seventh always empty.
-                _outputDataSB.AppendFormat("{0}{9}{1}{9}{2}{9}{3}{9}{4}{9}{5}{9}{6}{9}{7}{9}{8}{10}", glOutputRecord.RefNumber, glOutputRecord.Source, glOutputRecord.Description, glOutputRecord.PostDate, glOutputRecord.AccountNumber, glOutputRecord.AccountName, "", glOutputRecord.DebitAmount, glOutputRecord.CreditAmount, ",", Environment.NewLine)
+                _outputDataSB.AppendFormat("{0}{9}{1}{9}{2}{9}{3}{9}{4}{9}{5}{9}{6}{9}{7}{9}{8}{10}", CsvField(glOutputRecord.RefNumber), CsvField(glOutputRecord.Source), CsvField(glOutputRecord.Description), CsvField(glOutputRecord.PostDate), CsvField(glOutputRecord.AccountNumber), CsvField(glOutputRecord.AccountName), "", CsvField(glOutputRecord.DebitAmount), CsvField(glOutputRecord.CreditAmount), ",", Environment.NewLine)
             Next
 
         Catch ex As Exception
             Throw
         End Try
     End Sub
+
+    Private Shared Function CsvField(value As String) As String
+        If value Is Nothing Then Return ""
+        If value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & value.Replace("""", """""") & """"
+        End If
+        Return value
+    End Function
 
     Private Sub LoadAndSaveGlToExcel()
         Dim excelApp As Excel.Application = Nothing
