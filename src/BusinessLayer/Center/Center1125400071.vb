@@ -307,11 +307,11 @@ Public Class Center1125400071
 
 			If item.STHours > 0 Then
 
-				' ST and OT hours go into separate entries keyed by employee school, person and
-				' mapped code, so cards with the same key are summed. For example, two cards for
+				' ST and OT hours go into separate entries keyed by employee school, work school,
+				' person and mapped code, so cards with the same key are summed. For example, two cards for
 				' person 12 at school 3 mapped to REG with 4 and 3.5 ST hours become one REG entry
 				' of 7.5 hours.
-				keyString = $"{item.EmployeeSchoolID}-{item.PersonID}-{item.SecondaryPayCode}"
+				keyString = $"{item.EmployeeSchoolID}-{item.SchoolID}-{item.PersonID}-ST-{item.SecondaryPayCode}"
 
 				If summarizedPersonPayroll.ContainsKey(keyString) Then
 					'do math
@@ -344,7 +344,7 @@ Public Class Center1125400071
 
 			If item.OTHours > 0 Then
 
-				keyString = $"{item.EmployeeSchoolID}-{item.PersonID}-{item.SecondaryPayCodeOt}"
+				keyString = $"{item.EmployeeSchoolID}-{item.SchoolID}-{item.PersonID}-OT-{item.SecondaryPayCodeOt}"
 				If summarizedPersonPayroll.ContainsKey(keyString) Then
 					'do math
 					With summarizedPersonPayroll(keyString)
