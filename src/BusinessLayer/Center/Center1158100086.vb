@@ -173,7 +173,7 @@ Namespace BusinessLayer.Center
                         $"CorporateV10.txt for this region is missing the required 'employeekey'.{Environment.NewLine}Please add the required key.",
                         "Payroll Run Aborted", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return
-                ElseIf String.Compare(empKey, "ZalnevelSSN", True) = 0 Then
+                ElseIf String.Compare(empKey.Trim(), "ZalnevelSSN", True) = 0 Then
                     MessageBox.Show(
                         $"ZalnevelSSN is not a valid 'employeekey' for then PayCor System.{Environment.NewLine}Please change to ZalnevelIDNum or a UDF.",
                         "Payroll Run Aborted", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -333,19 +333,19 @@ Namespace BusinessLayer.Center
                     Dim name = Split(timeCard.PersonName, ",")
                     lastName = name(0).Trim()
                     firstName = name(1).Trim
-                    ' Only positive hours are written. Negative hours pass the check above but
-                    ' produce no line.
-                    If timeCard.STHours > 0 Then
+                    ' Nonzero hours are written, matching the check above, so negative
+                    ' adjustments are included.
+                    If timeCard.STHours <> 0 Then
 
-                        payCode = stCodesDict(paycodesDict(timeCard.Paycode).PayCodeName.ToLower)
+                        payCode = stCodesDict(paycodesDict(timeCard.Paycode).PayCodeName.Trim().ToLower)
                         payrollKey = $"{employeeNumber}|{payCode}"
                         hrsVariable = New HRSPayrollObject(employeeNumber, lastName, firstName, payCode, timeCard.STHours)
                         LoadPayrollDictinary(payrollHrsObjectDict, schoolCode, payrollKey, hrsVariable)
 
                     End If
-                    If timeCard.OTHours > 0 Then
+                    If timeCard.OTHours <> 0 Then
 
-                        payCode = otCodesDict(paycodesDict(timeCard.Paycode).PayCodeName.ToLower)
+                        payCode = otCodesDict(paycodesDict(timeCard.Paycode).PayCodeName.Trim().ToLower)
                         payrollKey = $"{employeeNumber}|{payCode}"
                         hrsVariable = New HRSPayrollObject(employeeNumber, lastName, firstName, payCode, timeCard.OTHours)
                         LoadPayrollDictinary(payrollHrsObjectDict, schoolCode, payrollKey, hrsVariable)
@@ -492,11 +492,11 @@ Namespace BusinessLayer.Center
 
                 gLJournalSummaryText.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", "Region Code", "School Code", "GL Number", "Description", "Debits", "Credits", ",", Environment.NewLine)
                 For Each row As GLJournalSummaryInfo In gLJournalSummaryData
-                    ' Rows are grouped by runs of the same GL account, compared ignoring case, so
-                    ' the data must arrive ordered by account. A change of account writes out the
-                    ' totals of the run before it. Region, school and description come from the
-                    ' last row of that run.
-                    If Not String.IsNullOrEmpty(lastGlAccount) AndAlso String.Compare(row.GlAccountNumber, lastGlAccount, ignoreCase:=True) <> 0 Then
+                    ' Rows are grouped by runs of the same GL account, compared ignoring case, region
+                    ' and school, so the data must arrive ordered by account. A change of account,
+                    ' school or region writes out the totals of the run before it. Description comes
+                    ' from the last row of that run.
+                    If Not String.IsNullOrEmpty(lastGlAccount) AndAlso (String.Compare(row.GlAccountNumber, lastGlAccount, ignoreCase:=True) <> 0 OrElse row.SchoolCode <> lastSchoolCode OrElse row.RegionCode <> lastRegionCode) Then
                         ' Cross-reference lookups use the lowercased account number. When there is
                         ' no match, the account is written unchanged.
                         If crossRefDictionary.ContainsKey(lastGlAccount.ToLower()) Then lastGlAccount = crossRefDictionary(lastGlAccount.ToLower())
@@ -505,10 +505,10 @@ Namespace BusinessLayer.Center
                         ' example, credits of -25.00 with no debits are written as a debit of
                         ' 25.00 and a credit of 0.00.
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0.00
                         ElseIf debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0.00
                         End If
                         ' A run whose amounts net to zero is left out of the file.
@@ -541,10 +541,10 @@ Namespace BusinessLayer.Center
                         lastGlAccount = crossRefDictionary(lastGlAccount.ToLower())
                     End If
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.00
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0.00
                     End If
 
