@@ -174,8 +174,8 @@ Namespace BusinessLayer.Center
                         personIdSsnUdfDictionary = EtlSharedPayrollClass.LoadPersonIdSsnUdfStructureDict(employeeKeyId, timeCardSummary)
                     End If
 
-                    ' This flag is passed to BuildPayrollOutputFileForPayChex as useUdf, and that
-                    ' function writes lines only when it is True. It is set in both non-SSN
+                    ' This flag is passed to BuildPayrollOutputFileForPayChex as useUdf: True writes
+                    ' the key value, False (ZalnevelSSN) the SSN. It is set in both non-SSN
                     ' branches whether or not a verify file is configured.
                     fileHasBeenVerified = True
 
@@ -387,13 +387,12 @@ Namespace BusinessLayer.Center
                 ' Only non-zero hour types produce a line. Each line has the form
                 ' "key","E","code",hours, with the hours at two decimals. For example, key A17,
                 ' code R and 7.5 hours give "A17","E","R",7.50.
-                If (useUdf) Then
-                    If (tc.STHours <> 0) Then
-                        extractText.Add($"""{personSsnudfDict(tc.PersonID).Key}"",""E"",""{tc.SecondaryPayCode}"",{FormatNumber(tc.STHours, 2)}{Environment.NewLine}")
-                    End If
-                    If (tc.OTHours <> 0) Then
-                        extractText.Add($"""{personSsnudfDict(tc.PersonID).Key}"",""E"",""{tc.SecondaryPayCode}"",{FormatNumber(tc.OTHours, 2)}{Environment.NewLine}")
-                    End If
+                Dim employeeId = If(useUdf, personSsnudfDict(tc.PersonID).Key, personSsnudfDict(tc.PersonID).SSN)
+                If (tc.STHours <> 0) Then
+                    extractText.Add($"""{employeeId}"",""E"",""{tc.SecondaryPayCode}"",{FormatNumber(tc.STHours, 2)}{Environment.NewLine}")
+                End If
+                If (tc.OTHours <> 0) Then
+                    extractText.Add($"""{employeeId}"",""E"",""{tc.SecondaryPayCode}"",{FormatNumber(tc.OTHours, 2)}{Environment.NewLine}")
                 End If
 
             Next
@@ -498,13 +497,13 @@ Namespace BusinessLayer.Center
                 Dim totalCount As Integer = 0
                 sbGlFile.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine)
                 ' Grouping relies on glJournalSummary arriving ordered by GL account. A row is
-                ' written each time the account changes, so an account that appears in two
-                ' separate runs produces two rows. Region and school come from the last record of
+                ' written each time the account, school or region changes, so an account that
+                ' appears in two separate runs produces two rows. Region and school are those of
                 ' each group.
                 For Each record In glJournalSummary
 
                     ' Place code in here to compress and convert G/L Code before saved
-                    If (Not String.IsNullOrEmpty(currentGlCode)) AndAlso (String.Compare(record.GlAccountNumber, currentGlCode, True) <> 0) Then
+                    If (Not String.IsNullOrEmpty(currentGlCode)) AndAlso (String.Compare(record.GlAccountNumber, currentGlCode, True) <> 0 OrElse record.SchoolCode <> currentSchool OrElse record.RegionCode <> currentRegion) Then
                         ' We have a new glAccount, push the old info out
                         totalCount += 1
                         ' Cross-reference keys are matched in lower case, and the replacement
@@ -517,10 +516,10 @@ Namespace BusinessLayer.Center
                         ' For example, debits 0 and credits -50 are written as debit 50 and credit
                         ' 0.
                         If (creditAmount < 0) Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = Nothing
                         ElseIf (debitAmount < 0) Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = Nothing
                         End If
 
@@ -562,10 +561,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If (creditAmount < 0) Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = Nothing
                     ElseIf (debitAmount < 0) Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = Nothing
                     End If
 
