@@ -111,16 +111,16 @@ Namespace BusinessLayer.Center
                     Dim payCodeName = dictPaycode(timecard.Paycode).PayCodeName.Trim
                     Dim paycodeSTExtractName = INI_SharedFileHander.RetrieveBaseValue("[PayCodeST]", payCodeName.ToLower, _iniDictionary).Trim
                     Dim payCodeOTExtractName = INI_SharedFileHander.RetrieveBaseValue("[PayCodeOT]", payCodeName.ToLower, _iniDictionary).Trim
-                    Dim schoolExtractName = INI_SharedFileHander.RetrieveBaseValue("[PayrollSchoolCode]", _schoolsDict(timecard.PrimarySchoolID).Code.ToLower, _iniDictionary).Trim
+                    Dim schoolExtractName = INI_SharedFileHander.RetrieveBaseValue("[PayrollSchoolCode]", _schoolsDict(timecard.SchoolID).Code.ToLower, _iniDictionary).Trim
 
 
                     If timecard.STHours <> 0 Then
                         If schoolExtractName.Length = 0 Then
-                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, _schoolsDict(timecard.SchoolID).Code, timecard.PersonName, String.Format("[PayrollSchoolCode] for {0} is not in the CorporateV10.txt", _schoolsDict(timecard.PrimarySchoolID).Code.ToLower), _payrollErrorDict)
+                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, _schoolsDict(timecard.SchoolID).Code, timecard.PersonName, String.Format("[PayrollSchoolCode] for {0} is not in the CorporateV10.txt", _schoolsDict(timecard.SchoolID).Code.ToLower), _payrollErrorDict)
                             haltRun = True
                         ElseIf timecard.STHours <> 0 Then
                             If schoolExtractName.Length = 1 OrElse schoolExtractName.Length > 2 Then
-                                EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, _schoolsDict(timecard.SchoolID).Code, timecard.PersonName, String.Format("[PayrollSchoolCode] for {0} must be two characters in the CorporateV10.txt", _schoolsDict(timecard.PrimarySchoolID).Code.ToLower), _payrollErrorDict)
+                                EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, _schoolsDict(timecard.SchoolID).Code, timecard.PersonName, String.Format("[PayrollSchoolCode] for {0} must be two characters in the CorporateV10.txt", _schoolsDict(timecard.SchoolID).Code.ToLower), _payrollErrorDict)
                                 haltRun = True
                             End If
                         End If
@@ -397,7 +397,7 @@ Namespace BusinessLayer.Center
 
                 Dim sourcejournal As String = INI_SharedFileHander.RetrieveBaseValue("[MAS90]", "sourcejournal", _iniDictionary).Trim
                 Dim journalnumber As String = INI_SharedFileHander.RetrieveBaseValue("[MAS90]", "journalnumber", _iniDictionary).Trim
-                Dim journalDate As String = Format(_endDate, "MM/dd/yy")
+                Dim journalDate As String = _endDate.ToString("MM/dd/yy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim item As Integer = 1001
                 Dim outputGlAmtDr As Decimal = 0
                 Dim outputGlAmtCr As Decimal = 0
@@ -464,24 +464,24 @@ Namespace BusinessLayer.Center
                 ' FormatException here. D4 pads it: 7 becomes "0007".
                 Dim newNum As Integer = Integer.Parse(journalnumber)
                 journalnumber = newNum.ToString("D4")
-                ' Rows are rolled up while the GL account number stays the same, compared
-                ' case-insensitively. A line is written only when the account changes, and once
-                ' more after the loop. The school code and description on a line come from the
+                ' Rows are rolled up while the GL account number (compared case-insensitively) and
+                ' the [SchoolCode] extract code stay the same. A line is written only when either
+                ' changes, and once more after the loop. The description on a line comes from the
                 ' last row of its run.
                 For Each itemGLItem As GLJournalSummaryInfo In glJournalSumInfo
 
                     currentGLAcct = itemGLItem.GlAccountNumber
-                    If Not String.IsNullOrEmpty(outGLAccount) AndAlso String.Compare(itemGLItem.GlAccountNumber, outGLAccount, True) <> 0 Then
+                    If Not String.IsNullOrEmpty(outGLAccount) AndAlso (String.Compare(itemGLItem.GlAccountNumber, outGLAccount, True) <> 0 OrElse INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", itemGLItem.SchoolCode.ToLower, _iniDictionary).Trim <> outSchoolCode) Then
                         'Crossreference
                         If iniGlCrossReferenceDict.ContainsKey(crossReferenceAcct.ToLower) Then
                             crossReferenceAcct = iniGlCrossReferenceDict(crossReferenceAcct.ToLower)
                         End If
                         'switch if negative 
                         If outputGlAmtCr < 0 Then
-                            outputGlAmtDr = Math.Abs(outputGlAmtCr)
+                            outputGlAmtDr += Math.Abs(outputGlAmtCr)
                             outputGlAmtCr = 0
                         ElseIf outputGlAmtDr < 0 Then
-                            outputGlAmtCr = Math.Abs(outputGlAmtDr)
+                            outputGlAmtCr += Math.Abs(outputGlAmtDr)
                             outputGlAmtDr = 0
                         End If
 
@@ -542,10 +542,10 @@ Namespace BusinessLayer.Center
                     End If
                     'switch if negative 
                     If outputGlAmtCr < 0 Then
-                        outputGlAmtDr = Math.Abs(outputGlAmtCr)
+                        outputGlAmtDr += Math.Abs(outputGlAmtCr)
                         outputGlAmtCr = 0
                     ElseIf outputGlAmtDr < 0 Then
-                        outputGlAmtCr = Math.Abs(outputGlAmtDr)
+                        outputGlAmtCr += Math.Abs(outputGlAmtDr)
                         outputGlAmtDr = 0
                     End If
 
