@@ -246,6 +246,7 @@ Friend NotInheritable Class Center1529600025
         Dim schoolCode As String
         Dim workAreaCode As String
         Dim summaryDict As New Dictionary(Of String, CorporateV10.Data.TCSummaryHoursByPayCodeItem)
+        Dim hoursDict As New Dictionary(Of String, Decimal)
         Dim key As String
         Dim summaryRecord As CorporateV10.Data.TCSummaryHoursByPayCodeItem
         'combine records          
@@ -260,29 +261,30 @@ Friend NotInheritable Class Center1529600025
                 schoolCode = _schoolsDict(summaryItem.SchoolID).Code
             End If
             workAreaCode = CorporateV10.Support.INI_SharedFileHander.RetrieveBaseValue("[WorkArea]", _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, _iniDictionary).Trim()
-            ' This also runs for cards with no hours. An unmapped work area the validation pass
-            ' let through can therefore stop the build here.
-            If workAreaCode.Trim.Length = 0 Then
+            ' Like the validation pass, this check applies only to cards with hours.
+            If workAreaCode.Trim.Length = 0 AndAlso (summaryItem.STHours <> 0 OrElse summaryItem.OTHours <> 0) Then
                 Throw New Exception($"CorporateV10.txt is missing the work area cross reference for {_workAreaDict(summaryItem.WorkArea).WorkAreaName}.{Environment.NewLine}Please add the required key.")
             End If
             If useUdf Then
                 If summaryItem.STHours <> 0 Then
                     ' Space-separated key, for example "1234 101 infant REG". The last part is
                     ' read back as the pay cross-reference code when writing. The first card for a
-                    ' key is stored, and later cards add their hours to that same item.
+                    ' key is stored, and the hours of every card are totalled per key.
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).Key, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, stCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        summaryDict(key).STHours += summaryItem.STHours
+                        hoursDict(key) += CDec(summaryItem.STHours)
                     Else
                         summaryDict.Add(key, summaryItem)
+                        hoursDict.Add(key, CDec(summaryItem.STHours))
                     End If
                 End If
                 If summaryItem.OTHours <> 0 Then
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).Key, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, otCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        summaryDict(key).OTHours += summaryItem.OTHours
+                        hoursDict(key) += CDec(summaryItem.OTHours)
                     Else
                         summaryDict.Add(key, summaryItem)
+                        hoursDict.Add(key, CDec(summaryItem.OTHours))
                     End If
                 End If
 
@@ -291,17 +293,19 @@ Friend NotInheritable Class Center1529600025
                     ' Same grouping as above, keyed by SSN instead of the key value.
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).SSN, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, stCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        summaryDict(key).STHours += summaryItem.STHours
+                        hoursDict(key) += CDec(summaryItem.STHours)
                     Else
                         summaryDict.Add(key, summaryItem)
+                        hoursDict.Add(key, CDec(summaryItem.STHours))
                     End If
                 End If
                 If summaryItem.OTHours <> 0 Then
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).SSN, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, otCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        summaryDict(key).OTHours += summaryItem.OTHours
+                        hoursDict(key) += CDec(summaryItem.OTHours)
                     Else
                         summaryDict.Add(key, summaryItem)
+                        hoursDict.Add(key, CDec(summaryItem.OTHours))
                     End If
                 End If
 
@@ -333,13 +337,13 @@ Friend NotInheritable Class Center1529600025
                 Dim keyArray = Split(key, " ")
 
                 insideVCode = keyArray(keyArray.Length - 1).Trim
-                ' A case-insensitive match with the ST code decides whether the ST or the OT hours
-                ' are written.
+                ' A case-insensitive match with the ST code decides whether the ST or the OT code
+                ' is written with the key's total hours.
                 If String.Compare(insideVCode, stCrossReferenceCode, True) = 0 Then
                     ' Hours have two decimals. The date is month/day/year with no zero padding.
-                    _outputDataSB.AppendFormat("{0},{1},{2},{3},,,,,,{4},{5},,,{6}", personSsnudfDict(summaryRecord.PersonID).Key, stCrossReferenceCode, FormatNumber(summaryRecord.STHours, 2), $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", schoolCode, workAreaCode, Environment.NewLine)
+                    _outputDataSB.AppendFormat("{0},{1},{2},{3},,,,,,{4},{5},,,{6}", If(useUdf, personSsnudfDict(summaryRecord.PersonID).Key, personSsnudfDict(summaryRecord.PersonID).SSN), stCrossReferenceCode, FormatNumber(hoursDict(key), 2), $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", schoolCode, workAreaCode, Environment.NewLine)
                 Else
-                    _outputDataSB.AppendFormat("{0},{1},{2},{3},,,,,,{4},{5},,,{6}", personSsnudfDict(summaryRecord.PersonID).Key, otCrossReferenceCode, FormatNumber(summaryRecord.OTHours, 2), $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", schoolCode, workAreaCode, Environment.NewLine)
+                    _outputDataSB.AppendFormat("{0},{1},{2},{3},,,,,,{4},{5},,,{6}", If(useUdf, personSsnudfDict(summaryRecord.PersonID).Key, personSsnudfDict(summaryRecord.PersonID).SSN), otCrossReferenceCode, FormatNumber(hoursDict(key), 2), $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", schoolCode, workAreaCode, Environment.NewLine)
                 End If
             End If
         Next
@@ -434,10 +438,10 @@ Friend NotInheritable Class Center1529600025
                     ' d1=0, d2=-25 becomes d1=25, d2=0. Only d2 is checked first, so if both are
                     ' negative only d2 moves.
                     If d2 < 0 Then
-                        d1 = Math.Abs(d2)
+                        d1 += Math.Abs(d2)
                         d2 = 0
                     ElseIf d1 < 0 Then
-                        d2 = Math.Abs(d1)
+                        d2 += Math.Abs(d1)
                         d1 = 0
                     End If
 
@@ -474,10 +478,10 @@ Friend NotInheritable Class Center1529600025
                 End If
 
                 If d2 < 0 Then
-                    d1 = Math.Abs(d2)
+                    d1 += Math.Abs(d2)
                     d2 = 0
                 ElseIf d1 < 0 Then
-                    d2 = Math.Abs(d1)
+                    d2 += Math.Abs(d1)
                     d1 = 0
                 End If
 
