@@ -262,6 +262,9 @@ Namespace BusinessLayer.Center
                     ShowMessageBoxInfo(returnMssg, "General Ledger Process Completed")
 
                     '       Update the file names in the configuration settings
+                    If Not _iniDictionary.ContainsKey(_sectionName) Then
+                        _iniDictionary.Add(_sectionName, New Dictionary(Of String, String))
+                    End If
                     If (_iniDictionary(_sectionName).ContainsKey("glfilename")) Then
                         ' Names are stored in lowercase and compared ignoring case, so a value is
                         ' rewritten only when the name really changes.
@@ -1223,10 +1226,10 @@ Namespace BusinessLayer.Center
                             ' A negative sum moves to the other side. A credit account that sums
                             ' to -40 becomes a debit of 40.
                             If netCredit < 0 Then
-                                netDebit = Math.Abs(netCredit)
+                                netDebit += Math.Abs(netCredit)
                                 netCredit = 0
                             ElseIf netDebit < 0 Then
-                                netCredit = Math.Abs(netDebit)
+                                netCredit += Math.Abs(netDebit)
                                 netDebit = 0
                             End If
 
@@ -1286,10 +1289,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If netCredit < 0 Then
-                        netDebit = Math.Abs(netCredit)
+                        netDebit += Math.Abs(netCredit)
                         netCredit = 0
                     ElseIf netDebit < 0 Then
-                        netCredit = Math.Abs(netDebit)
+                        netCredit += Math.Abs(netDebit)
                         netDebit = 0
                     End If
 
@@ -1473,7 +1476,7 @@ Namespace BusinessLayer.Center
                         Dim formattedDepartment As String = formattedSchoolCode.PadRight(5, "0"c)
 
                         ' Build and Save Detail Line
-                        _outputDataSB.AppendFormat("""{0}"",""{1}"",""{2}"",""{3}"",""{4}"",""{5}"",""{6}""{7}", glAccount, item.PostDate.ToString("MM/dd/yyyy"), _journalNumber, _ar_GLNumber, formattedDepartment, "Deposit Report #" & item.SchoolDepositNumber, item.Amount * (-1), Environment.NewLine)
+                        _outputDataSB.AppendFormat("""{0}"",""{1}"",""{2}"",""{3}"",""{4}"",""{5}"",""{6}""{7}", glAccount, item.PostDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _journalNumber, _ar_GLNumber, formattedDepartment, "Deposit Report #" & item.SchoolDepositNumber, item.Amount * (-1), Environment.NewLine)
 
                     End If
 
