@@ -265,27 +265,27 @@ Namespace BusinessLayer.Center
 
                 For Each item As Data.GLJournalSummaryInfo In glJournalSummarys
                     computedAcctNumber = $"{item.RegionCode}.{item.SchoolCode}.{item.GlAccountNumber}"
-                    ' A group closes only when GlAccountNumber changes, compared ignoring case.
-                    ' Consecutive items with the same account number are summed into one line,
-                    ' labelled with the region and school of the last item in the group.
+                    ' A group closes when the region.school.account label changes, compared
+                    ' ignoring case. Consecutive items with the same label are summed into one
+                    ' line, labelled with the region and school of that group.
                     If String.IsNullOrEmpty(acctNo) = False AndAlso
-                        String.Compare(item.GlAccountNumber, acctNo, True) <> 0 Then
+                        String.Compare(computedAcctNumber, computedAcctNumber_Prev, True) <> 0 Then
 
                         ' The lookup uses the lower-cased region.school.account string.
                         If acctXrefDict.ContainsKey(computedAcctNumber_Prev.ToLower) Then
                             computedAcctNumber_Prev = acctXrefDict.Item(computedAcctNumber_Prev.ToLower)
                         End If
 
-                        ' A negative credit total replaces the debit with its absolute value and
+                        ' A negative credit total is added to the debit as its absolute value and
                         ' zeroes the credit. A negative debit is moved to credit only when the
                         ' credit is not negative. Example: credit -25.00 gives debit 25.00 and
                         ' credit 0.00.
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0D
                         Else
                             If debitAmount < 0 Then
-                                creditAmount = Math.Abs(debitAmount)
+                                creditAmount += Math.Abs(debitAmount)
                                 debitAmount = 0D
                             End If
                         End If
@@ -327,11 +327,11 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0D
                     Else
                         If debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0D
                         End If
                     End If
