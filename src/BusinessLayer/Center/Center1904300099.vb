@@ -135,7 +135,7 @@ Namespace BusinessLayer.Center
                     ' outputs are then "C:\Out\gl_GL.txt" and "C:\Out\gl_DR.txt". Every "." in the
                     ' file name gets the suffix, not just the last one.
                     Dim path = System.IO.Path.GetFullPath(_extractFilePath).Replace(_filename, "")
-                    Dim glFilePath = path + _filename.Replace(".", "_GL.")
+                    Dim glFilePath = path + If(_filename.Contains("."), _filename.Replace(".", "_GL."), _filename + "_GL")
                     If Not FileHelper.SaveDataToFile(_outputDataSB.ToString(), glFilePath) Then
 
                         MessageBox.Show($"Attempt to save file to {glFilePath} has failed.",
@@ -152,7 +152,7 @@ Namespace BusinessLayer.Center
                     ' If this throws, the ledger file is already on disk, but the deposit file is
                     ' not written and the posting limit is not advanced.
                     ProcessDepositReports()
-                    glFilePath = path + _filename.Replace(".", "_DR.")
+                    glFilePath = path + If(_filename.Contains("."), _filename.Replace(".", "_DR."), _filename + "_DR")
                     If Not FileHelper.SaveDataToFile(_outputDataSB.ToString(), glFilePath) Then
 
                         MessageBox.Show($"Attempt to save file to {glFilePath} has failed.",
@@ -330,7 +330,7 @@ Namespace BusinessLayer.Center
                 Try
                     'Importing the data
                     Do While inputFile.Peek <> -1
-                        lineArray = Split(textAreNotInline.Replace(inputFile.ReadLine(), " "), " ")
+                        lineArray = Split(textAreNotInline.Replace(inputFile.ReadLine(), " ").Trim, " ")
                         If lineArray.Length >= 2 Then
                             ssn = lineArray(0)
                             empId = lineArray(1)
@@ -403,7 +403,7 @@ Namespace BusinessLayer.Center
                 End If
 
                 If String.Compare(nonHomeRooms, "true", True) = 0 Then
-                    workArea = _workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName.Substring(0, 3)
+                    workArea = Strings.Left(_workareaDict(timeCardSummaryItem.WorkArea).WorkAreaName, 3)
                 Else
                     workArea = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(timeCardSummaryItem.SchoolID).Code.ToLower(), _iniDictionary).Trim()
                     If workArea.Trim().Length = 0 Then
@@ -492,7 +492,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If String.Compare(nonHomeRooms, "true", True) = 0 Then
-                        workArea = _workareaDict(tcSummary.WorkArea).WorkAreaName.Substring(0, 3)
+                        workArea = Strings.Left(_workareaDict(tcSummary.WorkArea).WorkAreaName, 3)
                     Else
                         workArea = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(tcSummary.SchoolID).Code.ToLower(), _iniDictionary).Trim()
                         If workArea.Trim().Length = 0 Then
@@ -500,9 +500,8 @@ Namespace BusinessLayer.Center
                         End If
                     End If
 
-                    ' The third space-separated token of the key is read back as the pay code. The
-                    ' key and the work area must therefore contain no spaces.
-                    If String.Compare(Split(tcKey, " ")(2).Trim(), paycodeST, True) = 0 Then
+                    ' The last space-separated token of the key is read back as the pay code.
+                    If String.Compare(tcKey.Substring(tcKey.LastIndexOf(" ") + 1).Trim(), paycodeST, True) = 0 Then
 
                         ' The fixed layout is 127 characters before the newline: 7 + 5 + 8 + 30 +
                         ' 4 + 2 + 15 + 1 + 22 + 5 + 28. Argument 8, a single space, fills both the
@@ -601,10 +600,10 @@ Namespace BusinessLayer.Center
                         ' A negative total moves to the opposite side as a positive amount. For
                         ' example, credits netting -10.00 become a debit of 10.00.
                         If creditAmount < 0 Then
-                            debitAmount = System.Math.Abs(creditAmount)
+                            debitAmount += System.Math.Abs(creditAmount)
                             creditAmount = 0
                         ElseIf debitAmount < 0 Then
-                            creditAmount = System.Math.Abs(debitAmount)
+                            creditAmount += System.Math.Abs(debitAmount)
                             debitAmount = 0
                         End If
 
@@ -667,10 +666,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditAmount < 0 Then
-                        debitAmount = System.Math.Abs(creditAmount)
+                        debitAmount += System.Math.Abs(creditAmount)
                         creditAmount = 0
                     ElseIf debitAmount < 0 Then
-                        creditAmount = System.Math.Abs(debitAmount)
+                        creditAmount += System.Math.Abs(debitAmount)
                         debitAmount = 0
                     End If
 
