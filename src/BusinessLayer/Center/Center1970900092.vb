@@ -72,12 +72,12 @@ Namespace BusinessLayer.Center
                     ProcessPayroll()
                 ElseIf _targetUsage = Support.UsageContent.General_Ledger Then
                     ProcessGeneralLedger()
-                    If Support.FileHelper.SaveDataToFile(_outputDataSB.ToString, _extractFilePath) Then
+                    If _outputDataSB.Length > 0 AndAlso Support.FileHelper.SaveDataToFile(_outputDataSB.ToString, _extractFilePath) Then
                         MessageBox.Show($"Results successfully saved to {_extractFilePath}", "General Ledger Process Completed", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        ' The next posting limit is the day after the end date: an end date of 3/31
+                        ' sets it to 4/1.
+                        EtlSharedClass.UpdateLedgerPostingLimit(_regionId, DateAdd(DateInterval.Day, 1, _endDate), _iniDictionary)
                     End If
-                    ' The next posting limit is the day after the end date: an end date of 3/31
-                    ' sets it to 4/1.
-                    EtlSharedClass.UpdateLedgerPostingLimit(_regionId, DateAdd(DateInterval.Day, 1, _endDate), _iniDictionary)
                 End If
             Catch ex As Exception
                 Throw
@@ -448,11 +448,11 @@ Namespace BusinessLayer.Center
                 xLineNum += 1
 
                 For Each account In glJournalSummaryDetails
-                    ' Consecutive records with the same GlAccountNumber (ignoring case) form one
-                    ' output line, written when the number changes. The same account appearing
-                    ' again later, not adjacent, produces another line. xSchoolCode holds the
-                    ' previous record's GlAccountNumber.
-                    If Not String.IsNullOrEmpty(xSchoolCode) AndAlso String.Compare(account.GlAccountNumber, xSchoolCode, True) <> 0 Then
+                    ' Consecutive records with the same region.school.account string (ignoring case)
+                    ' form one output line, written when the string changes. The same account
+                    ' appearing again later, not adjacent, produces another line. xSchoolCode holds
+                    ' the previous record's region.school.account string.
+                    If Not String.IsNullOrEmpty(xSchoolCode) AndAlso String.Compare($"{account.RegionCode}.{account.SchoolCode}.{account.GlAccountNumber}", xSchoolCode, True) <> 0 Then
                         ' The cross-reference is applied only when a group is written, so the
                         ' previous group's number is translated before glaccount is overwritten
                         ' below. Unmapped numbers are written as they are.
@@ -463,10 +463,10 @@ Namespace BusinessLayer.Center
                         ' A negative total moves to the other column as a positive amount: a
                         ' credit total of -25.00 becomes a debit of 25.00.
                         If xCreditAccumulator < 0D Then
-                            xDebitAccumulator = Math.Abs(xCreditAccumulator)
+                            xDebitAccumulator += Math.Abs(xCreditAccumulator)
                             xCreditAccumulator = 0D
                         ElseIf xDebitAccumulator < 0D Then
-                            xCreditAccumulator = Math.Abs(xDebitAccumulator)
+                            xCreditAccumulator += Math.Abs(xDebitAccumulator)
                             xDebitAccumulator = 0D
                         End If
 
@@ -489,10 +489,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     glaccount = account.GlAccountNumber
-                    xSchoolCode = account.GlAccountNumber
+                    xSchoolCode = $"{account.RegionCode}.{account.SchoolCode}.{account.GlAccountNumber}"
 
                     If iniGlSchoolCodeXref.ContainsKey(account.SchoolCode.ToLower) Then
-                        ' LOCATION_ID takes the school code of the last record in the group. A
+                        ' LOCATION_ID takes the school code of the group's records. A
                         ' school code missing from [GLSchoolCode] leaves it blank.
                         xglAccount = iniGlSchoolCodeXref.Item(account.SchoolCode.ToLower)
                     Else
@@ -507,7 +507,7 @@ Namespace BusinessLayer.Center
                     xHasRecords = True
                 Next
 
-                ' The last group never sees an account change inside the loop, so it is flushed
+                ' The last group never sees a group break inside the loop, so it is flushed
                 ' here. With no records, the file holds only the two heading rows.
                 If xHasRecords Then
 
@@ -516,10 +516,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If xCreditAccumulator < 0D Then
-                        xDebitAccumulator = Math.Abs(xCreditAccumulator)
+                        xDebitAccumulator += Math.Abs(xCreditAccumulator)
                         xCreditAccumulator = 0D
                     ElseIf xDebitAccumulator < 0D Then
-                        xCreditAccumulator = Math.Abs(xDebitAccumulator)
+                        xCreditAccumulator += Math.Abs(xDebitAccumulator)
                         xDebitAccumulator = 0D
                     End If
 
