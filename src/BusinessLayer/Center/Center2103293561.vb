@@ -220,10 +220,10 @@ Namespace BusinessLayer.Center
             Dim str3Count As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
             ' The hours3 and hours4 settings set how many code and amount column pairs are added
             ' to the header. For example, hours3 = 2 and hours4 = 1 give 6 + 4 + 2 = 12 columns.
-            If Not IsNumeric(str3Count) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
+            If str3Count.Length > 0 AndAlso Not IsNumeric(str3Count) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             Dim hours3Count As Integer = If(str3Count.Length = 0, 0, Integer.Parse(str3Count))
             Dim str4Count As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-            If Not IsNumeric(str4Count) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
+            If str4Count.Length > 0 AndAlso Not IsNumeric(str4Count) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             Dim hours4Count As Integer = If(str4Count.Length = 0, 0, Integer.Parse(str4Count))
 
             For idx As Integer = 1 To hours3Count
@@ -279,11 +279,11 @@ Namespace BusinessLayer.Center
 
                 For Each jeSummaryInfo As GLJournalSummaryInfo In journalSummaryList
 
-                    ' Control break on GL account number, compared case-insensitively. Rows for
-                    ' one account must come together in the list, or that account gets more than
-                    ' one output row. The first row never triggers a break because prevGL is still
-                    ' empty.
-                    If Not String.IsNullOrEmpty(prevGL) AndAlso String.Compare(jeSummaryInfo.GlAccountNumber, prevGL, True) <> 0 Then
+                    ' Control break on GL account number, compared case-insensitively, and on school
+                    ' and region codes. Rows for one account must come together in the list, or that
+                    ' account gets more than one output row. The first row never triggers a break
+                    ' because prevGL is still empty.
+                    If Not String.IsNullOrEmpty(prevGL) AndAlso (String.Compare(jeSummaryInfo.GlAccountNumber, prevGL, True) <> 0 OrElse jeSummaryInfo.SchoolCode <> schoolCode OrElse jeSummaryInfo.RegionCode <> regionCode) Then
                         recordCount += 1   'testing record count
                         ' The cross-reference is keyed by the lowercase account number. An account
                         ' with no entry keeps its own number.
@@ -297,10 +297,10 @@ Namespace BusinessLayer.Center
                             ' A negative credit is moved to the debit column as a positive amount,
                             ' and the reverse for a negative debit. For example, debit 0 and
                             ' credit -25.50 become debit 25.50 and credit 0.
-                            amtDebit = Math.Abs(amtCredit)	'show the offset as a negative debit
+                            amtDebit += Math.Abs(amtCredit)	'show the offset as a negative debit
                             amtCredit = 0D
                         ElseIf amtDebit < 0D Then	'debit should never be lower than zero, if it is, then its an adjustment against the Debit of the GL Account used for a credit
-                            amtCredit = Math.Abs(amtDebit)	'show the offset as a negative debit
+                            amtCredit += Math.Abs(amtDebit)	'show the offset as a negative debit
                             amtDebit = 0D
                         End If
 
@@ -324,7 +324,7 @@ Namespace BusinessLayer.Center
                     ' load current record info
                     glNumber = jeSummaryInfo.GlAccountNumber
                     prevGL = jeSummaryInfo.GlAccountNumber
-                    ' Region and school codes come from the last row of each account group.
+                    ' Region and school codes are those of each group.
                     regionCode = jeSummaryInfo.RegionCode
                     schoolCode = jeSummaryInfo.SchoolCode
 
@@ -348,10 +348,10 @@ Namespace BusinessLayer.Center
                     'Corp expects totals to be 16 digits (without the decimal point), prior to ADO 15 due to the field definition.  We can output a 16 digit number, without a decimal point, and Corp will divide the value by 100.
                     'Write record
                     If amtCredit < 0D Then	 'credit should never be lower than zero, if it is, then it was an adjustment against the credit side of the GL Account
-                        amtDebit = Math.Abs(amtCredit)	'show the offset as a negative debit
+                        amtDebit += Math.Abs(amtCredit)	'show the offset as a negative debit
                         amtCredit = 0D
                     ElseIf amtDebit < 0D Then	'debit should never be lower than zero, if it is, then its an adjustment against the Debit of the GL Account used for a credit
-                        amtCredit = Math.Abs(amtDebit)	'show the offset as a negative debit
+                        amtCredit += Math.Abs(amtDebit)	'show the offset as a negative debit
                         amtDebit = 0D
                     End If
 
