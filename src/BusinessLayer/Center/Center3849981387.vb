@@ -239,7 +239,7 @@ Namespace BusinessLayer.Center
             For Each timeCard In timeCardSummary
                 If Not zalnevelPersonSsnKeyDict.ContainsKey(timeCard.PersonID) Then
                     EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, "Missing Employee", "0", "Employee: " & timeCard.PersonName & ", is in use in Time Cards but not found in current Zalnevel Person Ssn Key Dictionary.", Me.PayrollErrorDict)
-                    Exit For
+                    errorsHaveBeenDiscovered = True
                 Else
                     Dim KeyToValidate As SSN_Key = zalnevelPersonSsnKeyDict(timeCard.PersonID)
                     If String.IsNullOrEmpty(KeyToValidate.Key) Then
@@ -346,11 +346,10 @@ Namespace BusinessLayer.Center
 
             For Each item In extraTimeCards
 
-                ' Cards merge when person, employee school, school and mapped output code all
-                ' match. Department and the source pay code are not in the key, so the first
-                ' item's DepartmentID is the one written. For example, ST 3.0 and ST 4.5 under two
-                ' pay codes that map to the same ST code become one row of 7.5.
-                key = $"{item.PersonID}_{item.EmployeeSchoolID}_{item.SchoolID}_{item.SecondaryPayCode}"
+                ' Cards merge when person, employee school, school, department and mapped output
+                ' code all match. The source pay code is not in the key. For example, ST 3.0 and
+                ' ST 4.5 under two pay codes that map to the same ST code become one row of 7.5.
+                key = $"{item.PersonID}_{item.EmployeeSchoolID}_{item.SchoolID}_{item.DepartmentID}_{item.SecondaryPayCode}"
 
                 If Not summaryList.ContainsKey(key) Then
                     summaryList.Add(key, item)
@@ -431,7 +430,7 @@ Namespace BusinessLayer.Center
             Dim formattedName As String = ""
 
             If tempName.Contains(",") Then
-                Dim nameParts() As String = name.Split(CChar(","))
+                Dim nameParts() As String = tempName.Split(CChar(","))
                 formattedName = nameParts(1) & " " & nameParts(0)
                 formattedName = formattedName.Trim
             Else
