@@ -196,10 +196,10 @@ Namespace BusinessLayer.Center
                 Try
                     While sr.Peek <> -1
                         ' Runs of whitespace are collapsed to one space before splitting, so tab-
-                        ' or multi-space-separated columns both work. A line with leading
-                        ' whitespace yields an empty first element, lines with fewer than two
+                        ' or multi-space-separated columns both work. Leading whitespace is
+                        ' trimmed, lines with fewer than two
                         ' tokens are skipped, and any tokens after the second are ignored.
-                        element = Split(regex.Replace(sr.ReadLine(), " "), " ")
+                        element = Split(regex.Replace(sr.ReadLine(), " ").Trim, " ")
                         If element.Length > 1 Then
                             ssn = element(0)
                             empKey = element(1)
@@ -251,7 +251,7 @@ Namespace BusinessLayer.Center
             ' A non-numeric value stops the build with an ArgumentException. The number is how
             ' many extra column pairs follow the fixed header, e.g. hours3 = 2 adds ",Hours 3
             ' Code,Hours 3 Amount" twice.
-            If Not IsNumeric(tempNumString) Then
+            If tempNumString.Length > 0 AndAlso Not IsNumeric(tempNumString) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             End If
 
@@ -262,7 +262,7 @@ Namespace BusinessLayer.Center
             End If
 
             tempNumString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-            If Not IsNumeric(tempNumString) Then
+            If tempNumString.Length > 0 AndAlso Not IsNumeric(tempNumString) Then
                 Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             End If
             If tempNumString.Length = 0 Then
@@ -329,10 +329,10 @@ Namespace BusinessLayer.Center
                 For Each item As GLJournalSummaryInfo In summaryData
                     currentGlNumber = $"{item.RegionCode}.{item.SchoolCode}.{item.GlAccountNumber}"
 
-                    ' Totals are flushed only when the account number (case-insensitive) differs
-                    ' from the previous row's, so only consecutive rows with the same account
-                    ' number are combined, even if their region or school codes differ.
-                    If Not String.IsNullOrEmpty(previousGLAccount) AndAlso String.Compare(item.GlAccountNumber, previousGLAccount, True) <> 0 Then
+                    ' Totals are flushed when the region.school.account string (case-insensitive)
+                    ' differs from the previous row's, so only consecutive rows with the same account
+                    ' number, region and school codes are combined.
+                    If Not String.IsNullOrEmpty(previousGLAccount) AndAlso String.Compare(currentGlNumber, previousGlNumber, True) <> 0 Then
                         'the current gl account is different from the previous one.
                         'Output the combined data while the data saved to our previous variables.
                         If iniGlLookupTable.ContainsKey(previousGlNumber.ToLower) Then
@@ -341,10 +341,10 @@ Namespace BusinessLayer.Center
 
                         'If debit total is less than zero, add to credit total, and zero-out debit
                         If runningCreditTotal < 0D Then
-                            runningDebitTotal = Math.Abs(runningCreditTotal)
+                            runningDebitTotal += Math.Abs(runningCreditTotal)
                             runningCreditTotal = 0
                         ElseIf runningDebitTotal < 0D Then
-                            runningCreditTotal = Math.Abs(runningDebitTotal)
+                            runningCreditTotal += Math.Abs(runningDebitTotal)
                             runningDebitTotal = 0
                         End If
                         If runningCreditTotal <> 0D OrElse runningDebitTotal <> 0D Then
@@ -376,9 +376,9 @@ Namespace BusinessLayer.Center
                     dataWasOutput = True
                 Next
 
-                ' The loop only writes a group when the account changes, so the last group is
-                ' written here; dataWasOutput stays False when there are no rows, and then nothing
-                ' follows the header.
+                ' The loop only writes a group when the account, school or region changes, so the last
+                ' group is written here; dataWasOutput stays False when there are no rows, and then
+                ' nothing follows the header.
                 If dataWasOutput Then
                     'We've run out of items in the list - time to process the last line.
                     If iniGlLookupTable.ContainsKey(previousGlNumber.ToLower) Then
@@ -387,10 +387,10 @@ Namespace BusinessLayer.Center
 
                     'If debit total is less than zero, add to credit total, and zero-out debit
                     If runningCreditTotal < 0D Then
-                        runningDebitTotal = Math.Abs(runningCreditTotal)
+                        runningDebitTotal += Math.Abs(runningCreditTotal)
                         runningCreditTotal = 0
                     ElseIf runningDebitTotal < 0D Then
-                        runningCreditTotal = Math.Abs(runningDebitTotal)
+                        runningCreditTotal += Math.Abs(runningDebitTotal)
                         runningDebitTotal = 0
                     End If
                     If runningCreditTotal <> 0D OrElse runningDebitTotal <> 0D Then
