@@ -129,11 +129,6 @@ Namespace BusinessLayer.Center
                 ' skipped reports that there are no time cards.
                 EtlSharedPayrollClass.RemoveTimeCardsWithSkipFlagsInIni(tcSummaryHoursByPayCodeItemBindingList, _iniDictionary)
 
-                If tcSummaryHoursByPayCodeItemBindingList.Count = 0 Then
-                    MessageBox.Show($"No time cards to process in the selected date range", "No Time Cards", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    Exit Sub
-                End If
-
                 'remove time cards for schools other than login school
                 For index As Integer = tcSummaryHoursByPayCodeItemBindingList.Count - 1 To 0 Step -1
                     Dim timecardInfo As TCSummaryHoursByPayCodeItem = CType(tcSummaryHoursByPayCodeItemBindingList(index), TCSummaryHoursByPayCodeItem)
@@ -141,6 +136,11 @@ Namespace BusinessLayer.Center
                         tcSummaryHoursByPayCodeItemBindingList.RemoveAt(index)
                     End If
                 Next
+
+                If tcSummaryHoursByPayCodeItemBindingList.Count = 0 Then
+                    MessageBox.Show($"No time cards to process in the selected date range", "No Time Cards", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    Exit Sub
+                End If
 
                 If Not EtlSharedPayrollClass.ValidateAdpExtraHours(_iniDictionary) Then Exit Sub
                 Dim employeeKey As String = INI_SharedFileHander.RetrieveBaseValue(
@@ -241,7 +241,7 @@ Namespace BusinessLayer.Center
                     Do While ioReader.Peek <> -1
                         ' Runs of spaces or tabs are collapsed to a single space, so any amount of
                         ' whitespace separates the columns.
-                        tempArray = Split(myRegEx.Replace(ioReader.ReadLine, " "), " ")
+                        tempArray = Split(myRegEx.Replace(ioReader.ReadLine.Trim, " "), " ")
 
                         If tempArray.Length > 1 Then
                             ssn = tempArray(0)
@@ -288,9 +288,8 @@ Namespace BusinessLayer.Center
             If timeCardSummary.Count = 0 Then Exit Sub
             Dim header As String = $"Co Code,Batch ID,File #,Reg Hours,O/T Hours,Temp Dept"
             Dim keyString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-            ' IsNumeric is False for a blank value, so both hours settings must be present and
-            ' numeric.
-            If Not IsNumeric(keyString) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
+            ' A blank hours setting counts as 0; any other value must be numeric.
+            If keyString.Length > 0 AndAlso Not IsNumeric(keyString) Then Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             Dim hoursStringCount As Integer
             If keyString.Length = 0 Then
                 hoursStringCount = 0
@@ -298,7 +297,7 @@ Namespace BusinessLayer.Center
                 hoursStringCount = Integer.Parse(keyString)
             End If
             keyString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-            If Not IsNumeric(keyString) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
+            If keyString.Length > 0 AndAlso Not IsNumeric(keyString) Then Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             Dim dblHoursStringCount As Integer
             If keyString.Length = 0 Then
                 dblHoursStringCount = 0
@@ -335,10 +334,10 @@ Namespace BusinessLayer.Center
         End Sub
 
         ''' <summary>
-        ''' Rows are totalled across consecutive items and written when GlAccountNumber changes, so
-        ''' the query must return items sharing an account next to each other. The break compares
-        ''' only GlAccountNumber, without regard to case. A run of items with the same number
-        ''' becomes one row that carries the last item's region and school codes.
+        ''' Rows are totalled across consecutive items and written when the region.school.account
+        ''' label changes, so the query must return items sharing an account next to each other.
+        ''' The break compares that label, without regard to case. A run of items with the same
+        ''' label becomes one row that carries its own region and school codes.
         ''' </summary>
         Private Sub ProcessGeneralLedger()
             Try
@@ -371,17 +370,17 @@ Namespace BusinessLayer.Center
                     ' The cross-reference key is region.school.account in lower case, so entries
                     ' under [GLAcctCrossRef] only match when written in lower case.
                     If Not String.IsNullOrEmpty(previousAcctNumber) Then
-                        If String.Compare(item.GlAccountNumber, previousAcctNumber, True) <> 0 Then
+                        If String.Compare(accountNumberIncludingSchool, accountNumber, True) <> 0 Then
                             'this is a new account number
                             If glAcctXRefDict.ContainsKey(accountNumber.ToLower) Then accountNumber = glAcctXRefDict.Item(accountNumber.ToLower)
 
                             ' A negative total moves to the other side. For example, debit 0 and
                             ' credit -25.00 are written as debit 25.00 and credit 0.
                             If amountCredit < 0 Then
-                                amountDebit = Math.Abs(amountCredit)
+                                amountDebit += Math.Abs(amountCredit)
                                 amountCredit = 0
                             ElseIf amountDebit < 0 Then
-                                amountCredit = Math.Abs(amountDebit)
+                                amountCredit += Math.Abs(amountDebit)
                                 amountDebit = 0
                             End If
                             ' Groups that net to zero on both sides produce no row. Amounts are
@@ -414,10 +413,10 @@ Namespace BusinessLayer.Center
                     If glAcctXRefDict.ContainsKey(accountNumber.ToLower) Then accountNumber = glAcctXRefDict.Item(accountNumber.ToLower)
 
                     If amountCredit < 0 Then
-                        amountDebit = Math.Abs(amountCredit)
+                        amountDebit += Math.Abs(amountCredit)
                         amountCredit = 0
                     ElseIf amountDebit < 0 Then
-                        amountCredit = Math.Abs(amountDebit)
+                        amountCredit += Math.Abs(amountDebit)
                         amountDebit = 0
                     End If
                     If amountCredit <> 0 OrElse amountDebit <> 0 Then _
