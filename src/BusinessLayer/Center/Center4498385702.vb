@@ -160,7 +160,7 @@ Friend NotInheritable Class Center4498385702
 		' it left empty.
 		Dim outputFile As New StringBuilder(1000000)
 		'Add Header Row
-		outputFile.AppendFormat("{0},{1}", "PERSONNUM,DATE,TIME,LABORACCOUNT", Environment.NewLine)
+		outputFile.AppendFormat("{0}{1}", "PERSONNUM,DATE,TIME,LABORACCOUNT", Environment.NewLine)
 		Dim sortList As New Dictionary(Of String, List(Of TimeCardRawDataItem))
 		Dim sortedKeys As New List(Of String)
 		Dim hoursReportIniValue As Dictionary(Of String, String) = Nothing
@@ -290,19 +290,20 @@ Friend NotInheritable Class Center4498385702
 
 			For Each item In summaryCollection
 				' Control break: rows must arrive grouped by GL account, compared without regard
-				' to case, or one account is split across several output rows.
-				If Not String.IsNullOrEmpty(prevGLNumber) AndAlso String.Compare(item.GlAccountNumber, prevGLNumber, True) <> 0 Then
+				' to case, or one account is split across several output rows. A change of region
+				' or school also closes a group.
+				If Not String.IsNullOrEmpty(prevGLNumber) AndAlso (String.Compare(item.GlAccountNumber, prevGLNumber, True) <> 0 OrElse item.SchoolCode <> prevSchoolCode OrElse item.RegionCode <> prevRegionCode) Then
 					gLCounter += 1
 					If crossrefsIniValues.ContainsKey(prevGLNumber.ToLower) Then
 						prevGLNumber = crossrefsIniValues(prevGLNumber.ToLower)
 					End If
-					' A negative net moves to the other column as a positive value and replaces
+					' A negative net moves to the other column as a positive value and is added to
 					' it; credits of -50 give Debits 50 and Credits 0.
 					If creditTotal < 0 Then
-						debitTotal = Math.Abs(creditTotal)
+						debitTotal += Math.Abs(creditTotal)
 						creditTotal = 0
 					ElseIf debitTotal < 0 Then
-						creditTotal = Math.Abs(debitTotal)
+						creditTotal += Math.Abs(debitTotal)
 						debitTotal = 0
 					End If
 					' In demo mode the scan stops at the fifth account change, so rows after that
@@ -337,10 +338,10 @@ Friend NotInheritable Class Center4498385702
 				End If
 
 				If creditTotal < 0 Then
-					debitTotal = Math.Abs(creditTotal)
+					debitTotal += Math.Abs(creditTotal)
 					creditTotal = 0
 				ElseIf debitTotal < 0 Then
-					creditTotal = Math.Abs(debitTotal)
+					creditTotal += Math.Abs(debitTotal)
 					debitTotal = 0
 				End If
 				If creditTotal <> 0 OrElse debitTotal <> 0 Then
