@@ -130,7 +130,7 @@ Public Class Center4839228399
             Else
                 ' Work-area and pay-code names are lowercased before lookup, so the settings file
                 ' keys must match in lower case.
-                Dim departmentName As String = workareaDict(summary.WorkArea).WorkAreaName.ToLower
+                Dim departmentName As String = workareaDict(summary.WorkArea).WorkAreaName.Trim.ToLower
                 Dim workAreaSection = "[ZalnevelWorkAreaToNextepDepartment]"
                 Dim workAreaKey = departmentName
                 Dim departmentValue As String = Support.INI_SharedFileHander.RetrieveBaseValue(workAreaSection, workAreaKey, Me.iniDictionary)
@@ -147,7 +147,7 @@ Public Class Center4839228399
                 EtlSharedPayrollClass.RecordPayrollError(Support.PayrollError.Issue_Other, "Missing PayCode", "0", $"PayCodeID: {summary.Paycode}, is in use in Time Cards but not found in current Zalnevel PayCode collection.", Me.payrollErrorDict)
                 foundErrors = True
             Else
-                Dim paycodeName As String = payCodesDict(summary.Paycode).PayCodeName.ToLower
+                Dim paycodeName As String = payCodesDict(summary.Paycode).PayCodeName.Trim.ToLower
                 Dim precodestSection As String = "[PayCodeST]"
                 Dim precodestKey As String = paycodeName
                 Dim paycodestValue As String = Support.INI_SharedFileHander.RetrieveBaseValue(precodestSection, precodestKey, Me.iniDictionary).Trim
@@ -288,9 +288,9 @@ Public Class Center4839228399
         If Support.INI_SharedFileHander.RetrieveBaseValue("[Options]", "includeheader", Me.iniDictionary).ToLower.Trim.Equals("true") Then
             fileContentTxt.AppendFormat(nextepOutputFormat, "EmployeeID", "EmployeeName", "Department", "PayCode", "Hours", "Date")
         End If
-        ' Every output line is dated with the end of the range. In a custom format string the
-        ' slash is replaced by the current culture's date separator.
-        Dim postDate As String = Me.endDate.ToString("dd/MM/yyyy")
+        ' Every output line is dated with the end of the range. The invariant culture keeps the
+        ' slash as the date separator.
+        Dim postDate As String = Me.endDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         For Each ts As TCSummaryHoursByPayCodeItem In records
             If ts.STHours > 0 Then
                 ' The person key is taken from the dictionary built before validation, which
@@ -314,7 +314,7 @@ Public Class Center4839228399
         Dim nextepName As String
         If fltName.Contains(",") Then
             ' Only the text before and after the first comma is used; any later parts are dropped.
-            Dim zalnevelFirstLast As String() = name.Split(","c)
+            Dim zalnevelFirstLast As String() = fltName.Split(","c)
             nextepName = $"{zalnevelFirstLast(1)} {zalnevelFirstLast(0)}".Trim
         Else
             nextepName = fltName
