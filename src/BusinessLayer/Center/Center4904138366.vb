@@ -298,14 +298,14 @@ Namespace BusinessLayer.Center
 
       For Each tchtItem As TCSummaryHoursByPayCodeItem In tcSummaryHoursByPayCodeItems
 
-        ' Each distinct pay code name is validated once, using the ST and OT hours of the first
-        ' time card item that carries it. The lookup throws if an item's pay code is missing from
-        ' paycodesDict.
+        ' Each distinct pay code name has its ST and its OT settings validated once each, the first
+        ' time an item carries hours of that kind. The lookup throws if an item's pay code is
+        ' missing from paycodesDict.
         usedPayCodeString = paycodesDict(tchtItem.Paycode).PayCodeName.ToLower
         'will use paycode as search and pay data
-        If Not usedPayCodeList.Contains(usedPayCodeString) Then
-          usedPayCodeList.Add(usedPayCodeString)
-          If tchtItem.STHours > 0 Then
+        If Not usedPayCodeList.Contains(usedPayCodeString & "|st") OrElse Not usedPayCodeList.Contains(usedPayCodeString & "|ot") Then
+          If tchtItem.STHours > 0 AndAlso Not usedPayCodeList.Contains(usedPayCodeString & "|st") Then
+            usedPayCodeList.Add(usedPayCodeString & "|st")
             tempPayType = INI_SharedFileHander.RetrieveBaseValue("[PayCodeSTPayTypes]", usedPayCodeString,
                                                                  _iniDictionary).Trim
             ' After trimming, pay types must be 1 to 3 characters and cost centers 1 to 6. A blank
@@ -332,7 +332,8 @@ Namespace BusinessLayer.Center
               payrollErrorDetected = True
             End If
           End If
-          If tchtItem.OTHours <> 0 Then
+          If tchtItem.OTHours <> 0 AndAlso Not usedPayCodeList.Contains(usedPayCodeString & "|ot") Then
+            usedPayCodeList.Add(usedPayCodeString & "|ot")
             tempPayType = INI_SharedFileHander.RetrieveBaseValue("[PayCodeOTPayTypes]", usedPayCodeString,
                                                                  _iniDictionary).Trim
             If tempPayType.Trim.Length = 0 OrElse tempPayType.Trim.Length > 3 Then
@@ -608,10 +609,10 @@ Namespace BusinessLayer.Center
             ' becomes zero. Example: credits -25.00 gives debits 25.00 and credits 0.00. Credits
             ' are checked first, and only one side is flipped.
             If credits < 0 Then
-              debits = Math.Abs(credits)
+              debits += Math.Abs(credits)
               credits = 0
             ElseIf debits < 0 Then
-              credits = Math.Abs(debits)
+              credits += Math.Abs(debits)
               debits = 0
             End If
 
@@ -619,7 +620,7 @@ Namespace BusinessLayer.Center
               ' Every row carries the end date of the range as MM/dd/yyyy, and amounts use
               ' "#0.00". Example: 5 gives "5.00" and 0.5 gives "0.50".
               journalReportSB.AppendFormat("{0},{1},{2},{3},{4}{5}", _
-                                           transactionID, _endDate.ToString("MM/dd/yyyy"), _
+                                           transactionID, _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _
                                            glAcctNum, debits.ToString("#0.00"), credits.ToString("#0.00"), _
                                            Environment.NewLine)
             End If
@@ -645,16 +646,16 @@ Namespace BusinessLayer.Center
             glAcctNum = xRefDict(glAcctNum.ToLower)
           End If
           If credits < 0 Then
-            debits = Math.Abs(credits)
+            debits += Math.Abs(credits)
             credits = 0
           ElseIf debits < 0 Then
-            credits = Math.Abs(debits)
+            credits += Math.Abs(debits)
             debits = 0
           End If
 
           If credits <> 0 OrElse debits <> 0 Then
             journalReportSB.AppendFormat("{0},{1},{2},{3},{4}{5}", _
-                                         transactionID, _endDate.ToString("MM/dd/yyyy"), _
+                                         transactionID, _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _
                                          glAcctNum, debits.ToString("#0.00"), credits.ToString("#0.00"), _
                                          Environment.NewLine)
           End If
