@@ -501,9 +501,9 @@ Namespace BusinessLayer.Center
 
                         ' Runs of whitespace collapse to one space before the split. Tokens past
                         ' the second are ignored, lines with fewer than two tokens are skipped,
-                        ' and quote characters stay part of the values. A line that starts with
-                        ' whitespace yields an empty first token, which is then read as the SSN.
-                        Dim nextBatchValue = Split(rgx.Replace(inputStream.ReadLine(), " "), " ")
+                        ' and quote characters stay part of the values. Leading whitespace is
+                        ' trimmed first.
+                        Dim nextBatchValue = Split(rgx.Replace(inputStream.ReadLine(), " ").Trim, " ")
 
                         If nextBatchValue.Length > 1 Then
 
@@ -648,11 +648,11 @@ Namespace BusinessLayer.Center
                     glAccountNumber = $"{entry.RegionCode}.{entry.SchoolCode}.{entry.GlAccountNumber}"
 
 
-                    ' Groups close only when the GL number itself changes, compared
-                    ' case-insensitively. A change of region or school alone does not close a
+                    ' Groups close when the composed region.school.gl number changes, compared
+                    ' case-insensitively. A change of region or school also closes a
                     ' group, so the results must already be ordered with each account's rows
                     ' adjacent. The first row never flushes because prevGlNumber is still empty.
-                    If Not String.IsNullOrEmpty(prevGlNumber) AndAlso String.Compare(entry.GlAccountNumber, prevGlNumber, True) <> 0 Then
+                    If Not String.IsNullOrEmpty(prevGlNumber) AndAlso String.Compare(glAccountNumber, prevGlAccountNumber, True) <> 0 Then
 
                         ' The cross reference is looked up by the lower-cased "region.school.gl"
                         ' string of the group being closed. When an account has no entry, it is
@@ -667,10 +667,10 @@ Namespace BusinessLayer.Center
                             ' to -50 are written as debit 50 and credit 0. Debits and credits are
                             ' not netted against each other: debit 100 and credit 30 are both
                             ' written.
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0
                         ElseIf debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0
                         End If
 
@@ -718,10 +718,10 @@ Namespace BusinessLayer.Center
 
                     'Process accounts when the cross reference number has been processed by Zalnevel and when it is  not
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0
                     End If
 
