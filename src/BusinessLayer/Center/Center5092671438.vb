@@ -267,10 +267,10 @@ Namespace BusinessLayer.Center
                 outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine, ",")
 
                 For Each gljDetail In glSummaryList
-                    ' Control break on the raw account number, compared case-insensitively, so
-                    ' rows must arrive grouped by GL account; an account that reappears later
-                    ' starts a new output row.
-                    If String.IsNullOrEmpty(lastGlAcctNumberDirect) = False AndAlso String.Compare(gljDetail.GlAccountNumber, lastGlAcctNumberDirect, True) <> 0 Then
+                    ' Control break on the raw account number, compared case-insensitively, or on
+                    ' a change of school or region, so rows must arrive grouped by GL account; an
+                    ' account that reappears later starts a new output row.
+                    If String.IsNullOrEmpty(lastGlAcctNumberDirect) = False AndAlso (String.Compare(gljDetail.GlAccountNumber, lastGlAcctNumberDirect, True) <> 0 OrElse gljDetail.SchoolCode <> lastSchoolCode OrElse gljDetail.RegionCode <> lastRegioncode) Then
 
                         iRowsExported += 1
 
@@ -286,10 +286,10 @@ Namespace BusinessLayer.Center
                         ' neither column is ever written negative. For example, credit -50 with
                         ' debit 0 becomes debit 50, credit 0.
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0.0
                         ElseIf debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0.0
                         End If
 
@@ -334,10 +334,10 @@ Namespace BusinessLayer.Center
                         lastGlAcctNumber = glAccounts(lastGlAcctNumber.ToLower)
                     End If
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.0
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0.0
                     End If
 
