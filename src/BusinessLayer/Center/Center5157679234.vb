@@ -415,7 +415,7 @@ Namespace BusinessLayer.Center
                     glMapDictionary = New Dictionary(Of String, String)
                 End If
 
-                '  builds an output string based upon each change on the G/L Account Number via GLAccountNumber
+                '  builds an output string based upon each change on the G/L Account Number via GLAccountNumber, region or school
                 '                        each summary row has a CR and DEB record
 
                 Dim accumDebits As Decimal = 0.0
@@ -430,12 +430,12 @@ Namespace BusinessLayer.Center
                 stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", "Region Code", "School Code", "GL Number", "Description", "Debits", "Credits", Environment.NewLine)
 
                 ' Totals are grouped only across consecutive rows with the same account number,
-                ' compared ignoring case. If rows for one account are not adjacent, that account
-                ' is written on more than one line.
+                ' compared ignoring case, and the same region and school. If rows for one account
+                ' are not adjacent, that account is written on more than one line.
                 For Each data As GLJournalSummaryInfo In glJournalSummaryData
                     ' Region and school codes still hold the values from the last row of the
                     ' finished group, because they are reassigned only after this block.
-                    If Not String.IsNullOrEmpty(accountNumber) AndAlso String.Compare(data.GlAccountNumber, accountNumber, True) <> 0 Then
+                    If Not String.IsNullOrEmpty(accountNumber) AndAlso (String.Compare(data.GlAccountNumber, accountNumber, True) <> 0 OrElse data.SchoolCode <> schoolCode OrElse data.RegionCode <> regionCode) Then
                         '  append the results of the last account
                         loopCounter += 1
                         If glMapDictionary.ContainsKey(accountNumber.ToLower) Then
@@ -445,10 +445,10 @@ Namespace BusinessLayer.Center
                         ' Only one column stays non-zero. A credit total of -25.00 is written as
                         ' debit 25.00 and credit 0.00.
                         If accumCredits < 0 Then
-                            accumDebits = Math.Abs(accumCredits)      ' negative credit (debit) store in debit column
+                            accumDebits += Math.Abs(accumCredits)      ' negative credit (debit) store in debit column
                             accumCredits = 0.0
                         ElseIf accumDebits < 0 Then
-                            accumCredits = Math.Abs(accumDebits)  ' negative debit (Credit) store in credit column
+                            accumCredits += Math.Abs(accumDebits)  ' negative debit (Credit) store in credit column
                             accumDebits = 0.0
                         End If
 
@@ -493,10 +493,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If accumCredits < 0 Then
-                        accumDebits = Math.Abs(accumCredits)      ' negative credit (debit) store in debit column
+                        accumDebits += Math.Abs(accumCredits)      ' negative credit (debit) store in debit column
                         accumCredits = 0.0
                     ElseIf accumDebits < 0 Then
-                        accumCredits = Math.Abs(accumDebits)  ' negative debit (Credit) store in credit column
+                        accumCredits += Math.Abs(accumDebits)  ' negative debit (Credit) store in credit column
                         accumDebits = 0.0
                     End If
 
