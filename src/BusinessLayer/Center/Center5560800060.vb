@@ -204,8 +204,8 @@ Namespace BusinessLayer.Center
 
             Public Overrides Function ToString() As String
                 ' Gives the merge key. For example, person 42 at rate 15.5 for 8 hours gives
-                ' "42_15.5_8".
-                Return Me.PersonId.ToString & "_" & Me.Rate & "_" & Me.Hours
+                ' "42_15.5".
+                Return Me.PersonId.ToString & "_" & Me.Rate
             End Function
         End Class
 
@@ -221,9 +221,9 @@ Namespace BusinessLayer.Center
                 If useUdf Then
                     ' Every line is dated with the end of the range, not the day worked. Zero-hour
                     ' cards produce no line.
-                    If timecard.Hours <> 0 Then records.Add($"{personSsnudfDict(timecard.PersonId).Key},{_endDate.ToString("MM/dd/yyyy")},{FormatNumber(timecard.Hours, 2)},{_hrsNo},{FormatNumber(timecard.Rate, 2)},Y,PM,{_glKey},{_glObj},00{Environment.NewLine}")
+                    If timecard.Hours <> 0 Then records.Add($"{personSsnudfDict(timecard.PersonId).Key},{_endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)},{FormatNumber(timecard.Hours, 2)},{_hrsNo},{FormatNumber(timecard.Rate, 2)},Y,PM,{_glKey},{_glObj},00{Environment.NewLine}")
                 Else
-                    If timecard.Hours <> 0 Then records.Add($"{personSsnudfDict(timecard.PersonId).SSN},{_endDate.ToString("MM/dd/yyyy")},{FormatNumber(timecard.Hours, 2)},{_hrsNo},{FormatNumber(timecard.Rate, 2)},Y,PM,{_glKey},{_glObj},00{Environment.NewLine}")
+                    If timecard.Hours <> 0 Then records.Add($"{personSsnudfDict(timecard.PersonId).SSN},{_endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)},{FormatNumber(timecard.Hours, 2)},{_hrsNo},{FormatNumber(timecard.Rate, 2)},Y,PM,{_glKey},{_glObj},00{Environment.NewLine}")
                 End If
             Next
             ' Whole text lines are sorted, so the employee key decides the order first, compared
@@ -283,7 +283,7 @@ Namespace BusinessLayer.Center
                 If holdDict.ContainsKey(compositeKey) Then
                     ' The first card stored under a key is the one that gets updated. For example,
                     ' two 8-hour cards for person 42 at 15.5 become one card of 16 hours, and the
-                    ' key stays "42_15.5_8".
+                    ' key stays "42_15.5".
                     holdDict(compositeKey).Hours += timeCardItem.Hours
                 Else
                     holdDict.Add(compositeKey, timeCardItem)
