@@ -180,9 +180,9 @@ Namespace BusinessLayer.Center
                     Dim fileAndPath As String = extractFilePath.Replace($"\{filename}", $"\{schoolCode}_{filename}")
 
                     If SaveDataToFile(dictOfPayrollData(schoolId).ToString, fileAndPath) Then
-                        fileLocation += $"File Written:{Environment.NewLine}{fileAndPath}"
+                        fileLocation += $"File Written:{Environment.NewLine}{fileAndPath}{Environment.NewLine}"
                     Else
-                        fileLocation += $"File Failed to Write:{Environment.NewLine}{fileAndPath}"
+                        fileLocation += $"File Failed to Write:{Environment.NewLine}{fileAndPath}{Environment.NewLine}"
                         errorWritingFile = True
                     End If
 
@@ -490,9 +490,9 @@ Namespace BusinessLayer.Center
                     If Not String.IsNullOrEmpty(currentGlNumber) Then
                         ' Control break on the GL account number, compared without regard to case.
                         ' Rows for one account must arrive next to each other, or the account gets
-                        ' one output line per run of rows. Region and school codes on each line
-                        ' come from the last row of the run, because the break ignores them.
-                        If String.Compare(ji.GlAccountNumber, currentGlNumber, True) <> 0 Then
+                        ' one output line per run of rows. A change of region or school code also
+                        ' closes the run, so each line carries its own codes.
+                        If String.Compare(ji.GlAccountNumber, currentGlNumber, True) <> 0 OrElse ji.SchoolCode <> currentSchoolCode OrElse ji.RegionCode <> currentRegionCode Then
 
                             recordsWritten += 1
 
@@ -503,10 +503,10 @@ Namespace BusinessLayer.Center
 
                             ' Validate values are compatible
                             If credits < 0 Then
-                                debits = System.Math.Abs(credits)
+                                debits += System.Math.Abs(credits)
                                 credits = 0
                             ElseIf debits < 0 Then
-                                credits = System.Math.Abs(debits)
+                                credits += System.Math.Abs(debits)
                                 debits = 0
                             End If
 
@@ -556,10 +556,10 @@ Namespace BusinessLayer.Center
 
                     ' Validate values are compatible
                     If credits < 0 Then
-                        debits = System.Math.Abs(credits)
+                        debits += System.Math.Abs(credits)
                         credits = 0
                     ElseIf debits < 0 Then
-                        credits = System.Math.Abs(debits)
+                        credits += System.Math.Abs(debits)
                         debits = 0
                     End If
 
