@@ -92,7 +92,7 @@ Namespace BusinessLayer.Center
                     Dim extractFolder = Path.GetFullPath(_extractFilePath).Replace(_filename, "")
                     ' Inserts "_GL" before every dot in the file name, so "extract.txt" becomes
                     ' "extract_GL.txt".
-                    Dim fullPathGlExtract = extractFolder & _filename.Replace(".", "_GL.")
+                    Dim fullPathGlExtract = extractFolder & If(_filename.Contains("."), _filename.Replace(".", "_GL."), _filename & "_GL")
 
                     If Not FileHelper.SaveDataToFile(_outputDataSb.ToString, fullPathGlExtract) Then
                         MessageBox.Show(String.Format("Attempt to save file to {0} has failed.", fullPathGlExtract), "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -108,7 +108,7 @@ Namespace BusinessLayer.Center
                     ' saved. The posting limit is then not updated.
                     ProcessDepositReports()
 
-                    fullPathGlExtract = extractFolder & _filename.Replace(".", "_DR.")
+                    fullPathGlExtract = extractFolder & If(_filename.Contains("."), _filename.Replace(".", "_DR."), _filename & "_DR")
 
                     If Not FileHelper.SaveDataToFile(_outputDataSb.ToString, fullPathGlExtract) Then
                         MessageBox.Show(String.Format("Attempt to save file to {0} has failed.", fullPathGlExtract), "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -301,8 +301,8 @@ Namespace BusinessLayer.Center
                         ' Whitespace runs collapse to one space before splitting. Tab-separated
                         ' "A1" and "K42" become ["A1", "K42"]. Tokens after the second are
                         ' ignored, and lines with fewer than two tokens are skipped. Leading
-                        ' whitespace yields an empty first token.
-                        lineSo = Split(re.Replace(importStreamReader.ReadLine, " "), " ")
+                        ' whitespace is trimmed first.
+                        lineSo = Split(re.Replace(importStreamReader.ReadLine, " ").Trim, " ")
                         If lineSo.Length >= 2 Then
                             strSsn = lineSo(0)
                             strSystemId = lineSo(1)
@@ -372,7 +372,7 @@ Namespace BusinessLayer.Center
                 End If
 
                 If String.Compare(WorkAreaBreakoutInst, "true", True) = 0 Then
-                    strLocationCode = _workareaDict(tcSummaryItem.WorkArea).WorkAreaName.Substring(0, 3)
+                    strLocationCode = Strings.Left(_workareaDict(tcSummaryItem.WorkArea).WorkAreaName, 3)
                 Else
                     ' Falls back to the school's own code, in its original case, when no
                     ' SchoolCode mapping exists.
@@ -398,7 +398,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If Not (tcSummaryItem.OTHours = 0) Then
-                        timeCardSummaryKey = String.Format("{0} {1} {2}", personSsnudfDict(tcSummaryItem.PersonID).Key, strLocationCode, strCodeOT)
+                        timeCardSummaryKey = String.Format("{0} {1} {2} OT", personSsnudfDict(tcSummaryItem.PersonID).Key, strLocationCode, strCodeOT)
                         If timeCardSummaryDict.ContainsKey(timeCardSummaryKey) Then
                             timeCardSummaryDict(timeCardSummaryKey).OTHours += tcSummaryItem.OTHours
                         Else
@@ -417,7 +417,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If Not (tcSummaryItem.OTHours = 0) Then
-                        timeCardSummaryKey = String.Format("{0} {1} {2}", personSsnudfDict(tcSummaryItem.PersonID).SSN, strLocationCode, strCodeOT)
+                        timeCardSummaryKey = String.Format("{0} {1} {2} OT", personSsnudfDict(tcSummaryItem.PersonID).SSN, strLocationCode, strCodeOT)
                         If timeCardSummaryDict.ContainsKey(timeCardSummaryKey) Then
                             timeCardSummaryDict(timeCardSummaryKey).OTHours += tcSummaryItem.OTHours
                         Else
@@ -444,8 +444,7 @@ Namespace BusinessLayer.Center
                 If timeCardSummaryDict.ContainsKey(strKey) Then
                     tcSummaryItem_S = timeCardSummaryDict(strKey)
                     strPayCodeName = paycodesDict(tcSummaryItem_S.Paycode).PayCodeName.Trim
-                    ' Codes are recomputed from the stored row because the key carries only the
-                    ' code, not the hours kind.
+                    ' Codes are recomputed from the stored row; OT keys end with " OT".
                     strCodeST = INI_SharedFileHander.RetrieveBaseValue("[PayCodeST]", strPayCodeName.ToLower, _iniDictionary).Trim
                     strCodeOT = INI_SharedFileHander.RetrieveBaseValue("[PayCodeOT]", strPayCodeName.ToLower, _iniDictionary).Trim
                     strCompanyCode = INI_SharedFileHander.RetrieveBaseValue("[CompanyCode]", _schoolsDict(tcSummaryItem_S.SchoolID).Code.ToLower, _iniDictionary).Trim
@@ -455,7 +454,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If String.Compare(WorkAreaBreakoutInst, "true", True) = 0 Then
-                        strLocationCode = _workareaDict(tcSummaryItem_S.WorkArea).WorkAreaName.Substring(0, 3)
+                        strLocationCode = Strings.Left(_workareaDict(tcSummaryItem_S.WorkArea).WorkAreaName, 3)
                     Else
                         strLocationCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(tcSummaryItem_S.SchoolID).Code.ToLower, _iniDictionary).Trim
                         If strLocationCode.Trim.Length = 0 Then
@@ -463,9 +462,9 @@ Namespace BusinessLayer.Center
                         End If
                     End If
 
-                    ' The key's third space-separated token decides whether this record carries ST
-                    ' or OT hours. So the employee key and location code must contain no spaces.
-                    If String.Compare(Split(strKey, " ")(2).Trim, strCodeST, True) = 0 Then
+                    ' OT keys end with " OT", so a key that does not and whose last token is the ST
+                    ' code carries ST hours.
+                    If Not strKey.EndsWith($" {strCodeOT} OT") AndAlso String.Compare(strKey.Substring(strKey.LastIndexOf(" "c) + 1), strCodeST, True) = 0 Then
                         ' Fixed-width record. Widths are minimums, so a longer value is never cut
                         ' and pushes every later column right. Index 8 (a single space) is used
                         ' twice, as a 4-wide and a 5-wide blank run. With every value in width, a
@@ -549,10 +548,10 @@ Namespace BusinessLayer.Center
                         ' Nets a negative side onto the other side as a positive amount. For
                         ' example, debit -40 and credit 0 becomes credit 40 and debit 0.
                         If decTotalDebit < 0 Then
-                            decTotalCredit = Math.Abs(decTotalDebit)
+                            decTotalCredit += Math.Abs(decTotalDebit)
                             decTotalDebit = 0
                         ElseIf decTotalCredit < 0 Then
-                            decTotalDebit = Math.Abs(decTotalCredit)
+                            decTotalDebit += Math.Abs(decTotalCredit)
                             decTotalCredit = 0
                         End If
 
@@ -617,10 +616,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If decTotalDebit < 0 Then
-                        decTotalCredit = Math.Abs(decTotalDebit)
+                        decTotalCredit += Math.Abs(decTotalDebit)
                         decTotalDebit = 0
                     ElseIf decTotalCredit < 0 Then
-                        decTotalDebit = Math.Abs(decTotalCredit)
+                        decTotalDebit += Math.Abs(decTotalCredit)
                         decTotalCredit = 0
                     End If
 
