@@ -284,7 +284,7 @@ Namespace BusinessLayer.Center
                     Dim key As String = $"{inf.RegionCode}.{inf.SchoolCode}.{inf.GLAccountNumber}"
 
                     ' if changing accounts, output line if acct has amount to report
-                    If Not String.IsNullOrEmpty(prevGlAcct) AndAlso String.Compare(inf.GLAccountNumber, prevGlAcct, True) <> 0 Then
+                    If Not String.IsNullOrEmpty(prevGlAcct) AndAlso String.Compare(key, prevKey, True) <> 0 Then
                         ' Cross-reference keys are looked up as lowercased
                         ' "region.school.account", so [GLAcctCrossRef] keys must be lowercase to
                         ' match. Without a match, the built key is written as is.
@@ -295,10 +295,10 @@ Namespace BusinessLayer.Center
                         ' its own column is zeroed. For example, credit -25.00 with debit 0 is
                         ' written as debit 25.00 and credit 0.
                         If creditTotal < 0 Then
-                            debitTotal = Math.Abs(creditTotal)
+                            debitTotal += Math.Abs(creditTotal)
                             creditTotal = Decimal.Zero
                         ElseIf debitTotal < 0 Then
-                            creditTotal = Math.Abs(debitTotal)
+                            creditTotal += Math.Abs(debitTotal)
                             debitTotal = Decimal.Zero
                         End If
                         If creditTotal <> Decimal.Zero OrElse debitTotal <> Decimal.Zero Then
@@ -330,10 +330,10 @@ Namespace BusinessLayer.Center
                         prevKey = glCrossRefDic(prevKey.ToLower)
                     End If
                     If creditTotal < 0 Then
-                        debitTotal = Math.Abs(creditTotal)
+                        debitTotal += Math.Abs(creditTotal)
                         creditTotal = Decimal.Zero
                     ElseIf debitTotal < 0 Then
-                        creditTotal = Math.Abs(debitTotal)
+                        creditTotal += Math.Abs(debitTotal)
                         debitTotal = Decimal.Zero
                     End If
                     If creditTotal <> Decimal.Zero OrElse debitTotal <> Decimal.Zero Then
