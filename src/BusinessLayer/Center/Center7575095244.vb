@@ -117,10 +117,10 @@ Namespace BusinessLayer.Center
                             ' A negative total is moved to the other side as a positive value. For
                             ' example, a credit of -50 becomes a debit of 50 and a credit of 0.
                             If creditTotal < 0 Then
-                                debitTotal = Math.Abs(creditTotal)
+                                debitTotal += Math.Abs(creditTotal)
                                 creditTotal = 0
                             ElseIf debitTotal < 0 Then
-                                creditTotal = Math.Abs(debitTotal)
+                                creditTotal += Math.Abs(debitTotal)
                                 debitTotal = 0
                             End If
                             ' The type of the last row in the group decides which side is used
@@ -150,8 +150,8 @@ Namespace BusinessLayer.Center
                                 arLines.Add(String.Format("{0},{1},{2},{3},{4},{5}{6}",
                                                           glaccount_prev,
                                                           "Zalnevel Receipts",
-                                                          Now.ToString("MM/dd/yyyy"),
-                                                          _endDate.ToString("MM/dd/yyyy"),
+                                                          Now.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
+                                                          _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                                           net.ToString("#0.00"),
                                                           _endDate.Month,
                                                           System.Environment.NewLine))
@@ -183,10 +183,10 @@ Namespace BusinessLayer.Center
                         glaccount_prev = glaccount_prev.Replace("-", fieldSeparator)
                     End If
                     If creditTotal < 0 Then
-                        debitTotal = Math.Abs(creditTotal)
+                        debitTotal += Math.Abs(creditTotal)
                         creditTotal = 0
                     ElseIf debitTotal < 0 Then
-                        creditTotal = Math.Abs(debitTotal)
+                        creditTotal += Math.Abs(debitTotal)
                         debitTotal = 0
                     End If
                     If GlAccountTypePrev = -1 Then
@@ -207,8 +207,8 @@ Namespace BusinessLayer.Center
                         arLines.Add(String.Format("{0},{1},{2},{3},{4},{5}{6}",
                                           glaccount_prev,
                                           "Zalnevel Receipts",
-                                          Now.ToString("MM/dd/yyyy"),
-                                          _endDate.ToString("MM/dd/yyyy"),
+                                          Now.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
+                                          _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                           net.ToString("#0.00"),
                                           _endDate.Month,
                                           System.Environment.NewLine))
