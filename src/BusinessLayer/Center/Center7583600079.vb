@@ -84,7 +84,7 @@ Namespace BusinessLayer.Center
 
                     ' Adds the suffix at every dot: "pay.txt" becomes "pay_GL.txt", and a name
                     ' with two dots gets it twice.
-                    Dim outputPath As String = path & _filename.Replace(".", "_GL.")
+                    Dim outputPath As String = path & If(_filename.Contains("."), _filename.Replace(".", "_GL."), _filename & "_GL")
 
                     If Not CorporateV10.Support.FileHelper.SaveDataToFile(_outputDataSb.ToString, outputPath) Then
                         MessageBox.Show(String.Format("Attempt to save file to {0} has failed.", outputPath), "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -99,7 +99,7 @@ Namespace BusinessLayer.Center
                     ' An exception here leaves the GL file already saved on disk.
                     ProcessDepositReports()
 
-                    outputPath = path & _filename.Replace(".", "_DR.")
+                    outputPath = path & If(_filename.Contains("."), _filename.Replace(".", "_DR."), _filename & "_DR")
 
                     If Not CorporateV10.Support.FileHelper.SaveDataToFile(_outputDataSb.ToString, outputPath) Then
                         MessageBox.Show(String.Format("Attempt to save file to {0} has failed.", outputPath), "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -277,7 +277,7 @@ Namespace BusinessLayer.Center
 
                 Try
                     Do While readSsnToEmpKeyFile.Peek <> -1
-                        Dim line = Split(regex.Replace(readSsnToEmpKeyFile.ReadLine(), " "), " ")
+                        Dim line = Split(regex.Replace(readSsnToEmpKeyFile.ReadLine(), " ").Trim, " ")
                         If line.Length >= 2 Then
                             Dim ssn = line(0)
                             Dim employeeKeyValue = line(1)
@@ -352,9 +352,9 @@ Namespace BusinessLayer.Center
                 End If
 
                 If String.Compare(useWorksheet, "true", True) = 0 Then
-                    ' Work area names need at least three characters, and their first three become
+                    ' Up to the first three characters of the work area name become
                     ' the serial. _workareaDict is loaded only when useworkarea is "true".
-                    payCodeSerial = _workareaDict(tcSummary.WorkArea).WorkAreaName.Substring(0, 3)
+                    payCodeSerial = Strings.Left(_workareaDict(tcSummary.WorkArea).WorkAreaName, 3)
                 Else
                     ' When [SchoolCode] has no mapping, the school's own code is used.
                     schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(tcSummary.SchoolID).Code.ToLower, _iniDictionary).Trim
@@ -431,7 +431,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If String.Compare(useWorksheet, "true", True) = 0 Then
-                        payCodeSerial = _workareaDict(tcItem.WorkArea).WorkAreaName.Substring(0, 3)
+                        payCodeSerial = Strings.Left(_workareaDict(tcItem.WorkArea).WorkAreaName, 3)
                     Else
                         schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(tcItem.SchoolID).Code.ToLower, _iniDictionary).Trim
                         If schoolCode.Trim.Length = 0 Then
@@ -440,10 +440,8 @@ Namespace BusinessLayer.Center
                         payCodeSerial = schoolCode
                     End If
 
-                    ' The pay code is the third space-separated token of the merged key. The
-                    ' person key and the serial must therefore contain no spaces, or a different
-                    ' token is compared.
-                    payCodeAccountValue = Split(mergedKeyString, " ")(2).Trim
+                    ' The pay code is the last space-separated token of the merged key.
+                    payCodeAccountValue = mergedKeyString.Substring(mergedKeyString.LastIndexOf(" "c) + 1).Trim
                     ' The comparison ignores case. Any key whose code is not the ST code is
                     ' written as overtime.
                     If String.Compare(payCodeAccountValue, payCodeNameSt, True) = 0 Then
@@ -496,6 +494,7 @@ Namespace BusinessLayer.Center
                 Dim creditOrDebitsign As Integer
 
                 Dim targetGl As String = String.Empty
+                Dim targetCompanyCode As String = String.Empty
                 Dim fauxCreditDebitValue As Decimal
                 Dim firstRecordWritten As Boolean
 
@@ -532,10 +531,10 @@ Namespace BusinessLayer.Center
                         ' credit of 40 with the debit set to 0. Only one side is moved, and the
                         ' debit side is checked first.
                         If debitValue < 0.0 Then
-                            creditValue = Math.Abs(debitValue)
+                            creditValue += Math.Abs(debitValue)
                             debitValue = 0.0
                         ElseIf creditValue < 0.0 Then
-                            debitValue = Math.Abs(creditValue)
+                            debitValue += Math.Abs(creditValue)
                             creditValue = 0.0
                         End If
 
@@ -563,7 +562,7 @@ Namespace BusinessLayer.Center
                             ' Tab-separated fields: company code, end date as yyyyMMdd, GL account
                             ' after cross-reference, amount as "#0.00" (1234.5 gives "1234.50"),
                             ' description, "Zalnevel".
-                            _outputDataSb.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", companyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), targetGl, fauxCreditDebitValue.ToString("#0.00"), glAccountDescription, "Zalnevel", Environment.NewLine, Chr(9))
+                            _outputDataSb.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", targetCompanyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), targetGl, fauxCreditDebitValue.ToString("#0.00"), glAccountDescription, "Zalnevel", Environment.NewLine, Chr(9))
                         End If
 
                         creditValue = 0.0
@@ -576,6 +575,7 @@ Namespace BusinessLayer.Center
                     ' counts as a credit-type account.
                     creditOrDebitsign = gljSummInfo.GlaccountType
                     targetGl = accountKey
+                    targetCompanyCode = companyCode
                     glAccountDescription = gljSummInfo.GlDescription
 
                     If gljSummInfo.GlaccountType = -1 Then
@@ -597,10 +597,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If debitValue < 0.0 Then
-                        creditValue = Math.Abs(debitValue)
+                        creditValue += Math.Abs(debitValue)
                         debitValue = 0.0
                     ElseIf creditValue < 0.0 Then
-                        debitValue = Math.Abs(creditValue)
+                        debitValue += Math.Abs(creditValue)
                         creditValue = 0.0
                     End If
 
