@@ -356,8 +356,8 @@ Friend NotInheritable Class Center7649530088
     End Function
 
     ''' <summary>
-    ''' Writes one total row per run of records that share a GL account number, so the records must
-    ''' arrive grouped by account.
+    ''' Writes one total row per run of records that share a region code, school code and GL account
+    ''' number, so the records must arrive grouped by account.
     ''' </summary>
     Private Sub ProcessGeneralLedger()
         Try
@@ -393,8 +393,8 @@ Friend NotInheritable Class Center7649530088
                 newAccount = $"{record.RegionCode}.{record.SchoolCode}.{record.GlAccountNumber}"
 
                 ' The empty check skips the first record, so nothing is written before any total
-                ' exists. A change of region or school code alone does not start a new total.
-                If Not String.IsNullOrEmpty(recordAccountNumber) AndAlso String.Compare(record.GlAccountNumber, recordAccountNumber, True) <> 0 Then
+                ' exists. A change of region or school code also starts a new total.
+                If Not String.IsNullOrEmpty(recordAccountNumber) AndAlso (String.Compare(record.GlAccountNumber, recordAccountNumber, True) <> 0 OrElse String.Compare(record.RegionCode, recordRegionCode, True) <> 0 OrElse String.Compare(record.SchoolCode, recordSchoolCode, True) <> 0) Then
                     'moved to new account
                     If iniGlAccountXRefDictionary.ContainsKey(previousAccount.ToLower) Then
                         ' The cross-reference lookup key is the lowercased "Region.School.Account"
@@ -404,10 +404,10 @@ Friend NotInheritable Class Center7649530088
                     ' A negative net on one side moves to the other side as a positive amount. For
                     ' example, credit -125.40 with debit 0 becomes debit 125.40 and credit 0.
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0D
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0D
                     End If
 
@@ -446,10 +446,10 @@ Friend NotInheritable Class Center7649530088
                     previousAccount = iniGlAccountXRefDictionary(previousAccount.ToLower)
                 End If
                 If creditAmount < 0 Then
-                    debitAmount = Math.Abs(creditAmount)
+                    debitAmount += Math.Abs(creditAmount)
                     creditAmount = 0D
                 ElseIf debitAmount < 0 Then
-                    creditAmount = Math.Abs(debitAmount)
+                    creditAmount += Math.Abs(debitAmount)
                     debitAmount = 0D
                 End If
                 If creditAmount <> 0 OrElse debitAmount <> 0 Then
