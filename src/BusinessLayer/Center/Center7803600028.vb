@@ -119,23 +119,23 @@ Public Class Center7803600028
             Dim adpCompanyCode As String
             ' Each school's settings are checked once, on its first time card.
             For Each Item As TCSummaryHoursByPayCodeItem In timeCardSummary
-                If Not exportSchools.Contains(Item.SchoolID) Then
-                    exportSchools.Add(Item.SchoolID)
+                If Not exportSchools.Contains(Item.PrimarySchoolID) Then
+                    exportSchools.Add(Item.PrimarySchoolID)
                     ' Settings lookups use lower-case keys. The company code found here is then
                     ' the key for [ADPFileName] and [ADPBatch].
-                    adpCompanyCode = INI_SharedFileHander.RetrieveBaseValue("[ADPCompanyCode]", exportSchoolsDict(Item.SchoolID).Code.ToLower, _iniDictionary).Trim
+                    adpCompanyCode = INI_SharedFileHander.RetrieveBaseValue("[ADPCompanyCode]", exportSchoolsDict(Item.PrimarySchoolID).Code.ToLower, _iniDictionary).Trim
                     If adpCompanyCode.Trim.Length = 0 Then
-                        EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.SchoolID).SchoolName, "Missing ADP Company Code", String.Format("The ADPCompanyCode for  {0} is missing in CorporateV10.txt file.", exportSchoolsDict(Item.SchoolID).Code), errorDict)
+                        EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.PrimarySchoolID).SchoolName, "Missing ADP Company Code", String.Format("The ADPCompanyCode for  {0} is missing in CorporateV10.txt file.", exportSchoolsDict(Item.PrimarySchoolID).Code), errorDict)
                         errorsDiscovered = True
                     Else
                         Dim adpFileName As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFileName]", adpCompanyCode.ToLower, _iniDictionary).Trim
                         If adpFileName.Trim.Length = 0 Then
-                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.SchoolID).SchoolName, "Missing ADP file name", String.Format("The ADPFileName for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDict)
+                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.PrimarySchoolID).SchoolName, "Missing ADP file name", String.Format("The ADPFileName for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDict)
                             errorsDiscovered = True
                         End If
                         Dim adpBatch As String = INI_SharedFileHander.RetrieveBaseValue("[ADPBatch]", adpCompanyCode.ToLower, _iniDictionary).Trim
                         If adpBatch.Trim.Length = 0 Then
-                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.SchoolID).SchoolName, "Missing ADP Batch", String.Format("The ADP Batch for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDict)
+                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, exportSchoolsDict(Item.PrimarySchoolID).SchoolName, "Missing ADP Batch", String.Format("The ADP Batch for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDict)
                             errorsDiscovered = True
                         End If
                     End If
@@ -297,8 +297,8 @@ Public Class Center7803600028
             Dim strAdpFormat As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
             ' Hours3 and Hours4 set how many code and amount column pairs follow the six base
             ' columns. For example, hours3=2 and hours4=1 give 6 + 4 + 2 = 12 columns. A
-            ' non-numeric value throws.
-            If Not IsNumeric(strAdpFormat) Then
+            ' non-numeric value throws; an absent or empty value gives no columns.
+            If strAdpFormat.Length > 0 AndAlso Not IsNumeric(strAdpFormat) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             Else
                 If strAdpFormat.Length = 0 Then
@@ -307,7 +307,7 @@ Public Class Center7803600028
                     numOfHrs3 = Integer.Parse(strAdpFormat)
                 End If
                 strAdpFormat = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-                If Not IsNumeric(strAdpFormat) Then
+                If strAdpFormat.Length > 0 AndAlso Not IsNumeric(strAdpFormat) Then
                     Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 Else
                     If strAdpFormat.Length = 0 Then
@@ -444,10 +444,10 @@ Public Class Center7803600028
                     ' A negative net moves to the other side as a positive amount. For example,
                     ' credits netting to -25.50 are written as debit 25.50 and credit 0.
                     If CreditTotal < 0 Then
-                        AccountTotal = Math.Abs(CreditTotal)
+                        AccountTotal += Math.Abs(CreditTotal)
                         CreditTotal = 0
                     ElseIf AccountTotal < 0 Then
-                        CreditTotal = Math.Abs(AccountTotal)
+                        CreditTotal += Math.Abs(AccountTotal)
                         AccountTotal = 0
                     End If
                     ' Exit For leaves the pending group to be written after the loop, so a demo
@@ -484,10 +484,10 @@ Public Class Center7803600028
                     GlAccountNumber = glAcctCrossRefDic(GlAccountNumber.ToLower)
                 End If
                 If CreditTotal < 0 Then
-                    AccountTotal = Math.Abs(CreditTotal)
+                    AccountTotal += Math.Abs(CreditTotal)
                     CreditTotal = 0
                 ElseIf AccountTotal < 0 Then
-                    CreditTotal = Math.Abs(AccountTotal)
+                    CreditTotal += Math.Abs(AccountTotal)
                     AccountTotal = 0
                 End If
 
