@@ -75,8 +75,8 @@ Namespace BusinessLayer.Center
 
                 For Each timeCard In timeCardSummary
 
-                    companyCode = _schoolsDict(timeCard.SchoolID).Code.ToLower
-                    companyName = _schoolsDict(timeCard.SchoolID).SchoolName
+                    companyCode = _schoolsDict(timeCard.PrimarySchoolID).Code.ToLower
+                    companyName = _schoolsDict(timeCard.PrimarySchoolID).SchoolName
                     ' Each school code is checked only once. A missing location skips the other
                     ' checks, because batch and file name are looked up by location.
                     If Not adpCodeToCheck.Contains(companyCode) Then
@@ -118,8 +118,8 @@ Namespace BusinessLayer.Center
                 'Ensures each school has an associated work area for extra hours
                 For Each timetimeCard In timeCardSummary
 
-                    companyCode = _schoolsDict(timetimeCard.SchoolID).Code.ToLower
-                    companyName = _schoolsDict(timetimeCard.SchoolID).SchoolName
+                    companyCode = _schoolsDict(timetimeCard.PrimarySchoolID).Code.ToLower
+                    companyName = _schoolsDict(timetimeCard.PrimarySchoolID).SchoolName
 
                     location = INI_SharedFileHander.RetrieveBaseValue("[ADPLocation]", companyCode, _iniDictionary).Trim.ToLower
                     ' Schools with no location were already reported in the first loop.
@@ -264,9 +264,8 @@ Namespace BusinessLayer.Center
             Dim hours4ListSize As Integer
 
             Dim strHours3ListSize = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim()
-            ' IsNumeric is False for an empty string, so a missing hours3 entry throws here, the
-            ' same as a non-numeric one.
-            If Not IsNumeric(strHours3ListSize) Then
+            ' A missing hours3 entry counts as 0; a non-numeric one throws here.
+            If strHours3ListSize.Length > 0 AndAlso Not IsNumeric(strHours3ListSize) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             End If
             If strHours3ListSize.Length = 0 Then
@@ -276,7 +275,7 @@ Namespace BusinessLayer.Center
             End If
 
             Dim strHours4ListSize = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim()
-            If Not IsNumeric(strHours4ListSize) Then
+            If strHours4ListSize.Length > 0 AndAlso Not IsNumeric(strHours4ListSize) Then
                 Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             End If
             If strHours4ListSize.Length = 0 Then
@@ -394,7 +393,7 @@ Namespace BusinessLayer.Center
 
                 Dim strHours3ListSize As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
                 Dim hours3ListSize As Integer
-                If Not IsNumeric(strHours3ListSize) Then
+                If strHours3ListSize.Length > 0 AndAlso Not IsNumeric(strHours3ListSize) Then
                     Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 If strHours3ListSize.Length = 0 Then
@@ -405,7 +404,7 @@ Namespace BusinessLayer.Center
 
                 Dim strHours4ListSize As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
                 Dim hours4ListSize As Integer
-                If Not IsNumeric(strHours4ListSize) Then
+                If strHours4ListSize.Length > 0 AndAlso Not IsNumeric(strHours4ListSize) Then
                     Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 If strHours4ListSize.Length = 0 Then
@@ -501,9 +500,9 @@ Namespace BusinessLayer.Center
             Next
 
             Dim record As AdpRecordCenter7874084678
-            ' This compare is case-sensitive. Only exactly "ZalnevelSSN" writes the SSN. Any other
+            ' This compare ignores case. Only "ZalnevelSSN" writes the SSN. Any other
             ' value writes the Key.
-            If String.Compare(employeeKey, "ZalnevelSSN") = 0 Then
+            If String.Compare(employeeKey.Trim(), "ZalnevelSSN", True) = 0 Then
                 record = New AdpRecordCenter7874084678(companyName, personSsnudfDict(timeCardInfo.PersonID).SSN, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, adpDept, hoursDict)
             Else
                 record = New AdpRecordCenter7874084678(companyName, personSsnudfDict(timeCardInfo.PersonID).Key, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, adpDept, hoursDict)
