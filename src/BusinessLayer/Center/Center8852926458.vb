@@ -187,13 +187,13 @@ Namespace BusinessLayer.Center
 				' Make sure we have company codes loaded for all identified schools
 				For Each item In timeCardsSummariesList
 					' Grab the company code for school we are checking.
-					Dim companyCode As String = schoolDict(item.SchoolID).Code
+					Dim companyCode As String = schoolDict(item.PrimarySchoolID).Code
 					' One error is recorded per time card, so a missing company code can appear
 					' many times in the report.
 					Dim companyName As String = INI_SharedFileHander.RetrieveBaseValue("[ADPCompanyCode]", companyCode.ToLower, _iniDictionary)
 					If companyName.Trim.Trim.Length = 0 Then
 						Dim msg As String = $"Required [ADPCompanyCode] for school code {companyCode} is missing from CorporateV10.txt file."
-						EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolDict(item.SchoolID).SchoolName, "Unknown Company", msg, errorDict)
+						EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolDict(item.PrimarySchoolID).SchoolName, "Unknown Company", msg, errorDict)
 						quitProcessing = True
 					End If
 				Next
@@ -650,7 +650,7 @@ Namespace BusinessLayer.Center
 
 				For Each entry In result
 					'On a break record, save
-					If Not String.IsNullOrEmpty(glNumber) AndAlso String.Compare(entry.GlAccountNumber, glNumber, True) <> 0 Then
+					If Not String.IsNullOrEmpty(glNumber) AndAlso (String.Compare(entry.GlAccountNumber, glNumber, True) <> 0 OrElse String.Compare(entry.SchoolCode, school, True) <> 0 OrElse String.Compare(entry.RegionCode, regionCode, True) <> 0) Then
 						' The cross-reference is looked up by lowercased account number and
 						' changes only the number written to the file.
 						If glNumberCrosRef.ContainsKey(glNumber.ToLower) Then
@@ -659,10 +659,10 @@ Namespace BusinessLayer.Center
 						' A negative total is moved to the opposite column as a positive amount.
 						' Example: credit -25.00 becomes debit 25.00, credit 0.
 						If accumulatedCredit < 0 Then
-							accumulatedDebit = Math.Abs(accumulatedCredit)
+							accumulatedDebit += Math.Abs(accumulatedCredit)
 							accumulatedCredit = 0
 						ElseIf accumulatedDebit < 0 Then
-							accumulatedCredit = Math.Abs(accumulatedDebit)
+							accumulatedCredit += Math.Abs(accumulatedDebit)
 							accumulatedDebit = 0
 						End If
 						' Groups that total zero on both sides are not written.
@@ -694,10 +694,10 @@ Namespace BusinessLayer.Center
 						glNumber = glNumberCrosRef.Item(glNumber.ToLower)
 					End If
 					If accumulatedCredit < 0 Then
-						accumulatedDebit = Math.Abs(accumulatedCredit)
+						accumulatedDebit += Math.Abs(accumulatedCredit)
 						accumulatedCredit = 0
 					ElseIf accumulatedDebit < 0 Then
-						accumulatedCredit = Math.Abs(accumulatedDebit)
+						accumulatedCredit += Math.Abs(accumulatedDebit)
 						accumulatedDebit = 0
 					End If
 					If accumulatedCredit <> 0 OrElse accumulatedDebit <> 0 Then
