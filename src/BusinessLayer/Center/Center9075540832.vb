@@ -27,6 +27,7 @@ Public Class Center9075540832
     Private _endDate As Date = #01/01/1900#
     Private ReadOnly _extractFilePath As String = ""
     Private _outputDataSB As StringBuilder
+    Private _ledgerProduced As Boolean
 
     ''' <summary>
     ''' One configured extra payroll column from [SpecialHours]. ST holds the straight-time hours
@@ -131,7 +132,7 @@ Public Class Center9075540832
 
     ''' <summary>
     ''' Only Payroll and General_Ledger do any work; any other usage returns without output. After
-    ''' the ledger step the posting limit is set to the day after the end date.
+    ''' a ledger step that produces the workbook the posting limit is set to the day after the end date.
     ''' </summary>
     Public Sub ProcessExtract()
         Try
@@ -140,8 +141,11 @@ Public Class Center9075540832
                 Me._payrollErrorDict = EtlSharedPayrollClass.CreateNewPayrollErrorDictionary()
                 Me.ProcessPayroll()
             ElseIf Me._targetUsage = UsageContent.General_Ledger Then
+                Me._ledgerProduced = False
                 Me.ProcessGeneralLedger()
-                EtlSharedClass.UpdateLedgerPostingLimit(Me._regionId, DateAdd(DateInterval.Day, 1, Me._endDate), Me._iniDictionary)
+                If Me._ledgerProduced Then
+                    EtlSharedClass.UpdateLedgerPostingLimit(Me._regionId, DateAdd(DateInterval.Day, 1, Me._endDate), Me._iniDictionary)
+                End If
             End If
         Catch ex As Exception
             Throw
@@ -366,7 +370,7 @@ Public Class Center9075540832
                 ' Special pay-code hours move into the employee-school's slot and are zeroed here.
                 ' This keeps them out of the Regular column when rows are combined below; OT hours
                 ' are left in place.
-                Me._employeeSpecialHours.Item(timeCrd.EmployeeSchoolID).Item(specialHoursDict(lowerTrimmedPayCodeName.ToLower())).ST = timeCrd.STHours
+                Me._employeeSpecialHours.Item(timeCrd.EmployeeSchoolID).Item(specialHoursDict(lowerTrimmedPayCodeName.ToLower())).ST += timeCrd.STHours
                 timeCrd.STHours = 0
             End If
 
@@ -415,7 +419,7 @@ Public Class Center9075540832
         sbExtractContent.AppendFormat(headerFmtString,
                                       "Employer:", "", "SelnoVio Learning Corp.", "", "", "Client Code:", "", "158")
         sbExtractContent.AppendFormat(headerFmtString,
-                                      "Pay Period:", "", (Me._startDate.ToString("MM/dd/yyyy") + " to " + Me._endDate.ToString("MM/dd/yyyy")), "", "", "", "", "")
+                                      "Pay Period:", "", (Me._startDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " to " + Me._endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)), "", "", "", "", "")
         sbExtractContent.AppendFormat(headerFmtString,
                                        "Pay Schedule:", "", "Bi-Weekly (Bi-Weekly)", "", "", "", "", "")
         sbExtractContent.AppendLine()
@@ -516,12 +520,11 @@ Public Class Center9075540832
             Dim recs As Integer = 0
             Dim glOrderList As New List(Of String)
 
-            ' Groups are closed by control break: a group ends only when the account number
-            ' changes, compared case-insensitively, so rows must arrive grouped by account. A
-            ' change of school alone does not close a group, and the emitted record takes the
-            ' school of the group's last row.
+            ' Groups are closed by control break: a group ends when the account number changes,
+            ' compared case-insensitively, or when the school changes, so rows must arrive grouped
+            ' by school and account.
             For Each ledgerRec As GLJournalSummaryInfo In glRecords
-                If Not String.IsNullOrEmpty(currentGlAcctNumberValue) AndAlso String.Compare(ledgerRec.GlAccountNumber, currentGlAcctNumberValue, True) <> 0 Then
+                If Not String.IsNullOrEmpty(currentGlAcctNumberValue) AndAlso (String.Compare(ledgerRec.GlAccountNumber, currentGlAcctNumberValue, True) <> 0 OrElse ledgerRec.SchoolID <> currentSchoolId) Then
                     recs += 1
                     ' The cross-reference mapping is applied when a group is emitted. The mapped
                     ' number, not the source one, goes into the glNum key, the sort order and the
@@ -531,10 +534,10 @@ Public Class Center9075540832
                     End If
                     'do we need to reverse the debits and credits?
                     If creditAccum < 0 Then
-                        debitAccum = Math.Abs(creditAccum)
+                        debitAccum += Math.Abs(creditAccum)
                         creditAccum = 0
                     ElseIf debitAccum < 0 Then
-                        creditAccum = Math.Abs(debitAccum)
+                        creditAccum += Math.Abs(debitAccum)
                         debitAccum = 0
                     End If
                     ' In demo mode the loop exits when the fifth group closes, before emitting it.
@@ -587,10 +590,10 @@ Public Class Center9075540832
                 End If
                 'do we need to reverse the debits and credits?
                 If creditAccum < 0 Then
-                    debitAccum = Math.Abs(creditAccum)
+                    debitAccum += Math.Abs(creditAccum)
                     creditAccum = 0
                 ElseIf debitAccum < 0 Then
-                    creditAccum = Math.Abs(debitAccum)
+                    creditAccum += Math.Abs(debitAccum)
                     debitAccum = 0
                 End If
                 If Not (creditAccum = 0 AndAlso debitAccum = 0) Then
@@ -613,6 +616,7 @@ Public Class Center9075540832
             ' and then by account text.
             glOrderList.Sort()
             LoadGeneralLedgerExcel(selnoVioGlRecords, glOrderList)
+            Me._ledgerProduced = True
         Catch ex As Exception
             Throw
         End Try
@@ -626,8 +630,7 @@ Public Class Center9075540832
     Private Sub LoadGeneralLedgerExcel(selnoVioGlRecords As Dictionary(Of String, List(Of SelnoVioGlRecord)), glOrderList As List(Of String))
         Dim xlsApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim newWb As Microsoft.Office.Interop.Excel.Workbook = Nothing
-        Dim ws As Microsoft.Office.Interop.Excel.Worksheet
-        Dim wsProxy As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         Try
             Dim sheetName As String = String.Concat("GL", Me._endDate.ToString("MMddyyyy"))
@@ -685,7 +688,7 @@ Public Class Center9075540832
             Throw
         Finally
             ' Runs on both success and failure, so Excel COM objects are released on every path.
-            EtlSharedClass.CleanupExcelComObjectAfterError(xlsApp, newWb, wsProxy)
+            EtlSharedClass.CleanupExcelComObjectAfterError(xlsApp, newWb, ws)
         End Try
     End Sub
 End Class
