@@ -63,24 +63,24 @@ Public Class Center9333100091
             For Each summary In timeCardsHrsByPaycodeSummary
                 ' Each school is checked once, so its missing settings are reported once and not
                 ' once per time card.
-                If schoolIdList.Contains(summary.SchoolID) Then
+                If schoolIdList.Contains(summary.PrimarySchoolID) Then
                     Continue For
                 Else
-                    schoolIdList.Add(summary.SchoolID)
+                    schoolIdList.Add(summary.PrimarySchoolID)
                     ' Throws KeyNotFoundException if a time card's school is not in schoolsDict.
                     ' School codes are looked up in lowercase.
-                    adpCompanyCode = INI_SharedFileHander.RetrieveBaseValue("[ADPCompanyCode]", schoolsDict(summary.SchoolID).Code.ToLower, _iniDictionary).Trim
+                    adpCompanyCode = INI_SharedFileHander.RetrieveBaseValue("[ADPCompanyCode]", schoolsDict(summary.PrimarySchoolID).Code.ToLower, _iniDictionary).Trim
                     If adpCompanyCode.Trim.Length = 0 Then
-                        EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.SchoolID).SchoolName, "Missing ADP Company Code", String.Format("The ADPCompanyCode for  {0} is missing in CorporateV10.txt file.", schoolsDict(summary.SchoolID).Code), errorDictionary)
+                        EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.PrimarySchoolID).SchoolName, "Missing ADP Company Code", String.Format("The ADPCompanyCode for  {0} is missing in CorporateV10.txt file.", schoolsDict(summary.PrimarySchoolID).Code), errorDictionary)
                         hasErrors = True
 
                     Else
                         If INI_SharedFileHander.RetrieveBaseValue("[ADPFileName]", adpCompanyCode.ToLower, _iniDictionary).Trim.Trim.Length = 0 Then
-                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.SchoolID).SchoolName, "Missing ADP file name", String.Format("The ADPFileName for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDictionary)
+                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.PrimarySchoolID).SchoolName, "Missing ADP file name", String.Format("The ADPFileName for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDictionary)
                             hasErrors = True
                         End If
                         If INI_SharedFileHander.RetrieveBaseValue("[ADPBatch]", adpCompanyCode.ToLower, _iniDictionary).Trim.Trim.Length = 0 Then
-                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.SchoolID).SchoolName, "Missing ADP Batch", String.Format("The ADP Batch for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDictionary)
+                            EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, schoolsDict(summary.PrimarySchoolID).SchoolName, "Missing ADP Batch", String.Format("The ADP Batch for  ADP Company Code {0} is missing in CorporateV10.txt file.", adpCompanyCode), errorDictionary)
                             hasErrors = True
                         End If
                     End If
@@ -237,7 +237,7 @@ Public Class Center9333100091
         ' non-numeric value stops the export with ArgumentException.
         Dim maxHours3 As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
         Dim maxHours3Int As Integer
-        If Not IsNumeric(maxHours3) Then
+        If maxHours3.Length > 0 AndAlso Not IsNumeric(maxHours3) Then
             Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
         Else
             If maxHours3.Length = 0 Then
@@ -248,7 +248,7 @@ Public Class Center9333100091
         End If
         Dim maxHours4 As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
         Dim maxHours4Int As Integer
-        If Not IsNumeric(maxHours4) Then
+        If maxHours4.Length > 0 AndAlso Not IsNumeric(maxHours4) Then
             Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
         Else
             If maxHours4.Length = 0 Then
@@ -321,7 +321,7 @@ Public Class Center9333100091
                 stb.Append(line)
             Next
             dictWithFinishedLinesByADPCompanyCode.Add(dictItem.Key, tempList)
-            Dim filename = INI_SharedFileHander.RetrieveBaseValue("[ADPFileName]", dictItem.Key, _iniDictionary).Trim
+            Dim filename = INI_SharedFileHander.RetrieveBaseValue("[ADPFileName]", dictItem.Key.ToLower, _iniDictionary).Trim
             Dim fullFilePath As String
             ' Avoids a doubled backslash when the folder already ends with one.
             If _folderName.Trim.EndsWith("\") Then
