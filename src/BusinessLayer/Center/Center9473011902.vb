@@ -219,8 +219,8 @@ Public Class Center9473011902
                 EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, "Missing WorkArea", "0", $"WorkAreaID: {ts.WorkArea}, is in use in Time Cards but not found in current Zalnevel WorkArea collection.", _payrollErrorDict)
                 Hashoseerror = True
             Else
-                Dim workAreaName = workareaDict(ts.WorkArea).WorkAreaName.ToLower
-                Dim workAreaMapping = INI_SharedFileHander.RetrieveBaseValue("[WorkArea]", workAreaName, _iniDictionary).Trim
+                Dim workAreaName = workareaDict(ts.WorkArea).WorkAreaName.Trim.ToLower
+                Dim workAreaMapping = INI_SharedFileHander.RetrieveBaseValue("[ZalnevelWorkAreaToNextepDepartment]", workAreaName, _iniDictionary).Trim
                 If String.IsNullOrEmpty(workAreaMapping) Then
                     EtlSharedPayrollClass.RecordPayrollError(PayrollError.Issue_Other, "Missing WorkArea Mapping", "0", $"WorkArea: {workAreaName}, is in use in Time Cards but not mapped to a Nextep Department in the CorporateV10.txt file.", _payrollErrorDict)
                     Hashoseerror = True
@@ -366,9 +366,9 @@ Public Class Center9473011902
         ' surrounding spaces.
         If INI_SharedFileHander.RetrieveBaseValue("[Options]", "includeheader", _iniDictionary).ToLower.Trim.Equals("true") Then extractFile.AppendFormat(formatString, "EmployeeID", "EmployeeName", "PayCode", "Hours", "Date")
 
-        ' In a custom format "/" is the current culture's date separator, so this date depends on
-        ' regional settings. ToShortDateString in the GL file depends on them too.
-        Dim PayDate = _endDate.ToString("MM/dd/yyyy")
+        ' The invariant culture keeps "/" as the date separator. ToShortDateString in the GL file
+        ' depends on regional settings.
+        Dim PayDate = _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         ' An item holding both ST and OT hours after merging writes two lines with the same pay
         ' code.
@@ -386,7 +386,7 @@ Public Class Center9473011902
         Dim RemoveSpacesAndComma = name.Trim(" "c, ","c)
         Dim splitName() As String
         If RemoveSpacesAndComma.Contains(",") Then
-            splitName = name.Split(","c)
+            splitName = RemoveSpacesAndComma.Split(","c)
             ' Only the first two comma parts are used. "Smith, Jane" and "Smith, Jane, Jr" both
             ' give "Jane Smith", which also keeps commas out of the CSV field.
             Return $"{splitName(1)} {splitName(0)}".Trim
