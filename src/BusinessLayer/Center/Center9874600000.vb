@@ -21,6 +21,7 @@ Namespace BusinessLayer.Center
         Private _iniDictionary As Dictionary(Of String, Dictionary(Of String, String))
         Private _payrollErrorDict As Dictionary(Of PayrollError, List(Of String))
         Private _schoolsDict As Dictionary(Of Integer, School)
+        Private _glExportFailed As Boolean
 
         ''' <summary>
         ''' Both dates default to 1/1/1900. endDate is stamped on every output record and is the
@@ -69,9 +70,13 @@ Namespace BusinessLayer.Center
                     _payrollErrorDict = EtlSharedPayrollClass.CreateNewPayrollErrorDictionary()
                     ProcessPayroll()
                 ElseIf _targetUsage = UsageContent.General_Ledger Then
-
+                    _glExportFailed = False
                     ProcessGeneralLedger()
                     ProcessDepositReports()
+
+                    If _glExportFailed Then
+                        Exit Sub
+                    End If
 
                     MessageBox.Show("Results successfully saved",
                                     "General Ledger Process Completed",
@@ -79,9 +84,9 @@ Namespace BusinessLayer.Center
                                     MessageBoxIcon.Information)
 
                     ' This runs only after both files were written without an exception, and it
-                    ' moves the limit to the day after the end date. ProcessGeneralLedger returns
-                    ' normally when [GLSchoolCodes] is missing, so in that case the deposit file,
-                    ' the message and this update still follow.
+                    ' moves the limit to the day after the end date. When [GLSchoolCodes] is
+                    ' missing, the deposit file is still attempted, but the message and this
+                    ' update are skipped.
                     EtlSharedClass.UpdateLedgerPostingLimit(_regionId, DateAdd(DateInterval.Day, 1, _endDate), _iniDictionary)
                 End If
             Catch ex As Exception
@@ -424,6 +429,7 @@ Namespace BusinessLayer.Center
                 Else
                     MessageBox.Show("[GLSchoolCodes] section is missing from configuration.  Please  update the configuration",
                                     "Configuration Issue", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    _glExportFailed = True
                     Exit Sub
                 End If
 
@@ -484,10 +490,10 @@ Namespace BusinessLayer.Center
                             ' A negative running total is moved to the opposite side as a positive
                             ' amount, so only one side is nonzero when the net is chosen below.
                             If creditAmount < 0 Then
-                                debitAmount = Math.Abs(creditAmount)
+                                debitAmount += Math.Abs(creditAmount)
                                 creditAmount = 0.0D
                             ElseIf debitAmount < 0 Then
-                                creditAmount = Math.Abs(debitAmount)
+                                creditAmount += Math.Abs(debitAmount)
                                 debitAmount = 0.0D
                             End If
 
@@ -555,10 +561,10 @@ Namespace BusinessLayer.Center
                     Dim netAmount As Decimal
 
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.0D
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0.0D
                     End If
 
@@ -594,7 +600,7 @@ Namespace BusinessLayer.Center
                     ' 20. For example, 1234.5 becomes 000000001234.50 and -70 becomes
                     ' -000000000070.00. Account and description are left-aligned in 10 and 20, and
                     ' a 2-wide blank column follows.
-                    glLines.Add(String.Format("{0,10},{1,-10},{2,20},{3,-20},{4,2}{5}", _endDate.ToString("MM/dd/yyyy"), item.Value.Account.Trim(),
+                    glLines.Add(String.Format("{0,10},{1,-10},{2,20},{3,-20},{4,2}{5}", _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), item.Value.Account.Trim(),
                                               item.Value.Amount.ToString("#000000000000.00"), item.Value.Description.Trim(), " ", Environment.NewLine))
                 Next
 
@@ -603,7 +609,7 @@ Namespace BusinessLayer.Center
                 glLines.Sort()
 
                 For Each item As String In glLines
-                    sb.AppendFormat(item)
+                    sb.Append(item)
                 Next
 
                 Dim glFilename As String = String.Format("{0}\GL{1}", _folderName, _filename)
@@ -672,7 +678,7 @@ Namespace BusinessLayer.Center
                         modifiedAccount = glCrossRefDictionary(modifiedAccount.ToLower())
                     End If
                     sb.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{7}", item.RegionCode,
-                                    item.SchoolCode, modifiedAccount, item.PostDate.ToString("MM/dd/yyyy"), item.SchoolDepositNumber, item.Amount, item.IsTEBatch, Environment.NewLine, ",")
+                                    item.SchoolCode, modifiedAccount, item.PostDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), item.SchoolDepositNumber, item.Amount, item.IsTEBatch, Environment.NewLine, ",")
                 Next
 
                 Dim glFilename As String = String.Format("{0}\DR{1}", _folderName, _filename)
