@@ -181,7 +181,7 @@ Namespace BusinessLayer.Center
             Using sr As New IO.StreamReader(filePath)
                 Try
                     Do While sr.Peek() <> -1
-                        Dim strings() As String = Split(str.Replace(sr.ReadLine, " "), " ")
+                        Dim strings() As String = Split(str.Replace(sr.ReadLine, " ").Trim, " ")
                         If strings.Length > 1 Then
                             ssn = strings(0)
                             employeekeyValue = strings(1)
@@ -251,10 +251,10 @@ Namespace BusinessLayer.Center
                             ' e.g. credits of -25.00 with no debits print as debit 25.00, credit
                             ' 0.00.
                             If creditAmount < 0 Then
-                                debitAmount = Math.Abs(creditAmount)
+                                debitAmount += Math.Abs(creditAmount)
                                 creditAmount = 0
                             ElseIf debitAmount < 0 Then
-                                creditAmount = Math.Abs(debitAmount)
+                                creditAmount += Math.Abs(debitAmount)
                                 debitAmount = 0
                             End If
                             ' The fifth group is not written here but by the flush after the loop,
@@ -295,15 +295,15 @@ Namespace BusinessLayer.Center
                         previousgl = mappingsDictionary.Item(previousgl.ToLower)
                     End If
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0
                     End If
                     If creditAmount <> 0 OrElse
                        debitAmount <> 0 Then
-                        _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6} ", currentRegionCode, previousgl, currentGLDescription, _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
+                        _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6}", currentRegionCode, previousgl, currentGLDescription, _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
                     End If
 
                 End If
