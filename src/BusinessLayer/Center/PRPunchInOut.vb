@@ -276,7 +276,7 @@ Public Class PRPunchInOut
             ' School 12, key A7 and a punch-in date give "12A7" followed by the date in MM/dd/yyyy
             ' form.
             paycodeYear = timeCard.PrimarySchoolID.ToString.Trim & personSsnudfDict(timeCard.PersonID).Key.ToString.
-                Trim & timeCard.PunchInDateTimeRound.ToString("MM/dd/yyyy")
+                Trim & timeCard.PunchInDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
             If PaycodeYearDict.ContainsKey(paycodeYear) Then
                 PaycodeYearDict(paycodeYear).Add(timeCard)
@@ -312,7 +312,7 @@ Public Class PRPunchInOut
             Next
             ' Drops the trailing comma before ending the header line.
             mapFirstRowHeader = Mid(mapFirstRowHeader, 1, mapFirstRowHeader.Length - 1) & vbNewLine
-            _entireFile.AppendFormat(mapFirstRowHeader)
+            _entireFile.Append(mapFirstRowHeader)
         End If
 
         '//Iterate through rows
@@ -337,10 +337,10 @@ Public Class PRPunchInOut
                 ' from. For "REG\100\A", STDP2 gives "100" and STDP5 gives an empty column.
                 Dim _STDP As String() = _mappedPaycodeST.Split("\")
 
-                Dim _INDate As String = _rawItem.PunchInDateTimeRound.ToString("MM/dd/yyyy")
+                Dim _INDate As String = _rawItem.PunchInDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 ' HH gives a 24-hour clock.
                 Dim _INTime As String = _rawItem.PunchInDateTimeRound.ToString("HH:mm")
-                Dim _OUTDate As String = _rawItem.PunchOutDateTimeRound.ToString("MM/dd/yyyy")
+                Dim _OUTDate As String = _rawItem.PunchOutDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim _OUTTime As String = _rawItem.PunchOutDateTimeRound.ToString("HH:mm")
 
                 '//We are making one row in the format
@@ -417,7 +417,7 @@ Public Class PRPunchInOut
                 ' Drops the trailing comma and ends the row with vbNewLine.
                 _mapFirstRow = Mid(_mapFirstRow, 1, _mapFirstRow.Length - 1) & vbNewLine
 
-                _entireFile.AppendFormat(_mapFirstRow)
+                _entireFile.Append(_mapFirstRow)
 
             Next
         Next
@@ -521,7 +521,7 @@ Public Class PRPunchInOut
             Dim mapData(Count - 1) As String
             For Each item In _iniDictionary.Item(data)
                 If Left(item.Value, 1) <> ";" Then
-                    If CInt(item.Key) <= Count AndAlso CInt(item.Key) >= 1 Then
+                    If IsNumeric(item.Key) AndAlso CInt(item.Key) <= Count AndAlso CInt(item.Key) >= 1 Then
                         mapData(CInt(item.Key) - 1) = item.Value
                     Else
                         HeaderDataMap = True
