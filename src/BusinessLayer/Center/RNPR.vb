@@ -181,7 +181,7 @@ Namespace BusinessLayer.Center
                     Do While sr.Peek() <> -1
                         ' Runs of whitespace collapse to one space before splitting, so "123  ABC"
                         ' gives "123" and "ABC". Lines with fewer than two tokens are skipped.
-                        row = Split(regEx.Replace(sr.ReadLine, " "), " ")
+                        row = Split(regEx.Replace(sr.ReadLine.Trim, " "), " ")
                         If row.Length > 1 Then
                             ssn = row(0)
                             keyID = row(1)
@@ -231,9 +231,9 @@ Namespace BusinessLayer.Center
 
             Dim hours3s As Integer
             Dim valueString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim()
-            ' An empty or non-numeric hours3 value throws here, ending the run before anything is
+            ' A non-empty, non-numeric hours3 value throws here, ending the run before anything is
             ' saved.
-            If Not IsNumeric(valueString) Then Throw New ArgumentException($"Under [ADPFormat], Hours3 must have a numeric value of 0-99")
+            If valueString.Length > 0 AndAlso Not IsNumeric(valueString) Then Throw New ArgumentException($"Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             If valueString.Length = 0 Then
                 hours3s = 0
             Else
@@ -242,7 +242,7 @@ Namespace BusinessLayer.Center
 
             Dim hours4s As Integer
             valueString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim()
-            If Not IsNumeric(valueString) Then Throw New ArgumentException($"Under [ADPFormat], hours4 must have a numeric value of 0-99")
+            If valueString.Length > 0 AndAlso Not IsNumeric(valueString) Then Throw New ArgumentException($"Under [ADPFormat], hours4 must have a numeric value of 0-99")
             If valueString.Length = 0 Then
                 hours4s = 0
             Else
