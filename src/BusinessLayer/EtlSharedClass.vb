@@ -505,7 +505,11 @@ Friend Class EtlSharedClass
     ''' </summary>
     Public Shared Sub CleanupExcelComObjectAfterError(ByRef xlObj As Excel.Application, ByRef xlWorkBook As Excel.Workbook, ByRef xlSheet As Excel.Worksheet)
         If xlWorkBook IsNot Nothing Then
-            xlWorkBook.Close()
+            Try
+                xlWorkBook.Close()
+            Catch
+                'swallow the exception
+            End Try
         End If
         ReleaseObject(CObj(xlSheet))
         ReleaseObject(CObj(xlWorkBook))
