@@ -316,6 +316,7 @@ Namespace BusinessLayer
                 xlObj.Visible = False
 
 
+                errorLocation = 1
                 xlWorkBook = xlObj.Workbooks.Open(extractFilePath)
                 ' Unprotected without a password. SaveExcelWorkSheet reprotects the sheet the same
                 ' way before saving.
