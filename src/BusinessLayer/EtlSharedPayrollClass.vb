@@ -45,9 +45,9 @@ Namespace BusinessLayer
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
                 ' hours3 and hours4 set how many Hours3n and Hours4n slots each record gets, and
-                ' so how many extra code/amount pairs every line carries. A non-numeric value
-                ' stops the build before any record is made.
-                If Not IsNumeric(temporaryString) Then
+                ' so how many extra code/amount pairs every line carries. A blank value counts
+                ' as 0; a non-numeric one stops the build before any record is made.
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -57,7 +57,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -164,7 +164,7 @@ Namespace BusinessLayer
                                                  record.EmplAdp,
                                                  record.HoursDict("ST").Amount.ToString("#0.00"),
                                                  record.HoursDict("OT").Amount.ToString("#0.00"),
-                                                 If(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                                 If(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                                  hours,
                                                  Environment.NewLine)
                             ' With a special batch, the grouping key itself becomes the line key.
@@ -185,7 +185,7 @@ Namespace BusinessLayer
                                              record.EmplAdp,
                                              record.HoursDict("ST").Amount.ToString("#0.00"),
                                              record.HoursDict("OT").Amount.ToString("#0.00"),
-                                             IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                             IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                              hours,
                                              Environment.NewLine)
                     End If
@@ -227,7 +227,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -237,7 +237,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -314,15 +314,13 @@ Namespace BusinessLayer
                     Dim strSecondaryDepartmentCode As String = INI_SharedFileHander.RetrieveBaseValue("[ADPDepartmentCode]", schoolsDict(record.SecondarySchool).Code.ToLower, iniDictionary).Trim()
                     If String.Compare(specialBatch, "") <> 0 Then
                         If EtlSharedClass.InstallmentKey = "148-410-0022" Then
-                            ' In a custom date format, "/" is the current culture's date
-                            ' separator. MM/dd/yy therefore prints with that culture's separator,
-                            ' which is not always a slash.
-                            line = String.Format("{0},{1:MM/dd/yy},{2},{3},{4},{5}{6}{7}", record.Company,
+                            ' The invariant culture keeps "/" as the date separator.
+                            line = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1:MM/dd/yy},{2},{3},{4},{5}{6}{7}", record.Company,
                                                   endDate,
                                                   record.EmplAdp,
                                                   record.HoursDict("ST").Amount.ToString("#0.00"),
                                                   record.HoursDict("OT").Amount.ToString("#0.00"),
-                                                  If(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                                  If(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                                   hours,
                                                   Environment.NewLine)
                             ' The grouping key becomes the line key, so special-batch lines stay
@@ -334,10 +332,10 @@ Namespace BusinessLayer
                     Else
                         ' The layout is company, end date, EmplAdp, secondary department (empty at
                         ' the primary school), an empty field, ST, OT, then the extra-hour pairs.
-                        line = String.Format("{0},{1:MM/dd/yy},{2},{3},{4},{5},{6}{7}{8}", record.Company,
+                        line = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1:MM/dd/yy},{2},{3},{4},{5},{6}{7}{8}", record.Company,
                                               endDate,
                                               record.EmplAdp,
-                                              IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                              IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                               "",
                                               record.HoursDict("ST").Amount.ToString("#0.00"),
                                               record.HoursDict("OT").Amount.ToString("#0.00"),
@@ -377,7 +375,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -387,7 +385,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -464,7 +462,7 @@ Namespace BusinessLayer
                                          record.EmplAdp,
                                          record.HoursDict("ST").Amount.ToString("#0.00"),
                                          record.HoursDict("OT").Amount.ToString("#0.00"),
-                                         IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                         IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                          hours,
                                          Environment.NewLine)
 
@@ -499,7 +497,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -509,7 +507,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -584,7 +582,7 @@ Namespace BusinessLayer
                                          record.EmplAdp,
                                          IIf(record.HoursDict("ST").Amount <> 0, record.HoursDict("ST").Amount.ToString("#0.00"), ""),
                                          IIf(record.HoursDict("OT").Amount <> 0, record.HoursDict("OT").Amount.ToString("#0.00"), ""),
-                                         IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                         IIf(record.SecondarySchool = record.PrimarySchool, "", IIf(strSecondaryDepartmentCode.Trim.Length > 0, strSecondaryDepartmentCode.Trim, schoolsDict(record.SecondarySchool).Code)),
                                          hours,
                                          Environment.NewLine)
 
@@ -617,7 +615,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -627,7 +625,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -690,7 +688,7 @@ Namespace BusinessLayer
                                          record.EmplAdp,
                                          record.HoursDict("ST").Amount.ToString("#0.00"),
                                          record.HoursDict("OT").Amount.ToString("#0.00"),
-                                         If(record.SecondarySchool = record.PrimarySchool, "", IIf(department.Trim.Length > 0, department.Trim, schoolsDict(record.PrimarySchool).Code)),
+                                         If(record.SecondarySchool = record.PrimarySchool, "", IIf(department.Trim.Length > 0, department.Trim, schoolsDict(record.SecondarySchool).Code)),
                                          hours,
                                          Environment.NewLine)
                     ' The grouping key is unique within this call, so only entries already in
@@ -730,9 +728,9 @@ Namespace BusinessLayer
             For i = 1 To hours4
                 hoursDict.Add(String.Format("Hours4{0}", i), New AdpHoursRecord("none", 0))
             Next
-            ' String.Compare here is case-sensitive. Only exactly "ZalnevelSSN" puts the SSN in the
+            ' This compare ignores case. Only "ZalnevelSSN" puts the SSN in the
             ' employee field; any other value uses the key.
-            If String.Compare(employeeKey, "ZalnevelSSN") = 0 Then
+            If String.Compare(employeeKey.Trim(), "ZalnevelSSN", True) = 0 Then
                 Return New AdpRecord(companyName, personSsnudfDict(timeCardInfo.PersonID).SSN, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, hoursDict)
             Else
                 Return New AdpRecord(companyName, personSsnudfDict(timeCardInfo.PersonID).Key, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, hoursDict)
@@ -760,7 +758,7 @@ Namespace BusinessLayer
             For i = 1 To hours4
                 hoursDict.Add(String.Format("Hours4{0}", i), New AdpHoursRecord("none", 0))
             Next
-            If String.Compare(employeeKey, "ZalnevelSSN") = 0 Then
+            If String.Compare(employeeKey.Trim(), "ZalnevelSSN", True) = 0 Then
                 Return New DominionRecord(companyName, personSsnudfDict(timeCardInfo.PersonID).SSN, empLastFirst, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, hoursDict)
             Else
                 Return New DominionRecord(companyName, personSsnudfDict(timeCardInfo.PersonID).Key, empLastFirst, timeCardInfo.PrimarySchoolID, timeCardInfo.SchoolID, hoursDict)
@@ -787,7 +785,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -797,7 +795,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -907,7 +905,7 @@ Namespace BusinessLayer
                 Dim adpExtraHours As Dictionary(Of String, String) = iniDictionary("[ADPExtraHours]")
                 'get hour format from ini file
                 Dim temporaryString As String = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
                 End If
                 Dim hours3 As Integer
@@ -917,7 +915,7 @@ Namespace BusinessLayer
                     hours3 = Integer.Parse(temporaryString)
                 End If
                 temporaryString = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", iniDictionary).Trim()
-                If Not IsNumeric(temporaryString) Then
+                If temporaryString.Length > 0 AndAlso Not IsNumeric(temporaryString) Then
                     Throw New System.ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
                 End If
                 Dim hours4 As Integer
@@ -1169,7 +1167,7 @@ Namespace BusinessLayer
 
             ' The builder is allocated with room for 1,000,000 characters up front.
             Dim output As New StringBuilder(1000000)
-            output.AppendFormat("{0},{1}", "PERSONNUM,DATE,TIME,LABORACCOUNT", Environment.NewLine)
+            output.AppendFormat("{0}{1}", "PERSONNUM,DATE,TIME,LABORACCOUNT", Environment.NewLine)
 
             Dim payCodeName As String
             Dim payCodeValue As String
