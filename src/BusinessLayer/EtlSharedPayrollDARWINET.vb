@@ -41,7 +41,7 @@ Public Class EtlSharedPayrollDARWINET
             Dim positionId As String
             Dim paycode As String
 
-            'Hours are consolidated per employee and pay code before output
+            'Hours are consolidated per employee, pay code, school and department before output
             Dim preProcessedTimeCards = PreProcessTimeCards(timeCardSummary, personSsnudfDict)
 
             For Each timeCard As Data.TCSummaryHoursByPayCodeItem In preProcessedTimeCards
@@ -102,10 +102,9 @@ Public Class EtlSharedPayrollDARWINET
             For Each timeCard As Data.TCSummaryHoursByPayCodeItem In timeCardSummary
 
                 ssn = personSsnudfDict(timeCard.PersonID)
-                ' The key is the trimmed SSN key plus the pay code, for example "X9|4". School and
-                ' department are not part of the key, so cards from different schools merge under
-                ' the first card's school and department.
-                summaryKey = ssn.Key.Trim & "|" & timeCard.Paycode
+                ' The key is the trimmed SSN key plus the pay code, school and department, for
+                ' example "X9|4|1|2", so cards from different schools or departments stay apart.
+                summaryKey = ssn.Key.Trim & "|" & timeCard.Paycode & "|" & timeCard.SchoolID & "|" & timeCard.DepartmentID
                 If sumDictionary.ContainsKey(summaryKey) Then
                     sumDictionary(summaryKey).STHours += timeCard.STHours
                     sumDictionary(summaryKey).OTHours += timeCard.OTHours
