@@ -110,8 +110,8 @@ Public NotInheritable Class GLAccount
 
             If Not value.Equals(_description) Then
                 _description = value
-                ' Handlers must match the name "[Description]", brackets included.
-                NotifyPropertyChanged("[Description]")
+                ' Handlers must match the name "Description", without brackets.
+                NotifyPropertyChanged("Description")
             End If
         End Set
     End Property
@@ -329,10 +329,9 @@ Public NotInheritable Class GLAccount
 
     Public Overrides Function Equals(obj As Object) As Boolean
         If obj Is Nothing Then Return False 'The object they are passing in cannot be nothing
-        ' Nothing returns False, but any other type throws InvalidCastException instead of
-        ' returning False.
+        ' Nothing and any other type return False.
         If Not TypeOf obj Is GLAccount Then
-            Throw New InvalidCastException
+            Return False
         End If
 
         Dim tObj As GLAccount = DirectCast(obj, GLAccount)
