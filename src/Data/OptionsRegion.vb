@@ -345,9 +345,9 @@ Public NotInheritable Class OptionsRegion
             dal.AddParameter("@originalValue", commandData.Value)
             dal.AddParameter("@originalSys", commandData.Sys)
 
-            ' The affected-row count is not checked here. Unlike the other record types, zero rows
-            ' changed raises no DBConcurrencyException.
-            dal.ExecuteNonQuery()
+            ' Zero rows changed means the record was altered or removed since it was loaded. The
+            ' exception skips CommitTransaction.
+            If (dal.ExecuteNonQuery = 0) Then Throw New System.Data.DBConcurrencyException
             dal.CommitTransaction()
         End Using
     End Sub ' DataUpdate
@@ -399,13 +399,13 @@ Public NotInheritable Class OptionsRegion
         End If
 
         If TypeOf obj Is OptionsRegion = False Then
-            Throw New InvalidCastException
+            Return False
         End If
 
         Dim compare As OptionsRegion = CType(obj, OptionsRegion)
 
-        ' Uses the VB = operator, so a Nothing Value equals "". Passing another type throws
-        ' InvalidCastException instead of returning False.
+        ' Uses the VB = operator, so a Nothing Value equals "". Passing another type returns
+        ' False.
         Return (Me.OptionsRegionId = compare.OptionsRegionId) AndAlso _
                (Me.OptionsDefaultId = compare.OptionsDefaultId) AndAlso _
                (Me.RegionId = compare.RegionId) AndAlso _
