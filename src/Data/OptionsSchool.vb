@@ -261,7 +261,8 @@ Public NotInheritable Class OptionsSchool
             dalSession.AddParameter("@originalValue", originalData.Value)
             dalSession.AddParameter("@originalSys", originalData.Sys)
 
-            dalSession.ExecuteNonQuery()
+            Dim result = dalSession.ExecuteNonQuery()
+            If result = 0 Then Throw New DBConcurrencyException
 
             ' Commit the transaction.
             dalSession.CommitTransaction()
@@ -290,10 +291,10 @@ Public NotInheritable Class OptionsSchool
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         If obj Is Nothing Then Return False
-        ' Other types throw InvalidCastException instead of returning False. Every field counts,
+        ' Other types return False. Every field counts,
         ' including the id, so two records with id 0 and the same values compare equal. With the
         ' VB string =, a Nothing Value equals an empty string.
-        If Not TypeOf obj Is OptionsSchool Then Throw New InvalidCastException
+        If Not TypeOf obj Is OptionsSchool Then Return False
         Dim l As OptionsSchool = CType(obj, OptionsSchool)
         If Me.OptionsSchoolId = l.OptionsSchoolId AndAlso _
                 Me.OptionsDefaultId = l.OptionsDefaultId AndAlso _
