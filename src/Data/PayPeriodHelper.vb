@@ -309,6 +309,8 @@ Public NotInheritable Class PayPeriodHelper
                 returnList.Add(startDateDatabase.ToString("dd MMM yyyy") & "|" & endDateDatabase.ToString("dd MMM yyyy"))
             ElseIf startDate <= endDateDatabase And endDateDatabase <= endDate Then
                 returnList.Add(startDateDatabase.ToString("dd MMM yyyy") & "|" & endDateDatabase.ToString("dd MMM yyyy"))
+            ElseIf startDateDatabase <= startDate And endDate <= endDateDatabase Then
+                returnList.Add(startDateDatabase.ToString("dd MMM yyyy") & "|" & endDateDatabase.ToString("dd MMM yyyy"))
             End If
         Next
 
@@ -399,7 +401,7 @@ Public NotInheritable Class PayPeriodHelper
         Dim returnList As New List(Of String)
 
         'make sure that the pay period hasn't been started for earlier dates
-        GetPayPeriods(regionID)
+        _PayPeriodList = GetPayperiodRange(regionID, New DateTime(keyDate.Year - 2, 1, 1), New DateTime(keyDate.Year + 2, 12, 31))
 
         Dim counter As Integer = 0
         Dim payperiodStartDate As DateTime
@@ -416,8 +418,8 @@ Public NotInheritable Class PayPeriodHelper
             End If
         Next
 
-        ' keyDate needs three periods before it and one after inside the window, or the index
-        ' throws ArgumentOutOfRangeException.
+        ' The window spans two years either side of keyDate's year, so three periods before it
+        ' and one after lie inside it.
         For i As Integer = counter - 3 To counter + 1
 
             ParsePayPeriodString(_PayPeriodList(i), payperiodStartDate, payperiodEndDate)
