@@ -59,7 +59,7 @@ Namespace Data
                 If value Is Nothing Then value = ""
                 If Not value.Equals(_description) Then
                     _description = value.Trim()
-                    NotifyPropertyChanged("[Description]")
+                    NotifyPropertyChanged("Description")
                 End If
             End Set
         End Property
@@ -210,7 +210,7 @@ Namespace Data
                 Return False
             End If
             If TypeOf (obj) Is UserDefinedField = False Then
-                Throw New InvalidCastException
+                Return False
             End If
             Dim other As UserDefinedField = DirectCast(obj, UserDefinedField)
             Return (Me.UserDefinedFieldId = other.UserDefinedFieldId AndAlso
