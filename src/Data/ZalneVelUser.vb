@@ -122,7 +122,7 @@ Namespace Data
 
                 If (value.Equals(_username) = False) Then
                     _username = value
-                    Me.NotifyPropertyChanged("UserName")
+                    Me.NotifyPropertyChanged("Username")
                 End If
             End Set
         End Property
@@ -477,15 +477,14 @@ Namespace Data
         ''' </param>
         ''' -----------------------------------------------------------------------------
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            ' Nothing gives False, but any other type throws InvalidCastException instead of
-            ' returning False. The VB = operator treats Nothing and "" as equal, so an unset Title
-            ' matches an empty one. Name fields are not compared.
+            ' Nothing and any other type give False. The VB = operator treats Nothing and "" as
+            ' equal, so an unset Title matches an empty one. Name fields are not compared.
             If (obj Is Nothing) Then
                 Return False
             End If
 
             If TypeOf obj Is ZalneVelUser = False Then
-                Throw New InvalidCastException
+                Return False
             End If
 
             Dim compare As ZalneVelUser = CType(obj, ZalneVelUser)
