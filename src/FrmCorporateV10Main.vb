@@ -43,11 +43,12 @@ Friend NotInheritable Class FrmCorporateV10Main
     End Sub
 
     ''' <summary>
-    ''' Releases the single-user lock on every close, including closes after startup errors.
+    ''' Releases the single-user lock on every close while this window holds it, including closes
+    ''' after startup errors.
     ''' </summary>
     Private Sub FrmCorporateV10Main_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
-        ClearCorpOrgStatus()
+        If ownsCorpOrgLock Then ClearCorpOrgStatus()
 
 
     End Sub
@@ -57,7 +58,11 @@ Friend NotInheritable Class FrmCorporateV10Main
     ''' </summary>
     Private Sub FrmDriver_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            If IsCorpOrgInUse() Then Close()
+            If IsCorpOrgInUse() Then
+                Close()
+                Return
+            End If
+            ownsCorpOrgLock = True
 
             SetSharedConfigurationPath()
 
@@ -445,6 +450,7 @@ Friend NotInheritable Class FrmCorporateV10Main
     End Sub
 
     Dim iniDictionary As New Dictionary(Of String, Dictionary(Of String, String))
+    Private ownsCorpOrgLock As Boolean
 #End Region
 
 #Region "Screen Lock"
@@ -468,6 +474,7 @@ Friend NotInheritable Class FrmCorporateV10Main
                 ' Errors are ignored so the lock screen still appears when the status cannot be
                 ' written.
                 ClearCorpOrgStatus()
+                ownsCorpOrgLock = False
             Catch
                 ' ignored 
             End Try
@@ -489,6 +496,12 @@ Friend NotInheritable Class FrmCorporateV10Main
             End If
 
             _formLoop.RestoreOpenFormPositions()
+
+            Try
+                ownsCorpOrgLock = Not IsCorpOrgInUse()
+            Catch
+                ' ignored 
+            End Try
             Return
         End If
 

@@ -47,7 +47,7 @@ Public Class LockScreenTests
             Assert.Equal(1, splashesAfterSecondLock)
             Assert.True(splashAfterSecondLock.Contains(Screen.PrimaryScreen.Bounds), "The splash no longer covers the screen: " & splashAfterSecondLock.ToString())
             Assert.Equal(home, other.Location)
-            Assert.Equal("open", CorpOrgStatus())
+            Assert.StartsWith("1|", CorpOrgStatus())
         Finally
             other.Close()
             main.Close()
