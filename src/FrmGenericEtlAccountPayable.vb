@@ -94,8 +94,7 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
     End Sub
 
     ''' <summary>
-    ''' This handler has no Catch. After Finally restores the controls, any error propagates out of
-    ''' the handler.
+    ''' Errors are displayed by the Catch, and Finally restores the controls.
     ''' </summary>
     Private Sub BtnUnreconcile_Click(sender As Object, e As EventArgs) Handles BtnUnreconcile.Click
 
@@ -137,6 +136,10 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
                                 endDate.ToShortDateString)
             MessageBox.Show(str, "Success ", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
+        Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            Support.ExceptionHelper.DisplayException("Error", ex, Me.Name, "BtnUnreconcile_Click", "", False)
+
         Finally
             Me.Cursor = Cursors.Default
             BtnExit.Enabled = True
@@ -154,8 +157,15 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
 
     Private Sub Cbx_Schools_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cbx_Schools.SelectedIndexChanged
 
-        UpdateScreenOnSchoolChange()
-        SetupCbs_PeriodEndingDate()
+        Try
+            UpdateScreenOnSchoolChange()
+            SetupCbs_PeriodEndingDate()
+
+        Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            Support.ExceptionHelper.DisplayException("Error", ex, Me.Name, "Cbx_Schools_SelectedIndexChanged", "", False)
+
+        End Try
 
     End Sub
 
@@ -296,7 +306,7 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
                         ' The filename and the B row come from the school's first payment. For
                         ' example, code "015" and 31 Jan 2024 give AP01501312024.del.
                         outputFilename = TB_OutputFolder.Text.Trim & "\" & "AP" & ap.SchoolCodeShort & enddate.ToString("MMddyyyy") & ".del"
-                        bufferFile.AppendFormat("B;;;{0} {1};;401;0;;;{1};CNI;;0;;0;;;", ap.SchoolCodeLong, enddate.ToString("MM/dd/yy"))
+                        bufferFile.AppendFormat("B;;;{0} {1};;401;0;;;{1};CNI;;0;;0;;;", ap.SchoolCodeLong, enddate.ToString("MM/dd/yy", System.Globalization.CultureInfo.InvariantCulture))
 
                         isVendorHeaderRowPending = False
                     End If
@@ -357,7 +367,7 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
         If _iniDictionary.ContainsKey(sectionHeader) Then
             ' Folders are compared case-insensitively, and the file is written only when a folder
             ' is new or has changed.
-            If String.Compare(_iniDictionary(sectionHeader).Item("folder").Trim, TB_OutputFolder.Text.Trim, True) <> 0 Then
+            If Not _iniDictionary(sectionHeader).ContainsKey("folder") OrElse String.Compare(_iniDictionary(sectionHeader).Item("folder").Trim, TB_OutputFolder.Text.Trim, True) <> 0 Then
                 _iniDictionary(sectionHeader).Item("folder") = TB_OutputFolder.Text.Trim
                 updateToConfig = True
             End If
@@ -528,6 +538,7 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
                 Next
 
                 If Cbx_PeriodEndingDate.Items.Count > 0 Then
+                    Cbx_PeriodEndingDate.SelectedIndex = Cbx_PeriodEndingDate.Items.Count - 1
                     ' This picks the period just before the first one that ends after today, which
                     ' is the latest period that has already ended.
                     For x As Integer = 0 To Cbx_PeriodEndingDate.Items.Count - 1
@@ -542,10 +553,9 @@ Friend NotInheritable Class FrmGenericEtlAccountPayable
                 End If
 
                 ' fall back to first item if not selected above
-                If Cbx_PeriodEndingDate.SelectedIndex = -1 AndAlso Cbx_PeriodEndingDate.Items.Count > 1 Then
-                    ' This is reached when every period has already ended or the first one is
-                    ' still open. The oldest period is then selected, but only when there are at
-                    ' least two items.
+                If Cbx_PeriodEndingDate.SelectedIndex = -1 AndAlso Cbx_PeriodEndingDate.Items.Count > 0 Then
+                    ' This is reached when the first period is still open. The oldest period is
+                    ' then selected.
                     Cbx_PeriodEndingDate.SelectedIndex = 0
                 End If
 
