@@ -148,8 +148,12 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
     ''' Both calls do nothing until Load has finished listing the regions.
     ''' </summary>
     Private Sub CbxRegionsSelectedIndexChanged(sender As Object, e As EventArgs) Handles CbxRegions.SelectedIndexChanged
-        UpdateScreenOnRegionChange()
-        SetupCbsPeriodEndingDate()
+        Try
+            UpdateScreenOnRegionChange()
+            SetupCbsPeriodEndingDate()
+        Catch ex As Exception
+            ExceptionHelper.DisplayException("Error", ex, Me.Name, "CbxRegionsSelectedIndexChanged", "", False)
+        End Try
     End Sub
 
 #End Region
@@ -886,10 +890,10 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
                 'now set default to the period before the first date after today 
 
                 If CbxPeriodEndingDate.Items.Count > 0 Then
-                    ' Selects the item just before the first one that ends after today. If the
-                    ' first item already ends after today, this sets -1. If every period has
-                    ' ended, nothing is set. In both cases the check below falls back to index 0,
-                    ' which is the oldest period.
+                    CbxPeriodEndingDate.SelectedIndex = CbxPeriodEndingDate.Items.Count - 1
+                    ' Selects the item just before the first one that ends after today. If every
+                    ' period has ended, the last one stays selected. If the first item already
+                    ' ends after today, this sets -1 and the check below falls back to index 0.
                     For i As Integer = 0 To CbxPeriodEndingDate.Items.Count - 1
                         cbItem = CType(CbxPeriodEndingDate.Items(i), ComboBoxItem)
                         If Date.Parse(cbItem.Text) > Today Then
@@ -964,8 +968,11 @@ Friend NotInheritable Class FrmGenericEtlGeneralLedger
     Private Sub BtnDate_Click(sender As Object, e As EventArgs) Handles BtnDate.Click
         Using dateForm = New FrmDateRange()
             Dim cbItem As ComboBoxItem = CType(CbxPeriodEndingDate.SelectedItem, ComboBoxItem)
+            If cbItem Is Nothing Then
+                Exit Sub
+            End If
 
-            ' Value is the start and Text is the end. An item must be selected at this point.
+            ' Value is the start and Text is the end. With no item selected the dialog is not shown.
             dateForm.DTPStart.Value = Date.Parse(cbItem.Value)
             dateForm.DTPEnd.Value = Date.Parse(cbItem.Text)
 
