@@ -105,11 +105,17 @@ Friend NotInheritable Class FrmGenericEtlOperations
     End Sub
 
     Private Sub CbxRegionsSelectedIndexChanged(sender As Object, e As EventArgs) Handles Cbx_Regions.SelectedIndexChanged
-        Cursor = Cursors.WaitCursor
-        Application.DoEvents()
-        UpdateScreenOnRegionChange()
-        Cursor = Cursors.Default
-        Application.DoEvents()
+        Try
+            Cursor = Cursors.WaitCursor
+            Application.DoEvents()
+            UpdateScreenOnRegionChange()
+            SetupCbsPeriodEndingDate()
+        Catch ex As Exception
+            ExceptionHelper.DisplayException("Error", ex, Name, "CbxRegionsSelectedIndexChanged", "", False)
+        Finally
+            Cursor = Cursors.Default
+            Application.DoEvents()
+        End Try
     End Sub
 
     Private Sub BtnFoldersClick(sender As Object, e As EventArgs) Handles BtnFolders.Click
@@ -537,11 +543,11 @@ Friend NotInheritable Class FrmGenericEtlOperations
                     Next
 
                     If Cbx_PeriodEndingDate.Items.Count > 0 Then
+                        Cbx_PeriodEndingDate.SelectedIndex = Cbx_PeriodEndingDate.Items.Count - 1
                         For i As Integer = 0 To Cbx_PeriodEndingDate.Items.Count - 1
                             item = DirectCast(Cbx_PeriodEndingDate.Items(i), ComboBoxItem)
                             ' This selects the period just before the first one that ends after
-                            ' today. If the very first item already ends after today, or every
-                            ' period has ended, nothing is selected here.
+                            ' today. If every period has ended, the last one stays selected.
                             If Date.Parse(item.Text) > Today Then
                                 Cbx_PeriodEndingDate.SelectedIndex = i - 1
                                 Exit For
@@ -550,9 +556,8 @@ Friend NotInheritable Class FrmGenericEtlOperations
                     Else
                         Cbx_PeriodEndingDate.Text = ""
                     End If
-                    ' The fallback to the first item only applies when there are at least two
-                    ' items.
-                    If Cbx_PeriodEndingDate.SelectedIndex = -1 AndAlso Cbx_PeriodEndingDate.Items.Count > 1 Then Cbx_PeriodEndingDate.SelectedIndex = 0
+                    ' Falls back to the first item when the first period is still open.
+                    If Cbx_PeriodEndingDate.SelectedIndex = -1 AndAlso Cbx_PeriodEndingDate.Items.Count > 0 Then Cbx_PeriodEndingDate.SelectedIndex = 0
                 Case Else
                     ' During Load, this is caught and the form closes. DAILY is also accepted
                     ' above.
@@ -583,8 +588,10 @@ Friend NotInheritable Class FrmGenericEtlOperations
         Using datePrompt As New FrmDateRange
             Dim selectedItem = DirectCast(Cbx_PeriodEndingDate.SelectedItem, ComboBoxItem)
 
-            datePrompt.DTPStart.Value = Date.Parse(selectedItem.Value)
-            datePrompt.DTPEnd.Value = Date.Parse(selectedItem.Text)
+            If selectedItem IsNot Nothing Then
+                datePrompt.DTPStart.Value = Date.Parse(selectedItem.Value)
+                datePrompt.DTPEnd.Value = Date.Parse(selectedItem.Text)
+            End If
 
             ' Any result other than Yes rebuilds the list from the settings file, which discards
             ' an earlier custom range.
