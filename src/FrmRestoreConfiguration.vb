@@ -162,6 +162,7 @@ Friend NotInheritable Class FrmRestoreConfiguration
     Private Sub ContextMenuItemCopy_Click(sender As Object, e As EventArgs) Handles ContextMenuItemCopy.Click
         Try
             Dim selectedText As String = RichTextBox1.SelectedText
+            If String.IsNullOrEmpty(selectedText) Then Exit Sub
             My.Computer.Clipboard.SetText(selectedText)
 
         Catch ex As Exception
@@ -247,9 +248,9 @@ Friend NotInheritable Class FrmRestoreConfiguration
         If _listItems.Count <> 1 Then ss = "s"
         LblCount.Text = String.Format("You have {0} configuration{1} saved.", _listItems.Count, ss)
         ConfigurationBindingSource1.DataSource = New SortableBindingList(Of Data.Configuration)(_listItems)
-        ' Both buttons are enabled again after every reload.
-        BtnDelete.Enabled = True
-        BtnRestore.Enabled = True
+        ' Both buttons are enabled after a reload only while the list has rows.
+        BtnDelete.Enabled = _listItems.Count > 0
+        BtnRestore.Enabled = _listItems.Count > 0
     End Sub
     Private Sub LoadData()
         RefreshDataOnly()
