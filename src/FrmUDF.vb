@@ -21,6 +21,8 @@ Friend NotInheritable Class FrmUDF
             Dim result = MessageBox.Show("There are unsaved changes. Save Now?", "Save Changes", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If result = DialogResult.Yes Then
                 SaveAll()
+                ' Save stays enabled when SaveAll did not save, so the form stays open.
+                If BtnSave.Enabled Then e.Cancel = True
             ElseIf result = DialogResult.Cancel Then
                 e.Cancel = True
             End If
@@ -52,6 +54,7 @@ Friend NotInheritable Class FrmUDF
 
     Private Sub BtnDelete_Click(sender As Object, e As EventArgs) Handles BtnDelete.Click
         Try
+            If DGView.CurrentRow Is Nothing Then Return
             Dim ndx = DGView.CurrentRow.Index
             ' Column 0 is the hidden ColPrimaryKey.
             Dim uId = CInt(DGView.Item(0, ndx).Value)
@@ -91,8 +94,8 @@ Friend NotInheritable Class FrmUDF
     Private Sub BtnDown_Click(sender As Object, e As EventArgs) Handles BtnDown.Click
         Try
             If DGView.RowCount < 2 Then Return
-            If DGView.CurrentRow.Index = DGView.NewRowIndex Then Return
             If DGView.CurrentRow Is Nothing Then Return
+            If DGView.CurrentRow.Index = DGView.NewRowIndex Then Return
             Dim rowNum = DGView.CurrentRow.Index
             ' Rows.Count includes the new-row placeholder, so the last data row is at Count - 2.
             ' For example, with 3 data rows the count is 4, and row 2 cannot move down.
@@ -293,8 +296,8 @@ Friend NotInheritable Class FrmUDF
 
     Private Sub SaveAll()
         ' When a name is duplicated, nothing is saved and a message is shown.
-        If Not ValidData() Then Exit Sub
         DGView.EndEdit()
+        If Not ValidData() Then Exit Sub
         If _udfInstructions.IsDirty Then _udfInstructions.Save()
         For Each thisUDF As UserDefinedField In UserDefinedFieldBindingSource
             If thisUDF.IsDirty OrElse thisUDF.IsNew Then thisUDF.Save()
