@@ -88,7 +88,7 @@ Public MustInherit Class Collection(Of T As DataType)
 
         For i As Integer = 0 To count - 1
             Dim item As T = MyBase.Item(i)
-            If (prop.GetValue(item).Equals(key) = True) Then
+            If (Object.Equals(prop.GetValue(item), key) = True) Then
                 Return i
             End If
         Next
@@ -230,13 +230,14 @@ Public MustInherit Class Collection(Of T As DataType)
             For Each item As T In li
                 If (item.IsNew = True) Then
                     ' Only new items are removed, and edited existing items keep their values.
-                    ' Removing through Items raises no ListChanged event.
+                    ' Removing through Items raises no ListChanged event, so one Reset follows.
                     Me.Items.RemoveAt(Me.Items.IndexOf(item))
                 End If
             Next
         End SyncLock
 
-        Me.SetDirty(False)
+        Me.SetDirty(Me.ForceDirtyCheck())
+        Me.OnListChanged(_resetEvent)
     End Sub
 
 #End Region
@@ -273,8 +274,8 @@ Public MustInherit Class Collection(Of T As DataType)
             End Using
         End SyncLock
 
-        ' Cleared only after the commit. Clearing Items directly raises no ListChanged event.
-        Me.Items.Clear()
+        ' Cleared only after the commit. Clear raises a Reset so bound controls refresh.
+        Me.Clear()
         Me.SetDirty(False)
     End Sub
 
