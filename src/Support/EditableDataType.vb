@@ -83,7 +83,7 @@ Public MustInherit Class EditableDataType
     End Sub
 
     Protected Friend Sub StoreLoadedData()
-        _originallyLoadedData = Me.LoadedData
+        _originallyLoadedData = Me.Clone()
     End Sub
 
     Protected Friend Sub StoreLoadedData(ByVal loadedData As Object)
