@@ -186,7 +186,7 @@ Public Class INI_SharedFileHander
         Dim fi As New IO.FileInfo(iniFilePath)
         ' The read-only flag is cleared before the empty check, so an empty dictionary still
         ' leaves the file writable but otherwise untouched.
-        If fi.IsReadOnly Then
+        If fi.Exists AndAlso fi.IsReadOnly Then
             fi.IsReadOnly = False
         End If
 
