@@ -147,17 +147,17 @@ Public NotInheritable Class TimeCardRounder
         If roundTypeIn.Equals("Forward", StringComparison.OrdinalIgnoreCase) Then
             increment = 1
         ElseIf roundTypeIn.Equals("Closest", StringComparison.OrdinalIgnoreCase) Then
-            ' The closest direction is decided against a 15-minute grid. E.g. 8:07 is 487 minutes,
+            ' The closest direction is decided against the interval's grid. E.g. with interval 15, 8:07 is 487 minutes,
             ' and Fix(32.47 + 0.5) * 15 = 480, which is below 487, so it steps back. 8:08 gives
             ' 495 and steps forward.
             Dim ts As TimeSpan = New TimeSpan(rawDateTime.Hour, rawDateTime.Minute, 0)
 
-            If CInt(Fix(ts.TotalMinutes / 15 + 0.5)) * 15 >= ts.TotalMinutes Then
+            If CInt(Fix(ts.TotalMinutes / Int32.Parse(roundTimeIn) + 0.5)) * Int32.Parse(roundTimeIn) >= ts.TotalMinutes Then
                 increment = 1
             Else
                 increment = -1
             End If
-        ElseIf roundTypeIn.Equals("Back", StringComparison.OrdinalIgnoreCase) Then
+        ElseIf roundTypeIn.StartsWith("Back", StringComparison.OrdinalIgnoreCase) Then
             increment = -1
         End If
 
@@ -273,8 +273,8 @@ Public NotInheritable Class TimeCardRounder
             retOutMinutes = CInt(Math.Ceiling(arg1) * _roundOutMinutes)
         End If
 
-        ' Exactly 1440 becomes minute 0 of the next day.
-        If retOutMinutes = 1440 Then
+        ' A result at or past 1440 becomes minute 0 of the next day.
+        If retOutMinutes >= 1440 Then
             retOutDate = DateAdd(DateInterval.Day, 1, outDate)
             retOutMinutes = 0
         Else
