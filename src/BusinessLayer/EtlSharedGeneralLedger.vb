@@ -68,10 +68,10 @@ Public Class EtlSharedGeneralLedger
 						' A negative total is moved to the other column as a positive amount. For
 						' example, credits of -25.00 become debits of 25.00 and credits of 0.00.
 						If dblCredits < 0 Then
-							dblDebits = Math.Abs(dblCredits)
+							dblDebits += Math.Abs(dblCredits)
 							dblCredits = 0
 						ElseIf dblDebits < 0 Then
-							dblCredits = Math.Abs(dblDebits)
+							dblCredits += Math.Abs(dblDebits)
 							dblDebits = 0
 						End If
 
@@ -127,10 +127,10 @@ Public Class EtlSharedGeneralLedger
 				End If
 
 				If dblCredits < 0 Then
-					dblDebits = Math.Abs(dblCredits)
+					dblDebits += Math.Abs(dblCredits)
 					dblCredits = 0
 				ElseIf dblDebits < 0 Then
-					dblCredits = Math.Abs(dblDebits)
+					dblCredits += Math.Abs(dblDebits)
 					dblDebits = 0
 				End If
 

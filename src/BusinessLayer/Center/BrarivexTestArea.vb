@@ -462,14 +462,14 @@ Public Class BrarivexTestArea
                         glNumber = acctCrossRef(glNumber.ToLower())
                     End If
 
-                    ' A negative credit total replaces the debit value and credits become zero,
+                    ' A negative credit total is added to the debit value and credits become zero,
                     ' and the reverse for negative debits. Example: credits of -250 give debits
                     ' 250 and credits 0.
                     If credits < 0 Then
-                        debits = Math.Abs(credits)
+                        debits += Math.Abs(credits)
                         credits = 0D
                     ElseIf debits < 0 Then
-                        credits = Math.Abs(debits)
+                        credits += Math.Abs(debits)
                         debits = 0D
                     End If
 
@@ -511,10 +511,10 @@ Public Class BrarivexTestArea
                 End If
 
                 If credits < 0 Then
-                    debits = Math.Abs(credits)
+                    debits += Math.Abs(credits)
                     credits = 0D
                 ElseIf debits < 0 Then
-                    credits = Math.Abs(debits)
+                    credits += Math.Abs(debits)
                     debits = 0D
                 End If
 

@@ -449,10 +449,10 @@ Public Class Center1001834215
                     ' A negative net moves to the other column. For example, debits of -50 with
                     ' credits of 0 become credits of 50 and debits of 0.
                     If debitsTotal < 0 Then
-                        creditTotal = Math.Abs(debitsTotal)
+                        creditTotal += Math.Abs(debitsTotal)
                         debitsTotal = 0
                     ElseIf creditTotal < 0 Then
-                        debitsTotal = Math.Abs(creditTotal)
+                        debitsTotal += Math.Abs(creditTotal)
                         creditTotal = 0
                     End If
 
@@ -497,10 +497,10 @@ Public Class Center1001834215
                     glAcctNumber = crossRefDict.Item(glAcctNumber.ToLower)
                 End If
                 If debitsTotal < 0 Then
-                    creditTotal = Math.Abs(debitsTotal)
+                    creditTotal += Math.Abs(debitsTotal)
                     debitsTotal = 0
                 ElseIf creditTotal < 0 Then
-                    debitsTotal = Math.Abs(creditTotal)
+                    debitsTotal += Math.Abs(creditTotal)
                     creditTotal = 0
                 End If
 

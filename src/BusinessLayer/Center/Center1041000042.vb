@@ -112,10 +112,10 @@ Namespace BusinessLayer.Center
 
                         'Change so before writing the record all credits are positive and debits negative
                         If debit < 0 Then
-                            credit = Math.Abs(debit)
+                            credit += Math.Abs(debit)
                             debit = 0
                         ElseIf credit < 0 Then
-                            debit = Math.Abs(credit)
+                            debit += Math.Abs(credit)
                             credit = 0
                         End If
 
@@ -171,10 +171,10 @@ Namespace BusinessLayer.Center
 
                     'Change so before writing the record all credits are positive and debits negative
                     If debit < 0 Then
-                        credit = Math.Abs(debit)
+                        credit += Math.Abs(debit)
                         debit = 0
                     ElseIf credit < 0 Then
-                        debit = Math.Abs(credit)
+                        debit += Math.Abs(credit)
                         credit = 0
                     End If
                     If debit <> 0 OrElse credit <> 0 Then

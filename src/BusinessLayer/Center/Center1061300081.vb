@@ -433,10 +433,10 @@ Namespace BusinessLayer.Center
                         ' example, credits that sum to -25.00 are written as a debit of 25.00 and
                         ' a credit of 0.00.
                         If creditAmount < 0D Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0D
                         ElseIf debitAmount < 0D Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0D
                         End If
 
@@ -476,10 +476,10 @@ Namespace BusinessLayer.Center
                         glNumber = crossRefDictionary(glNumber.ToLower)
                     End If
                     If creditAmount < 0D Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0D
                     ElseIf debitAmount < 0D Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0D
                     End If
                     If creditAmount <> 0D OrElse debitAmount <> 0D Then

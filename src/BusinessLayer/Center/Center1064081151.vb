@@ -521,17 +521,17 @@ Namespace BusinessLayer.Center
                             currentGLAcct = iniSecondaryGLAccountDictionary(currentGLAcct.ToLower)
                         End If
 
-                        ' Only one side is folded over. A negative credit total replaces the debit
+                        ' Only one side is folded over. A negative credit total is added to the debit
                         ' total as a positive amount: credit -125.40 becomes debit 125.40 and
                         ' credit 0. A negative debit is handled the same way in reverse.
                         If currentGLCreditNumber < 0 Then
                             ' GL is negative number
-                            currentGLDebitNumber = Math.Abs(currentGLCreditNumber)
+                            currentGLDebitNumber += Math.Abs(currentGLCreditNumber)
                             ' Set Credit amount to 0
                             currentGLCreditNumber = 0
                         ElseIf currentGLDebitNumber < 0 Then
                             ' GL is negative number
-                            currentGLCreditNumber = Math.Abs(currentGLDebitNumber)
+                            currentGLCreditNumber += Math.Abs(currentGLDebitNumber)
                             ' Set Debit amount to 0
                             currentGLDebitNumber = 0
                         End If
@@ -579,12 +579,12 @@ Namespace BusinessLayer.Center
 
                     If currentGLCreditNumber < 0 Then
                         ' GL is negative number
-                        currentGLDebitNumber = Math.Abs(currentGLCreditNumber)
+                        currentGLDebitNumber += Math.Abs(currentGLCreditNumber)
                         ' Set Credit amount to 0
                         currentGLCreditNumber = 0
                     ElseIf currentGLDebitNumber < 0 Then
                         ' GL is negative number
-                        currentGLCreditNumber = Math.Abs(currentGLDebitNumber)
+                        currentGLCreditNumber += Math.Abs(currentGLDebitNumber)
                         ' Set Debit amount to 0
                         currentGLDebitNumber = 0
                     End If

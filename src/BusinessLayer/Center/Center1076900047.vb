@@ -580,11 +580,11 @@ Namespace BusinessLayer.Center
 
                         ' If CreditAmount Negative, then Debit
                         If creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0.0D
                         ElseIf debitAmount < 0 Then
                             ' If DebitAmount Negative, then Credit
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0.0D
                         End If
 
@@ -632,10 +632,10 @@ Namespace BusinessLayer.Center
 
                     ' Flip the values
                     If creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.0D
                     ElseIf debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0.0D
                     End If
 

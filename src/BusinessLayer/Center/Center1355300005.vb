@@ -488,14 +488,14 @@ Namespace BusinessLayer.Center
                             currentAcctNumInfo = glAcctDictionary(currentAcctNumInfo.ToLower())
                         End If
 
-                        ' A negative credit total replaces the debit total and credit becomes
+                        ' A negative credit total is added to the debit total and credit becomes
                         ' zero; otherwise a negative debit moves to credit. Debit 50 with credit
-                        ' -20 is written as debit 20, credit 0.
+                        ' -20 is written as debit 70, credit 0.
                         If creditTotal < 0D Then
-                            debitTotal = Math.Abs(creditTotal)
+                            debitTotal += Math.Abs(creditTotal)
                             creditTotal = 0D
                         ElseIf debitTotal < 0D Then
-                            creditTotal = Math.Abs(debitTotal)
+                            creditTotal += Math.Abs(debitTotal)
                             debitTotal = 0D
                         End If
                         ' Groups that net to zero on both sides are not written.
@@ -531,10 +531,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditTotal < 0D Then
-                        debitTotal = Math.Abs(creditTotal)
+                        debitTotal += Math.Abs(creditTotal)
                         creditTotal = 0D
                     ElseIf debitTotal < 0D Then
-                        creditTotal = Math.Abs(debitTotal)
+                        creditTotal += Math.Abs(debitTotal)
                         debitTotal = 0D
                     End If
                     If creditTotal <> 0D OrElse debitTotal <> 0D Then

@@ -428,10 +428,10 @@ Public Class Center1401100041
 							' A negative debit total moves to credits as a positive amount. For
 							' example, debits -250.00 becomes credits 250.00 and debits 0. The
 							' ElseIf does the reverse for a negative credit total.
-							credits = Math.Abs(debits)
+							credits += Math.Abs(debits)
 							debits = 0
 						ElseIf credits < 0 Then
-							debits = Math.Abs(credits)
+							debits += Math.Abs(credits)
 							credits = 0
 						End If
 
@@ -480,10 +480,10 @@ Public Class Center1401100041
 				End If
 
 				If debits < 0 Then
-					credits = Math.Abs(debits)
+					credits += Math.Abs(debits)
 					debits = 0
 				ElseIf credits < 0 Then
-					debits = Math.Abs(credits)
+					debits += Math.Abs(credits)
 					credits = 0
 				End If
 

@@ -283,10 +283,10 @@ Namespace BusinessLayer.Center
                         ' A negative total is moved to the other column as a positive amount.
                         ' Example: to = -25.00 gives from = 25.00 and to = 0.
                         If toAmount < 0 Then
-                            fromAmount = Math.Abs(toAmount)
+                            fromAmount += Math.Abs(toAmount)
                             toAmount = 0
                         ElseIf fromAmount < 0 Then
-                            toAmount = Math.Abs(fromAmount)
+                            toAmount += Math.Abs(fromAmount)
                             fromAmount = 0
                         End If
 
@@ -331,10 +331,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If toAmount < 0 Then
-                        fromAmount = Math.Abs(toAmount)
+                        fromAmount += Math.Abs(toAmount)
                         toAmount = 0
                     ElseIf fromAmount < 0 Then
-                        toAmount = Math.Abs(fromAmount)
+                        toAmount += Math.Abs(fromAmount)
                         fromAmount = 0
                     End If
 

@@ -151,11 +151,11 @@ Namespace BusinessLayer.Center
 
                             If Credit < 0 Then
 
-                                Debit = Math.Abs(Credit)
+                                Debit += Math.Abs(Credit)
                                 Credit = 0.00D
                             ElseIf Debit < 0 Then
 
-                                Credit = Math.Abs(Debit)
+                                Credit += Math.Abs(Debit)
                                 Debit = 0.00D
 
                             End If
@@ -237,13 +237,13 @@ Namespace BusinessLayer.Center
 
                     If Credit < 0 Then
 
-                        Debit = Math.Abs(Credit)
+                        Debit += Math.Abs(Credit)
                         Credit = 0.00D
 
 
                     ElseIf Debit < 0 Then
 
-                        Credit = Math.Abs(Debit)
+                        Credit += Math.Abs(Debit)
                         Debit = 0.00D
 
                     End If

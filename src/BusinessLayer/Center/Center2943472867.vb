@@ -367,10 +367,10 @@ Namespace BusinessLayer.Center
                         End If
 
                         If (debitAmount < 0) Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0
                         ElseIf (creditAmount < 0) Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0
                         End If
 
@@ -398,10 +398,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If (debitAmount < 0) Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0
                     ElseIf (creditAmount < 0) Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0
                     End If
 

@@ -471,10 +471,10 @@ Public Class Center4401295702
                     ' side and zero on its own. For example, credits of -20 become a debit of 20
                     ' with credit 0.
                     If rendaDexCredits < 0 Then
-                        rendaDexDebits = Math.Abs(rendaDexCredits)
+                        rendaDexDebits += Math.Abs(rendaDexCredits)
                         rendaDexCredits = 0D
                     ElseIf rendaDexDebits < 0 Then
-                        rendaDexCredits = Math.Abs(rendaDexDebits)
+                        rendaDexCredits += Math.Abs(rendaDexDebits)
                         rendaDexDebits = 0D
 
                     End If
@@ -509,10 +509,10 @@ Public Class Center4401295702
                     rendadexGLNumber = iniDictionary(rendadexGLNumber.ToLower)
                 End If
                 If rendaDexCredits < 0 Then
-                    rendaDexDebits = Math.Abs(rendaDexCredits)
+                    rendaDexDebits += Math.Abs(rendaDexCredits)
                     rendaDexCredits = 0D
                 ElseIf rendaDexDebits < 0 Then
-                    rendaDexCredits = Math.Abs(rendaDexDebits)
+                    rendaDexCredits += Math.Abs(rendaDexDebits)
                     rendaDexDebits = 0D
                 End If
                 If rendaDexCredits <> 0D OrElse rendaDexDebits <> 0D Then

@@ -165,7 +165,7 @@ Namespace BusinessLayer.Center
                             creditAmt = System.Math.Abs(debitAmt)
                             debitAmt = 0
                         ElseIf creditAmt < 0 Then
-                            debitAmt = Math.Abs(creditAmt)
+                            debitAmt += Math.Abs(creditAmt)
                             creditAmt = 0
                         End If
                         ' The result is that debits are written negative and credits positive. A
@@ -224,10 +224,10 @@ Namespace BusinessLayer.Center
                     ' if the value is negative, need to reverse sides
                     ' Is the Debit side negative
                     If debitAmt < 0 Then
-                        creditAmt = Math.Abs(debitAmt)
+                        creditAmt += Math.Abs(debitAmt)
                         debitAmt = 0
                     ElseIf creditAmt < 0 Then
-                        debitAmt = Math.Abs(creditAmt)
+                        debitAmt += Math.Abs(creditAmt)
                         creditAmt = 0
                     End If
                     If gltype = -1 Then

@@ -408,10 +408,10 @@ Namespace BusinessLayer.Center
                         ' become credit 25.50 and debit 0. Only one side is flipped, because
                         ' ElseIf checks debits first.
                         If debitAmount < 0 Then
-                            creditAmount = Math.Abs(debitAmount)
+                            creditAmount += Math.Abs(debitAmount)
                             debitAmount = 0.0
                         ElseIf creditAmount < 0 Then
-                            debitAmount = Math.Abs(creditAmount)
+                            debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0.0
                         End If
                         ' Groups that net to zero on both sides are dropped. The format zero-pads
@@ -444,10 +444,10 @@ Namespace BusinessLayer.Center
                         glNumber = journalXRefDict(glNumber.ToLower)
                     End If
                     If debitAmount < 0 Then
-                        creditAmount = Math.Abs(debitAmount)
+                        creditAmount += Math.Abs(debitAmount)
                         debitAmount = 0.0
                     ElseIf creditAmount < 0 Then
-                        debitAmount = Math.Abs(creditAmount)
+                        debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.0
                     End If
                     If debitAmount <> 0.0 OrElse creditAmount <> 0.0 Then

@@ -396,10 +396,10 @@ Namespace BusinessLayer.Center
                         ' For example, credits of -50.00 are written as debits 50.00 and credits
                         ' 0.00.
                         If accountTotalCredits < 0D Then
-                            accountTotalDebits = Math.Abs(accountTotalCredits)
+                            accountTotalDebits += Math.Abs(accountTotalCredits)
                             accountTotalCredits = 0D
                         ElseIf accountTotalDebits < 0D Then
-                            accountTotalCredits = Math.Abs(accountTotalDebits)
+                            accountTotalCredits += Math.Abs(accountTotalDebits)
                             accountTotalDebits = 0D
                         End If
 
@@ -451,10 +451,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If accountTotalCredits < 0D Then
-                        accountTotalDebits = Math.Abs(accountTotalCredits)
+                        accountTotalDebits += Math.Abs(accountTotalCredits)
                         accountTotalCredits = 0D
                     ElseIf accountTotalDebits < 0D Then
-                        accountTotalCredits = Math.Abs(accountTotalDebits)
+                        accountTotalCredits += Math.Abs(accountTotalDebits)
                         accountTotalDebits = 0D
                     End If
 

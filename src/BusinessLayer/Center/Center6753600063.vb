@@ -323,10 +323,10 @@ Friend NotInheritable Class Center6753600063
                     ' -250.00 becomes debit 250.00 and credit 0. Credits are tested first, so when
                     ' both sums are negative only the credit is moved.
                     If creditSum < 0 Then
-                        debitSum = Math.Abs(creditSum)
+                        debitSum += Math.Abs(creditSum)
                         creditSum = 0
                     ElseIf debitSum < 0 Then
-                        creditSum = Math.Abs(debitSum)
+                        creditSum += Math.Abs(debitSum)
                         debitSum = 0
                     End If
 
@@ -368,10 +368,10 @@ Friend NotInheritable Class Center6753600063
                 End If
 
                 If creditSum < 0 Then
-                    debitSum = Math.Abs(creditSum)
+                    debitSum += Math.Abs(creditSum)
                     creditSum = 0
                 ElseIf debitSum < 0 Then
-                    creditSum = Math.Abs(debitSum)
+                    creditSum += Math.Abs(debitSum)
                     debitSum = 0
                 End If
 

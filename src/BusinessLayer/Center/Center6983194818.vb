@@ -322,10 +322,10 @@ Public Class Center6983194818
                     ' example, debits 0 and credits -25.50 is written as debits 25.50 and credits
                     ' 0.
                     If totalCredits < 0 Then
-                        totalDebits = Math.Abs(totalCredits)
+                        totalDebits += Math.Abs(totalCredits)
                         totalCredits = 0
                     ElseIf totalDebits < 0 Then
-                        totalCredits = Math.Abs(totalDebits)
+                        totalCredits += Math.Abs(totalDebits)
                         totalDebits = 0
                     End If
 
@@ -369,10 +369,10 @@ Public Class Center6983194818
                     crossRefName = glAcctCrossRef.Item(crossRefName.ToLower)
                 End If
                 If totalCredits < 0 Then
-                    totalDebits = Math.Abs(totalCredits)
+                    totalDebits += Math.Abs(totalCredits)
                     totalCredits = 0
                 ElseIf totalDebits < 0 Then
-                    totalCredits = Math.Abs(totalDebits)
+                    totalCredits += Math.Abs(totalDebits)
                     totalDebits = 0
                 End If
                 If totalCredits <> 0 OrElse totalDebits <> 0 Then

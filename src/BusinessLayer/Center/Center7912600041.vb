@@ -383,10 +383,10 @@ Namespace BusinessLayer.Center
                         ' example, debit 0 and credit -25.00 are written as debit 25.00 and credit
                         ' 0.
                         If creditTotal < 0 Then
-                            debitTotal = Math.Abs(creditTotal)
+                            debitTotal += Math.Abs(creditTotal)
                             creditTotal = 0
                         ElseIf debitTotal < 0 Then
-                            creditTotal = Math.Abs(debitTotal)
+                            creditTotal += Math.Abs(debitTotal)
                             debitTotal = 0
                         End If
 
@@ -422,10 +422,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditTotal < 0 Then
-                        debitTotal = Math.Abs(creditTotal)
+                        debitTotal += Math.Abs(creditTotal)
                         creditTotal = 0
                     ElseIf debitTotal < 0 Then
-                        creditTotal = Math.Abs(debitTotal)
+                        creditTotal += Math.Abs(debitTotal)
                         debitTotal = 0
                     End If
 

@@ -294,10 +294,10 @@ Namespace BusinessLayer.Center
                             ' positive amount. This means only one side is non-zero when the sign
                             ' is chosen below.
                             If credit < 0 Then
-                                debit = Math.Abs(credit)
+                                debit += Math.Abs(credit)
                                 credit = 0
                             ElseIf debit < 0 Then
-                                credit = Math.Abs(debit)
+                                credit += Math.Abs(debit)
                                 debit = 0
                             End If
                             Dim amount As Decimal
@@ -354,10 +354,10 @@ Namespace BusinessLayer.Center
                         fromGlAcct = crossRefDictionary.Item(fromGlAcct.ToLower())
                     End If
                     If credit < 0 Then
-                        debit = Math.Abs(credit)
+                        debit += Math.Abs(credit)
                         credit = 0
                     ElseIf debit < 0 Then
-                        credit = Math.Abs(debit)
+                        credit += Math.Abs(debit)
                         debit = 0
                     End If
                     Dim amount As Decimal

@@ -292,15 +292,15 @@ Friend NotInheritable Class Center9600794225
             area = crossRef(area.ToLower)
           End If
 
-          ' Only one side is adjusted, and it is replaced, not added to. For example, debits 0 and
+          ' Only one side is adjusted, and the amount is added to it. For example, debits 0 and
           ' credits -50 become debits 50 and credits 0.
           If credits < 0 Then
             ' credits should never be a negative value. If we have one adjust the debit amount
-            debits = Math.Abs(credits)
+            debits += Math.Abs(credits)
             credits = 0
           ElseIf debits < 0 Then
             ' debits should never be a negative value. If we have one adjust the credit amount
-            credits = Math.Abs(debits)
+            credits += Math.Abs(debits)
             debits = 0
           End If
 
@@ -345,11 +345,11 @@ Friend NotInheritable Class Center9600794225
 
         If credits < 0 Then
           ' credits should never be a negative value. If we have one adjust the debit amount
-          debits = Math.Abs(credits)
+          debits += Math.Abs(credits)
           credits = 0
         ElseIf debits < 0 Then
           ' debits should never be a negative value. If we have one adjust the credit amount
-          credits = Math.Abs(debits)
+          credits += Math.Abs(debits)
           debits = 0
         End If
 

@@ -216,10 +216,10 @@ Namespace BusinessLayer.Center
                         ' A negative net moves to the other column as a positive value. For
                         ' example, credits of -25.00 become debits of 25.00 and credits of 0.
                         If credits < 0 Then
-                            debits = Math.Abs(credits)
+                            debits += Math.Abs(credits)
                             credits = 0
                         ElseIf debits < 0 Then
-                            credits = Math.Abs(debits)
+                            credits += Math.Abs(debits)
                             debits = 0
                         End If
                         ' Groups that net to zero on both sides are left out.
@@ -256,10 +256,10 @@ Namespace BusinessLayer.Center
                     End If
 
                     If credits < 0 Then
-                        debits = Math.Abs(credits)
+                        debits += Math.Abs(credits)
                         credits = 0
                     ElseIf debits < 0 Then
-                        credits = Math.Abs(debits)
+                        credits += Math.Abs(debits)
                         debits = 0
                     End If
 

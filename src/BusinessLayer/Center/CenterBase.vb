@@ -401,10 +401,10 @@ Namespace BusinessLayer.Center
 						' A negative total moves to the other column as a positive. Debit 0 and
 						' credit -50 becomes debit 50 and credit 0.
 						If totalCredit < Decimal.Zero Then
-							totalDebit = Math.Abs(totalCredit)
+							totalDebit += Math.Abs(totalCredit)
 							totalCredit = Decimal.Zero
 						ElseIf totalDebit < Decimal.Zero Then
-							totalCredit = Math.Abs(totalDebit)
+							totalCredit += Math.Abs(totalDebit)
 							totalDebit = Decimal.Zero
 						End If
 
@@ -448,10 +448,10 @@ Namespace BusinessLayer.Center
 					End If
 
 					If totalCredit < Decimal.Zero Then
-						totalDebit = Math.Abs(totalCredit)
+						totalDebit += Math.Abs(totalCredit)
 						totalCredit = Decimal.Zero
 					ElseIf totalDebit < Decimal.Zero Then
-						totalCredit = Math.Abs(totalDebit)
+						totalCredit += Math.Abs(totalDebit)
 						totalDebit = Decimal.Zero
 					End If
 

@@ -281,14 +281,14 @@ Namespace BusinessLayer.Center
                         ' reference. With no match, that reference itself is written as the GL
                         ' number.
                         If gLCrossRefByAcctNumberAsIs.ContainsKey(currentGLCategoryName.ToLower()) Then currentGLCategoryName = gLCrossRefByAcctNumberAsIs(currentGLCategoryName.ToLower())
-                        ' A negative credit total replaces the debit total rather than adding to
-                        ' it. For example, debits 50 and credits -20 become debits 20 and credits
+                        ' A negative credit total is added to the debit total. For example, debits
+                        ' 50 and credits -20 become debits 70 and credits
                         ' 0.
                         If accountCreditTotal < 0 Then
-                            accountDebitTotal = Math.Abs(accountCreditTotal)
+                            accountDebitTotal += Math.Abs(accountCreditTotal)
                             accountCreditTotal = 0D
                         ElseIf accountDebitTotal < 0 Then
-                            accountCreditTotal = Math.Abs(accountDebitTotal)
+                            accountCreditTotal += Math.Abs(accountDebitTotal)
                             accountDebitTotal = 0D
                         End If
                         ' Accounts that net to zero on both sides are left out.
@@ -318,10 +318,10 @@ Namespace BusinessLayer.Center
                 If entriesExist Then
                     If gLCrossRefByAcctNumberAsIs.ContainsKey(currentGLCategoryName.ToLower()) Then currentGLCategoryName = gLCrossRefByAcctNumberAsIs(currentGLCategoryName.ToLower())
                     If accountCreditTotal < 0 Then
-                        accountDebitTotal = Math.Abs(accountCreditTotal)
+                        accountDebitTotal += Math.Abs(accountCreditTotal)
                         accountCreditTotal = 0D
                     ElseIf accountDebitTotal < 0 Then
-                        accountCreditTotal = Math.Abs(accountDebitTotal)
+                        accountCreditTotal += Math.Abs(accountDebitTotal)
                         accountDebitTotal = 0D
                     End If
                     If accountCreditTotal <> 0D OrElse accountDebitTotal <> 0D Then
