@@ -332,10 +332,9 @@ Namespace BusinessLayer.Center
 
             'Get Hours3 Value
             str = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours3", _iniDictionary).Trim
-            ' An empty value fails IsNumeric, so hours3 must be present in [ADPFormat] or the run
-            ' throws. Integer.Parse can still reject numeric forms that IsNumeric accepts, such as
-            ' decimals.
-            If Not IsNumeric(str) Then
+            ' An empty or missing hours3 counts as 0; a non-numeric one throws. Integer.Parse can
+            ' still reject numeric forms that IsNumeric accepts, such as decimals.
+            If str.Length > 0 AndAlso Not IsNumeric(str) Then
                 Throw New ArgumentException("Under [ADPFormat], Hours3 must have a numeric value of 0-99")
             End If
             If str.Length = 0 Then
@@ -346,7 +345,7 @@ Namespace BusinessLayer.Center
 
             'Get Hours4 Value
             str = INI_SharedFileHander.RetrieveBaseValue("[ADPFormat]", "hours4", _iniDictionary).Trim
-            If Not IsNumeric(str) Then
+            If str.Length > 0 AndAlso Not IsNumeric(str) Then
                 Throw New ArgumentException("Under [ADPFormat], hours4 must have a numeric value of 0-99")
             End If
             If str.Length = 0 Then
