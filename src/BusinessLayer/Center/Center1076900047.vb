@@ -315,9 +315,9 @@ Namespace BusinessLayer.Center
                 Try
                     While sr.Peek <> -1
                         ' Runs of spaces or tabs collapse to one space before splitting, so fields
-                        ' are found by position. A line must begin with the SSN; leading
-                        ' whitespace shifts every field one place right.
-                        verifyFileArray = Split(myRegEx.Replace(sr.ReadLine, " "), " ")
+                        ' are found by position. Leading whitespace is trimmed, so the SSN is
+                        ' always the first field.
+                        verifyFileArray = Split(myRegEx.Replace(sr.ReadLine, " ").Trim, " ")
                         ' Lines with fewer than two fields, including blank lines, are ignored,
                         ' and fields after the second are ignored too.
                         If verifyFileArray.Length > 1 Then

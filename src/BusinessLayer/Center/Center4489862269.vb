@@ -476,10 +476,9 @@ Namespace BusinessLayer.Center
             Using sr As New StreamReader(filePath)
                 Try
                     While sr.Peek <> -1
-                        ' Runs of whitespace collapse to one space before splitting. A line
-                        ' starting with whitespace yields an empty first token, so " 123 ABC"
-                        ' gives "", "123", "ABC".
-                        Dim lineText() As String = Split(reg.Replace(sr.ReadLine, " "), " ")
+                        ' Runs of whitespace collapse to one space and the line is trimmed
+                        ' before splitting, so " 123 ABC" gives "123", "ABC".
+                        Dim lineText() As String = Split(reg.Replace(sr.ReadLine, " ").Trim, " ")
                         ' Lines with fewer than two tokens are ignored. Tokens after the second
                         ' are dropped.
                         If lineText.Length >= 2 Then

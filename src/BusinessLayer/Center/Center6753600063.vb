@@ -202,7 +202,7 @@ Friend NotInheritable Class Center6753600063
         Using reader As New IO.StreamReader(filePath)
             Try
                 Do While reader.Peek <> -1
-                    lineParts = Split(ws.Replace(reader.ReadLine(), " "), " ")
+                    lineParts = Split(ws.Replace(reader.ReadLine(), " ").Trim, " ")
                     If lineParts.Length > 1 Then
                         ssn = lineParts(0)
                         udfKey = lineParts(1)

@@ -218,8 +218,8 @@ Namespace BusinessLayer.Center
                         ' Runs of whitespace collapse to one space, so tabs or repeated spaces
                         ' both separate the columns. Column 1 is the SSN and column 2 is the id,
                         ' and lines with fewer than two fields are ignored. Leading whitespace
-                        ' yields an empty SSN field.
-                        Dim rowSplit() As String = Split(idSsnPatternMatch.Replace(IdSsnStreamReader.ReadLine, " "), " ")
+                        ' is trimmed first.
+                        Dim rowSplit() As String = Split(idSsnPatternMatch.Replace(IdSsnStreamReader.ReadLine, " ").Trim, " ")
                         If rowSplit.Length > 1 Then
 
                             Dim ssn As String = rowSplit(0)

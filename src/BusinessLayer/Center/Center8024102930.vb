@@ -177,7 +177,7 @@ Namespace BusinessLayer.Center
                     ' Read each record until the end of file is reached (clientStreamReader.Peek() = -1)
                     While clientStreamReader.Peek <> -1
                         '... Remove all multiple whitespace between data values so that data file elements can simply be split by a space 
-                        Dim lineElements() As String = Split(regexForWhiteSpace.Replace(clientStreamReader.ReadLine(), " "), " ")
+                        Dim lineElements() As String = Split(regexForWhiteSpace.Replace(clientStreamReader.ReadLine(), " ").Trim, " ")
                         '... Check that there are at least two data elements [ssn, employeekeyid]
                         If lineElements.Length > 1 Then
                             Dim ssn As String = lineElements(0)

@@ -224,7 +224,7 @@ Namespace BusinessLayer.Center
             Using sr As New IO.StreamReader(filePath)
                 Try
                     While sr.Peek() <> -1
-                        Dim line As String = rgx.Replace(sr.ReadLine(), " ")
+                        Dim line As String = rgx.Replace(sr.ReadLine(), " ").Trim
                         Dim lineItems() As String = Split(line, " ")
                         If lineItems.Length > 1 Then
                             Dim ssn As String = lineItems(0)

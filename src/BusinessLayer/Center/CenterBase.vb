@@ -292,9 +292,9 @@ Namespace BusinessLayer.Center
 
 					While inFile.Peek <> -1
 						' Runs of whitespace become one space before splitting. "123 AB7" gives
-						' ssn "123" and key "AB7". Fields past the second are ignored. A line that
-						' starts with whitespace yields an empty first field.
-						Dim lineContent As String() = Split(textLineRegExpr.Replace(inFile.ReadLine(), " "), " ")
+						' ssn "123" and key "AB7". Fields past the second are ignored. Leading
+						' whitespace is trimmed first.
+						Dim lineContent As String() = Split(textLineRegExpr.Replace(inFile.ReadLine(), " ").Trim, " ")
 						' Lines with fewer than two fields are skipped silently.
 						If lineContent.Length > 1 Then
 							Dim ssn = lineContent(0)

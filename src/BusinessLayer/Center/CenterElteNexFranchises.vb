@@ -193,9 +193,9 @@ Namespace BusinessLayer.Center
                     Do While streamFileReader.Peek <> -1
                         ' Runs of whitespace collapse to one space before splitting, so the first
                         ' field is the SSN and the second is the key, and later fields are
-                        ' ignored. Lines with fewer than two fields are skipped. A line that
-                        ' starts with whitespace yields an empty first field.
-                        row = Split(reg.Replace(streamFileReader.ReadLine(), " "), " ")
+                        ' ignored. Lines with fewer than two fields are skipped. Leading
+                        ' whitespace is trimmed first.
+                        row = Split(reg.Replace(streamFileReader.ReadLine(), " ").Trim, " ")
                         If row.Length > 1 Then
                             ssn = row(0)
                             key = row(1)
