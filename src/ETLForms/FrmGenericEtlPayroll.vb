@@ -145,8 +145,12 @@ Friend NotInheritable Class FrmGenericEtlPayroll
     ''' discards any custom date range.
     ''' </summary>
     Private Sub CbxRegionsSelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles CbxRegions.SelectedIndexChanged
-        UpdateScreenOnRegionChange()
-        SetupCbsPeriodEndingDate()
+        Try
+            UpdateScreenOnRegionChange()
+            SetupCbsPeriodEndingDate()
+        Catch ex As Exception
+            Support.ExceptionHelper.DisplayException("Error", ex, Name, "CbxRegionsSelectedIndexChanged")
+        End Try
     End Sub
 
     ''' <summary>
