@@ -67,8 +67,8 @@ Namespace BusinessLayer.Center
                     Dim basePath As String = IO.Path.GetFullPath(_extractFilePath).Replace(_filename, "")
 
                     ' Every dot in the name becomes "_GL.", so "export.txt" becomes
-                    ' "export_GL.txt".
-                    Dim filePath As String = basePath & _filename.Replace(".", "_GL.")
+                    ' "export_GL.txt"; a name with no dot gets the suffix at the end.
+                    Dim filePath As String = basePath & If(_filename.Contains("."), _filename.Replace(".", "_GL."), _filename & "_GL")
                     If Not FileHelper.SaveDataToFile(_outputDataSB.ToString, filePath) Then
                         MessageBox.Show($"Attempt to save file to {filePath} has failed.", "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         ' Returning here skips the deposit file and leaves the ledger posting
@@ -80,7 +80,7 @@ Namespace BusinessLayer.Center
                     ' A fresh builder keeps journal lines out of the deposit file.
                     _outputDataSB = New StringBuilder(1000000)
                     ProcessDepositReports()
-                    filePath = basePath & _filename.Replace(".", "_DR.")
+                    filePath = basePath & If(_filename.Contains("."), _filename.Replace(".", "_DR."), _filename & "_DR")
                     If Not FileHelper.SaveDataToFile(_outputDataSB.ToString, filePath) Then
                         MessageBox.Show($"Attempt to save file to {filePath} has failed.", "General Ledger Process Aborted", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
@@ -122,6 +122,7 @@ Namespace BusinessLayer.Center
                 Dim amt As Decimal
                 Dim description As String = String.Empty
                 Dim companyCode As String = String.Empty
+                Dim lastCompanyCode As String = String.Empty
 
                 ' Rows are merged only while consecutive rows share the same key, so rows must
                 ' arrive ordered by that key. A key that reappears later produces a second journal
@@ -162,7 +163,7 @@ Namespace BusinessLayer.Center
                         If debitAmt < 0 Then
                             ' A negative total is moved to the opposite side as a positive amount,
                             ' so at most one side stays non-zero for the sign logic below.
-                            creditAmt = System.Math.Abs(debitAmt)
+                            creditAmt += System.Math.Abs(debitAmt)
                             debitAmt = 0
                         ElseIf creditAmt < 0 Then
                             debitAmt += Math.Abs(creditAmt)
@@ -193,7 +194,7 @@ Namespace BusinessLayer.Center
                             ' Fields are tab-separated: company code, end date as yyyyMMdd,
                             ' account, amount with two decimals, description, and the literal
                             ' "Zalnevel".
-                            _outputDataSB.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", companyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), lastGlAcct, amt.ToString("#0.00"), description, "Zalnevel", Environment.NewLine, vbTab)
+                            _outputDataSB.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", lastCompanyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), lastGlAcct, amt.ToString("#0.00"), description, "Zalnevel", Environment.NewLine, vbTab)
                         End If
 
                         debitAmt = 0
@@ -205,6 +206,7 @@ Namespace BusinessLayer.Center
                     ' cross-referenced account set above. Grouping therefore always compares
                     ' untranslated keys.
                     lastGlAcct = keyTemp
+                    lastCompanyCode = companyCode
                     description = glEntry.GlDescription
                     If glEntry.GlaccountType = -1 Then
                         creditAmt += glEntry.Amount
@@ -556,7 +558,7 @@ Namespace BusinessLayer.Center
                 End If
                 If String.Compare(useWorkArea, "true", True) = 0 Then
                     ' Work area names must have at least three characters, or Substring throws.
-                    schoolCode = _workareaDict(timeCardSummaryRow.WorkArea).WorkAreaName.Substring(0, 3)
+                    schoolCode = Strings.Left(_workareaDict(timeCardSummaryRow.WorkArea).WorkAreaName, 3)
                 Else
                     ' Get what the specific associated school code is for file output
                     schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(timeCardSummaryRow.SchoolID).Code.ToLower, _iniDictionary).Trim
@@ -652,7 +654,7 @@ Namespace BusinessLayer.Center
                         Throw New ArgumentException($"Missing Company Code for school {_schoolsDict(combinedTimeCardRow.SchoolID).Code.ToLower} ")
                     End If
                     If String.Compare(useWorkArea, "true", True) = 0 Then
-                        schoolCode = _workareaDict(combinedTimeCardRow.WorkArea).WorkAreaName.Substring(0, 3)
+                        schoolCode = Strings.Left(_workareaDict(combinedTimeCardRow.WorkArea).WorkAreaName, 3)
                     Else
                         ' Get what the specific associated school code is for file output
                         schoolCode = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", _schoolsDict(combinedTimeCardRow.SchoolID).Code.ToLower, _iniDictionary).Trim
@@ -662,7 +664,7 @@ Namespace BusinessLayer.Center
                         End If
                     End If
                     ' If this line (one row for the St pay code in an SSN and a Company Code) contains the St Pay code Do this
-                    If String.Compare(Split(combinedKeyString, " ")(2).Trim, paycodeInSt, True) = 0 Then
+                    If String.Compare(combinedKeyString.Substring(combinedKeyString.LastIndexOf(" "c) + 1).Trim, paycodeInSt, True) = 0 Then
                         ' if the paycode belongs to "St" 
                         _outputDataSB.AppendFormat("{0,-7}{1,-5}{2,8}{3,30}{8,4}{4,-2}{5}{6,1}{7,22}{8,5}{9,-28}{10}", "01C901", companyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), IIf(useUdf, personSsnudfDict(combinedTimeCardRow.PersonID).Key, personSsnudfDict(combinedTimeCardRow.PersonID).SSN), paycodeInSt, combinedTimeCardRow.STHours.ToString("000000000000.00"), "#", "0", " ", schoolCode, Environment.NewLine)
                     Else

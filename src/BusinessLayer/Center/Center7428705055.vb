@@ -330,12 +330,12 @@ Namespace BusinessLayer.Center
 
                         'If debtor amt < 0 then it is an expense
                         If amt2 < Decimal.Zero Then
-                            amt1 = System.Math.Abs(amt2)
+                            amt1 += System.Math.Abs(amt2)
                             amt2 = Decimal.Zero
 
                             'Expense Out
                         ElseIf amt1 < Decimal.Zero Then
-                            amt2 = System.Math.Abs(amt1)
+                            amt2 += System.Math.Abs(amt1)
                             amt1 = Decimal.Zero
                         End If
 
@@ -413,12 +413,12 @@ Namespace BusinessLayer.Center
 
                     'If debtor amt < 0 then it is an expense
                     If amt2 < 0 Then
-                        amt1 = System.Math.Abs(amt2)
+                        amt1 += System.Math.Abs(amt2)
                         amt2 = Decimal.Zero
 
                         'Expense Out
                     ElseIf amt1 < 0 Then
-                        amt2 = System.Math.Abs(amt1)
+                        amt2 += System.Math.Abs(amt1)
                         amt1 = Decimal.Zero
                     End If
 
