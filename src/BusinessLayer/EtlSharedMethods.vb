@@ -34,7 +34,7 @@ Namespace BusinessLayer
                 codedHoursDict = iniDictionary("[CodedHours]")
 
                 ' first do the headers
-                paycorOutput.AppendFormat("HPAYCOR01{0}{1,-37}N{2}{3}", Date.Today.Date.ToString("MM/dd/yyyy"), "ZALNEVEL PAYROLL", periodEndDate.ToString("MM/dd/yyyy"), Environment.NewLine)
+                paycorOutput.AppendFormat("HPAYCOR01{0}{1,-37}N{2}{3}", Date.Today.Date.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), "ZALNEVEL PAYROLL", periodEndDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), Environment.NewLine)
 
                 ' pre process time card data
                 tCSummaryHoursByPayCodeItemListTemp = CorporateV10.BusinessLayer.EtlSharedPayrollPaycorClass.PreProcessTimeCards(timeCardSummary, paycodesDict, personSsnudfDict, codedHoursDict)
@@ -187,7 +187,7 @@ Namespace BusinessLayer
                 typeCodeDict = iniDictionary("[TypeCode]")
 
                 ' first do the headers
-                paycorOutput.AppendFormat("HPAYCOR01{0}{1,-37}N{2}{3}", Date.Today.Date.ToString("MM/dd/yyyy"), "ZALNEVEL PAYROLL", periodEndDate.ToString("MM/dd/yyyy"), Environment.NewLine)
+                paycorOutput.AppendFormat("HPAYCOR01{0}{1,-37}N{2}{3}", Date.Today.Date.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), "ZALNEVEL PAYROLL", periodEndDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), Environment.NewLine)
 
                 ' pre process time card data
                 tCSummaryHoursByPayCodeItemListTemp = CorporateV10.BusinessLayer.EtlSharedPayrollPaycorClass.PreProcessTimeCardsSpecial(timeCardSummary, paycodesDict, personSsnudfDict, codedHoursDict, codedHoursSpecialRegDict)

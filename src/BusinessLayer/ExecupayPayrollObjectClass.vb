@@ -42,7 +42,7 @@ Public Class ExecupayPayrollObjectClass
 			' Every field is quoted. When IncludeDate is set, the last field is the pay date in
 			' MM/dd/yy form; otherwise it is an empty quoted field.
 			line = String.Format("""{0}"",""{1}"","""",""{2}"",""{3}"",""P"",""{4}"","""","""",""{5}"",""{6}"","""","""",""{7}""{8}",
-			Me.CompanyCode, Me.EmployeeId, Me.Division, Me.WorkAreaId, Me.PaycodeId, Me.HoursReg, Me.HoursOt, Me.PayDate.ToString("MM/dd/yy"), Environment.NewLine)
+			Me.CompanyCode, Me.EmployeeId, Me.Division, Me.WorkAreaId, Me.PaycodeId, Me.HoursReg, Me.HoursOt, Me.PayDate.ToString("MM/dd/yy", System.Globalization.CultureInfo.InvariantCulture), Environment.NewLine)
 
 		Else
 			line = String.Format("""{0}"",""{1}"","""",""{2}"",""{3}"",""P"",""{4}"","""","""",""{5}"",""{6}"","""","""",""""{7}",

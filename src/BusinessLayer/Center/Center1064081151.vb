@@ -401,8 +401,7 @@ Namespace BusinessLayer.Center
                         ' 10. The widths add up to 101 characters before the line break. Hours use
                         ' two decimals, so 7.5 becomes "7.50", and digit grouping follows regional
                         ' settings. The period field is two dates and a space, exactly 21
-                        ' characters. The "/" in the date format is the current culture's date
-                        ' separator.
+                        ' characters. The invariant culture keeps "/" as the date separator.
                         generaLedgerStrings.Add(
                             String.Format("{0,-9}{1,1}{2,-10}{3,-20}{4,-14}{5,-24}{6,-21}{7,1}{8,1}{9}",
                                           Replace(personSsnudfDict(tc.PersonID).Key, "-", "", , , CompareMethod.Binary),
@@ -411,7 +410,7 @@ Namespace BusinessLayer.Center
                                           "00",
                                           tc.SecondaryPayCode,
                                           FormatNumber(tc.STHours, 2),
-                                          _startDate.ToString("MM/dd/yyyy") + " " + _endDate.ToString("MM/dd/yyyy"),
+                                          _startDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " " + _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                           "", "0", Environment.NewLine))
                     End If
 
@@ -424,7 +423,7 @@ Namespace BusinessLayer.Center
                                           "00",
                                           tc.SecondaryPayCode,
                                           FormatNumber(tc.OTHours, 2),
-                                          _startDate.ToString("MM/dd/yyyy") + " " + _endDate.ToString("MM/dd/yyyy"),
+                                          _startDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " " + _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                           "", "0", Environment.NewLine))
                     End If
                 Else
@@ -437,7 +436,7 @@ Namespace BusinessLayer.Center
                                           "00",
                                           tc.SecondaryPayCode,
                                           FormatNumber(tc.STHours, 2),
-                                          _startDate.ToString("MM/dd/yyyy") + " " + _endDate.ToString("MM/dd/yyyy"),
+                                          _startDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " " + _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                           "", "0", Environment.NewLine))
                     End If
 
@@ -450,7 +449,7 @@ Namespace BusinessLayer.Center
                                           "00",
                                           tc.SecondaryPayCode,
                                           FormatNumber(tc.OTHours, 2),
-                                          _startDate.ToString("MM/dd/yyyy") + " " + _endDate.ToString("MM/dd/yyyy"),
+                                          _startDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " " + _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture),
                                           "", "0", Environment.NewLine))
                     End If
                 End If

@@ -463,7 +463,7 @@ Namespace BusinessLayer.Center
             Else
                 ' PayrollDate is set once from _endDate, so every row carries the period end date
                 ' as MM/dd/yyyy.
-                payrollItem = New PayComPayrollItem With {.EmployeeId = employeeId, .School = school, .PayrollDate = _endDate.ToString("MM/dd/yyyy"), .Paycode = paycode, .Hours = hours}
+                payrollItem = New PayComPayrollItem With {.EmployeeId = employeeId, .School = school, .PayrollDate = _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), .Paycode = paycode, .Hours = hours}
                 payrollDict.Add(payrollKey, payrollItem)
             End If
         End Sub

@@ -227,7 +227,7 @@ Public Class Center6983194818
                 End If
                 ' Fields are written unquoted, so a comma in a key would shift the columns. Times
                 ' use 24-hour HH:mm after the date.
-                sb.AppendFormat("{0},{1},{2},{3},{4}{5}", ss, empname, $"{tc.PunchInDateTimeRound.ToString("MM/dd/yyyy")} {tc.PunchInDateTimeRound.ToString("HH:mm")}", $"{tc.PunchOutDateTimeRound.ToString("MM/dd/yyyy")} {tc.PunchOutDateTimeRound.ToString("HH:mm")}", iniPaycode, Environment.NewLine)
+                sb.AppendFormat("{0},{1},{2},{3},{4}{5}", ss, empname, $"{tc.PunchInDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)} {tc.PunchInDateTimeRound.ToString("HH:mm")}", $"{tc.PunchOutDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)} {tc.PunchOutDateTimeRound.ToString("HH:mm")}", iniPaycode, Environment.NewLine)
             Next
         Next
         Return sb

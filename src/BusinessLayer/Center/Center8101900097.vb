@@ -482,7 +482,7 @@ Namespace BusinessLayer.Center
                     ' Post Date and Date both come from PostDate, with the month padded to two
                     ' digits and the day unpadded. Account Number is a single space. Doc Refer is
                     ' the DocRef code, a space, then the deposit number.
-                    Dim outputLine = $"{masCompanyCode},{offSetCode},{docRefCode & " " & item.SchoolDepositNumber},{item.PostDate.ToString("MM/d/yyyy")},{item.PostDate.ToString("MM/d/yyyy")}, ,{item.Amount},{bankCode}{Environment.NewLine}"
+                    Dim outputLine = $"{masCompanyCode},{offSetCode},{docRefCode & " " & item.SchoolDepositNumber},{item.PostDate.ToString("MM/d/yyyy", System.Globalization.CultureInfo.InvariantCulture)},{item.PostDate.ToString("MM/d/yyyy", System.Globalization.CultureInfo.InvariantCulture)}, ,{item.Amount},{bankCode}{Environment.NewLine}"
                     ' Rows group by company code and then by offset. Schools that map to the same
                     ' company code share one group and one file.
                     If schoolDeposits.ContainsKey(masCompanyCode) Then
