@@ -243,13 +243,12 @@ Public NotInheritable Class CustomPayPeriod
         End If
 
         If TypeOf obj Is CustomPayPeriod = False Then
-            Throw New InvalidCastException
+            Return False
         End If
 
         Dim compare As CustomPayPeriod = CType(obj, CustomPayPeriod)
 
-        ' SortDate is not compared. Passing a different type throws InvalidCastException instead
-        ' of returning False.
+        ' SortDate is not compared. Passing a different type returns False.
         Return (PayPeriodId = compare.PayPeriodId) AndAlso _
                (RegionId = compare.RegionId) AndAlso _
                (StartDate = compare.StartDate)

@@ -67,7 +67,7 @@ Public NotInheritable Class OptionsDefault
             ' raises no notification.
             If Not value.Equals(_description) Then
                 _description = value
-                NotifyPropertyChanged("[Description]")
+                NotifyPropertyChanged("Description")
             End If
         End Set
     End Property
@@ -320,9 +320,9 @@ Public NotInheritable Class OptionsDefault
 
     Public Overrides Function Equals(obj As Object) As Boolean
         If obj Is Nothing Then Return False 'The object they are passing in cannot be nothing
-        ' Nothing returns False, but any other type throws InvalidCastException.
+        ' Nothing and any other type return False.
         If Not TypeOf obj Is OptionsDefault Then
-            Throw New InvalidCastException
+            Return False
         End If
 
         Dim tObj As OptionsDefault

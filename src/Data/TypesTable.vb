@@ -428,12 +428,11 @@ Namespace Data
 #Region " Equals "
 
         ''' <summary>
-        ''' Compares every stored field, key included. Nothing gives False, but any other type
-        ''' throws InvalidCastException instead of returning False.
+        ''' Compares every stored field, key included. Nothing and any other type give False.
         ''' </summary>
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
             If obj Is Nothing Then Return False
-            If Not TypeOf obj Is TypesTable Then Throw New InvalidCastException()
+            If Not TypeOf obj Is TypesTable Then Return False
 
             Dim types As TypesTable = CType(obj, TypesTable)
             Return (TypeId = types.TypeId AndAlso _
