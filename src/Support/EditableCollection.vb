@@ -65,8 +65,10 @@ Public MustInherit Class EditableCollection(Of T As EditableDataType)
             Next
         End SyncLock
 
-        ' After cancelling, the collection is always clean.
+        ' After cancelling, the collection is always clean. Removing through Items raises no
+        ' ListChanged event, so one Reset follows.
         SetDirty(False)
+        Me.OnListChanged(_resetEvent)
     End Sub
 
     Private Sub HandleItemDirtyChanged(ByVal isDirtyStatus As Boolean)
