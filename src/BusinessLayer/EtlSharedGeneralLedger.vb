@@ -8,8 +8,8 @@ Public Class EtlSharedGeneralLedger
 
 	''' <summary>
 	''' Writes one row per run of consecutive records with the same GL account number, compared
-	''' case-insensitively. Only adjacent records are merged, so an account that appears again later
-	''' in the collection gets a second row.
+	''' case-insensitively, and the same region and school codes. Only adjacent records are merged,
+	''' so an account that appears again later in the collection gets a second row.
 	''' </summary>
 	Public Shared Sub ProcessGeneralLedger(ByVal regionId As Integer, _
 												 ByVal startDate As Date, ByVal endDate As Date, _
@@ -57,7 +57,7 @@ Public Class EtlSharedGeneralLedger
 				' The first record has nothing pending yet, so only its values are captured below.
 				If String.IsNullOrEmpty(strAccountNumber) = False Then
 
-					If String.Compare(glRecord.GlAccountNumber, strAccountNumber, True) <> 0 Then
+					If String.Compare(glRecord.GlAccountNumber, strAccountNumber, True) <> 0 OrElse glRecord.SchoolCode <> strSchoolCode OrElse glRecord.RegionCode <> strRegionCode Then
 
 						' Cross-reference keys are looked up in lower case, so the section's keys
 						' must be lower case to match.
@@ -118,8 +118,8 @@ Public Class EtlSharedGeneralLedger
 
 			Next
 
-			' The loop writes an account only when the account number changes, so the last account
-			' is written here. An empty collection produces a file with only the header.
+			' The loop writes an account only when the account number, school or region changes, so
+			' the last account is written here. An empty collection produces a file with only the header.
 			If recordsExported Then
 
 				If glAcctCrossRefDict.ContainsKey(strAccountNumber.ToLower) Then

@@ -452,11 +452,11 @@ Public Class BrarivexTestArea
             ' rows.
             output.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", "Region Code", "School Code", "GL Number", "Description", "Debits", "Credits", Environment.NewLine)
 
-            ' This is a control break on the GL account number, compared case-insensitively. Rows
-            ' must arrive grouped by account, or one account prints as several lines. Region,
-            ' school and description come from the last row of each group.
+            ' This is a control break on the GL account number, compared case-insensitively, and on
+            ' the region and school codes. Rows must arrive grouped by account, or one account prints
+            ' as several lines. Description comes from the last row of each group.
             For Each item As GLJournalSummaryInfo In journalSummary
-                If Not String.IsNullOrEmpty(glNumber) AndAlso String.Compare(item.GlAccountNumber, glNumber, True) <> 0 Then
+                If Not String.IsNullOrEmpty(glNumber) AndAlso (String.Compare(item.GlAccountNumber, glNumber, True) <> 0 OrElse item.SchoolCode <> schoolCode OrElse item.RegionCode <> regionCode) Then
                     recordCount += 1
                     If acctCrossRef.ContainsKey(glNumber.ToLower()) Then
                         glNumber = acctCrossRef(glNumber.ToLower())

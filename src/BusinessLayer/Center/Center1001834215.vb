@@ -407,9 +407,9 @@ Public Class Center1001834215
 
 
     ''' <summary>
-    ''' Control-break totalling: a row is emitted each time the account number changes, so only
-    ''' consecutive items with the same account are summed. The region and school codes written are
-    ''' those of the last item in each run.
+    ''' Control-break totalling: a row is emitted each time the account number, school or region
+    ''' changes, so only consecutive items with the same account, school and region are summed. The
+    ''' region and school codes written are those of the run.
     ''' </summary>
     Private Sub ProcessGeneralLedger()
         Try
@@ -437,7 +437,7 @@ Public Class Center1001834215
             For Each item In items
                 ' The comparison ignores case. The first item never triggers output because
                 ' glAcctNumber starts empty.
-                If Not String.IsNullOrEmpty(glAcctNumber) AndAlso Not String.Compare(item.GlAccountNumber, glAcctNumber, True) = 0 Then
+                If Not String.IsNullOrEmpty(glAcctNumber) AndAlso (Not String.Compare(item.GlAccountNumber, glAcctNumber, True) = 0 OrElse item.SchoolCode <> schoolCode OrElse item.RegionCode <> regionCode) Then
 
                     rowsProcessed += 1
 

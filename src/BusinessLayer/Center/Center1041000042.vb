@@ -100,10 +100,10 @@ Namespace BusinessLayer.Center
                 sb.AppendFormat("{0},{1},{2},{3},{4},{5},{6}{7}", "Account", "SubAcct", "Ref", "Date", "Description", "Debits", "Credits", Environment.NewLine)
 
                 ' Consecutive records with the same account number, compared case-insensitively,
-                ' form one group. The input must therefore arrive ordered by account, or one
-                ' account yields several lines.
+                ' and the same school code form one group. The input must therefore arrive ordered
+                ' by account, or one account yields several lines.
                 For Each gl In allData
-                    If String.IsNullOrEmpty(tmpGlNumber) = False AndAlso String.Compare(gl.GlAccountNumber, tmpGlNumber, True) <> 0 Then
+                    If String.IsNullOrEmpty(tmpGlNumber) = False AndAlso (String.Compare(gl.GlAccountNumber, tmpGlNumber, True) <> 0 OrElse gl.SchoolCode <> schoolCode) Then
                         cntr += 1
                         'record is completed - add it to the list - but only if credits or debits have a dollar amount
                         If currentDictionary.ContainsKey(glAccountNumberForCredits.ToLower()) Then
@@ -150,7 +150,7 @@ Namespace BusinessLayer.Center
 
                     glAccountNumberForCredits = gl.GlAccountNumber 'replaced gl.Name by Account number
                     tmpGlNumber = gl.GlAccountNumber
-                    ' A group is filed under the school code of its last record.
+                    ' A group is filed under the school code of its records.
                     schoolCode = gl.SchoolCode
 
                     ' Type -1 marks a credit; every other type adds to debits.

@@ -415,12 +415,12 @@ Namespace BusinessLayer.Center
                 glOutputbuilder.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", _
                                            "Credits", Environment.NewLine)
                 ' Records must arrive ordered by GL account number: totals are flushed whenever
-                ' the account changes (case-insensitive), so an account that reappears later in
-                ' the list produces a second output row. Region and school codes come from the
-                ' last record of each group.
+                ' the account (case-insensitive), school or region changes, so an account that
+                ' reappears later in the list produces a second output row. Region and school
+                ' codes are those of the group.
                 For Each glRecord As GLJournalSummaryInfo In glJournalRecords
                     If Not String.IsNullOrEmpty(glNumber) _
-                        AndAlso String.Compare(glRecord.GlAccountNumber, glNumber, True) <> 0 Then
+                        AndAlso (String.Compare(glRecord.GlAccountNumber, glNumber, True) <> 0 OrElse glRecord.SchoolCode <> schoolCode OrElse glRecord.RegionCode <> regionCode) Then
                         recordCount += 1
                         ' Cross-reference lookups use the lower-cased account number, so only
                         ' lower-case keys in [GLAcctCrossRef] ever match. An account with no entry
@@ -467,8 +467,8 @@ Namespace BusinessLayer.Center
                     End If
                     processedRecord = True
                 Next glRecord
-                ' Flushes the last group, which the loop never reaches because no later account
-                ' change follows it. processedRecord stays false when there are no records, so
+                ' Flushes the last group, which the loop never reaches because no later group
+                ' break follows it. processedRecord stays false when there are no records, so
                 ' only the header is saved.
                 If processedRecord Then
                     If crossRefDictionary.ContainsKey(glNumber.ToLower) Then

@@ -501,17 +501,17 @@ Namespace BusinessLayer.Center
                                            "Region Code", "School Code", "GL Number", "Debits", "Credits",
                                            Environment.NewLine, vbTab)
 
-                ' Totals run only across consecutive rows with the same GL account number,
-                ' compared ignoring case, so the grouping depends on the order returned by
+                ' Totals run only across consecutive rows with the same region.school.account
+                ' string, compared ignoring case, so the grouping depends on the order returned by
                 ' GetGLJournalSummaryInformation. The region code, school code and full account
-                ' written for a group all come from its last row.
+                ' written for a group are those of its rows.
                 For Each glDataItem In generalLedgerData
                     'Build the GL Account; it is replaced from the Ini Dictionary when written out
                     secondaryGLAcct = $"{glDataItem.RegionCode}.{glDataItem.SchoolCode}.{glDataItem.GlAccountNumber}"
 
                     ' If changing GL Account then create text for the last GL Account
                     If Not String.IsNullOrEmpty(currentGLAccountNumber) _
-                            AndAlso String.Compare(glDataItem.GlAccountNumber, currentGLAccountNumber, True) <> 0 Then
+                            AndAlso String.Compare(secondaryGLAcct, currentGLAcct, True) <> 0 Then
 
                         ' Cross-reference entries are looked up as lower-cased
                         ' "region.school.account". With no match, the built account is written

@@ -476,10 +476,10 @@ Namespace BusinessLayer.Center
 
                     acctNum = $"{glDataSummary.RegionCode}.{glDataSummary.SchoolCode}.{glDataSummary.GlAccountNumber}"
 
-                    ' Groups break only when GlAccountNumber changes, compared case-insensitively,
-                    ' so rows must arrive ordered by account number. The region and school written
-                    ' for a group are those of its last row.
-                    If Not String.IsNullOrEmpty(lastGlAcctNum) AndAlso String.Compare(glDataSummary.GlAccountNumber, lastGlAcctNum, True) <> 0 Then
+                    ' Groups break when the region.school.account string changes, compared
+                    ' case-insensitively, so rows must arrive ordered by account number. The region
+                    ' and school written for a group are those of its rows.
+                    If Not String.IsNullOrEmpty(lastGlAcctNum) AndAlso String.Compare(acctNum, lastGlAcctNum, True) <> 0 Then
 
                         ' At this point currentAcctNumInfo still holds the previous row's
                         ' region.school.gl string. A cross-reference entry, looked up in lower
@@ -511,7 +511,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     currentAcctNumInfo = acctNum
-                    lastGlAcctNum = glDataSummary.GlAccountNumber
+                    lastGlAcctNum = acctNum
                     lastRegionCode = glDataSummary.RegionCode
                     lastSchoolCode = glDataSummary.SchoolCode
                     ' A GlaccountType of -1 adds to debits; every other type adds to credits.

@@ -407,11 +407,11 @@ Public Class Center1401100041
 				' Look for a change in GL Account Number
 				If Not String.IsNullOrEmpty(glAcctNum) Then
 
-					' Control break. Rows must arrive ordered by GL account so that each account's
-					' rows are adjacent. An account whose rows are split apart is written as two
-					' lines. The compare ignores case, so accounts differing only in case form one
-					' group.
-					If String.Compare(lineItem.GlAccountNumber, glAcctNum, True) <> 0 Then
+					' Control break on the GL account, school and region. Rows must arrive ordered by
+					' GL account so that each account's rows are adjacent. An account whose rows are
+					' split apart is written as two lines. The compare ignores case, so accounts
+					' differing only in case form one group.
+					If String.Compare(lineItem.GlAccountNumber, glAcctNum, True) <> 0 OrElse lineItem.SchoolCode <> schoolCode OrElse lineItem.RegionCode <> regionCode Then
 
 						'Check to see if cross reference value is available, and if so replace the accounting number
 						If glAcctCrossRefDict.ContainsKey(glAcctNum.ToLower) Then
@@ -438,8 +438,8 @@ Public Class Center1401100041
 						' A group netting to zero on both sides writes no line.
 						If debits <> 0 OrElse credits <> 0 Then
 							' Amounts are zero-padded to 16 integer digits, so 250.5 becomes
-							' "0000000000000250.50". Region code, school code and description come
-							' from the last row of the group.
+							' "0000000000000250.50". Region code and school code are those of the group;
+							' description comes from its last row.
 							outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc,
 													credits.ToString("#0000000000000000.00"),
 													debits.ToString("#0000000000000000.00"), ",", Environment.NewLine)

@@ -359,8 +359,8 @@ Namespace BusinessLayer.Center
 
                 sb.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine)
                 For Each glos As Data.GLJournalSummaryInfo In list
-                    ' If glAccountNumber has not been set change in this record to so indicate that we are moving to another glAccountNumber
-                    If (Not String.IsNullOrEmpty(glAccountNumber) AndAlso String.Compare(glos.GlAccountNumber, glAccountNumber, True) <> 0) Then
+                    ' If glAccountNumber has not been set change in this record to so indicate that we are moving to another glAccountNumber, school or region
+                    If (Not String.IsNullOrEmpty(glAccountNumber) AndAlso (String.Compare(glos.GlAccountNumber, glAccountNumber, True) <> 0 OrElse glos.SchoolCode <> schoolCode OrElse glos.RegionCode <> regionCode)) Then
                         rowCount += 1
                         If (crossReferenceDictionary.ContainsKey(glAccountNumber.ToLower)) Then
                             glAccountNumber = crossReferenceDictionary(glAccountNumber.ToLower)

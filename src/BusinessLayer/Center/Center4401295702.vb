@@ -455,12 +455,12 @@ Public Class Center4401295702
             Dim summaryCount As Integer = 0
 
             glSb.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine)
-            ' Consecutive records are merged while the GL account number stays the same (compared
-            ' case-insensitively). This relies on the records arriving grouped by account. Region
-            ' and school codes come from the last record of each run.
+            ' Consecutive records are merged while the GL account number (compared
+            ' case-insensitively), region and school codes stay the same. This relies on the
+            ' records arriving grouped by account. Region and school codes are those of each run.
             For Each glSummary In glSummaryRecords
                 If Not String.IsNullOrEmpty(rendadexGLNumber) AndAlso
-                              String.Compare(glSummary.GlAccountNumber, rendadexGLNumber, True) <> 0 Then
+                              (String.Compare(glSummary.GlAccountNumber, rendadexGLNumber, True) <> 0 OrElse glSummary.SchoolCode <> klStateSchoolCode OrElse glSummary.RegionCode <> rendadexRegionCode) Then
                     summaryCount += 1
                     ' Cross-reference keys are looked up in lower case. Account numbers without a
                     ' mapping are written unchanged.

@@ -395,10 +395,10 @@ Namespace BusinessLayer.Center
 
 
                 ' Control-break loop: a row is emitted when the account number changes
-                ' (case-insensitive), so rows for one account must arrive together. Region, school
-                ' and description come from the last item of each group.
+                ' (case-insensitive) or the region or school changes, so rows for one account must
+                ' arrive together. The description comes from the last item of each group.
                 For Each journalSummaryItem In journalSummaryList
-                    If Not String.IsNullOrEmpty(glNumber) AndAlso String.Compare(journalSummaryItem.GlAccountNumber, glNumber, True) <> 0 Then
+                    If Not String.IsNullOrEmpty(glNumber) AndAlso (String.Compare(journalSummaryItem.GlAccountNumber, glNumber, True) <> 0 OrElse journalSummaryItem.SchoolCode <> schoolCode OrElse journalSummaryItem.RegionCode <> regionCode) Then
                         ' The lookup key is lowercased. Account numbers with no entry in
                         ' [GLAcctCrossRef] are written unchanged.
                         If journalXRefDict.ContainsKey(glNumber.ToLower) Then

@@ -373,15 +373,14 @@ Namespace BusinessLayer.Center
 
                 outputSb.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine)
 
-                ' This is a control break on the account number, compared without regard to case.
-                ' Only consecutive items with the same number are totalled together, so the list
-                ' order decides the grouping. Region and school codes come from the last item of
-                ' each group.
+                ' This is a control break on the account number, compared without regard to case,
+                ' and on the region and school. Only consecutive items with the same number, region
+                ' and school are totalled together, so the list order decides the grouping.
                 For Each curItem As GLJournalSummaryInfo In glJournalList
 
-                    ' The buffered group is written only when the account number changes. The last
-                    ' group is written after the loop.
-                    If Not String.IsNullOrEmpty(glAccountNumber) AndAlso String.Compare(curItem.GlAccountNumber, glAccountNumber, True) <> 0 Then
+                    ' The buffered group is written when the account number, region or school
+                    ' changes. The last group is written after the loop.
+                    If Not String.IsNullOrEmpty(glAccountNumber) AndAlso (String.Compare(curItem.GlAccountNumber, glAccountNumber, True) <> 0 OrElse curItem.SchoolCode <> schoolCode OrElse curItem.RegionCode <> regionCode) Then
 
                         'write output record
                         records += 1

@@ -280,9 +280,9 @@ Friend NotInheritable Class Center6753600063
     End Sub
 
     ''' <summary>
-    ''' Writes one line per group of adjacent rows with the same GlAccountNumber, compared
-    ''' case-insensitively. Region and school are taken from the group's last row. Grouping depends
-    ''' on the collection's order, because only adjacent rows are merged.
+    ''' Writes one line per group of adjacent rows with the same region, school and
+    ''' GlAccountNumber, compared case-insensitively. Grouping depends on the collection's order,
+    ''' because only adjacent rows are merged.
     ''' </summary>
     Private Sub ProcessGeneralLedger()
         Try
@@ -309,9 +309,9 @@ Friend NotInheritable Class Center6753600063
             For Each row In glAcctListForPostDate
                 glAcct = $"{row.RegionCode}.{row.SchoolCode}.{row.GlAccountNumber}"
 
-                ' The group just ended is written when the account number changes. The first row
-                ' only starts a group.
-                If Not String.IsNullOrEmpty(previousGlAcct) AndAlso String.Compare(row.GlAccountNumber, previousGlAcct, True) <> 0 Then
+                ' The group just ended is written when the region.school.account changes. The
+                ' first row only starts a group.
+                If Not String.IsNullOrEmpty(previousGlAcct) AndAlso String.Compare(glAcct, glAcctCrossRef, True) <> 0 Then
                     ' glAcctCrossRef still holds the previous row's composed
                     ' "region.school.account". Keys are looked up in lowercase, and an unmapped
                     ' account is written as composed.

@@ -306,11 +306,11 @@ Public Class Center6983194818
 
             csvString.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", "Region Code", "School Code", "GL Number", "GL Description", "Debits", "Credits", Environment.NewLine)
             For Each item In glSummary
-                ' Rows are grouped by consecutive GlAccountNumber, compared case-insensitively, so
-                ' glSummary must arrive ordered by account. An account that reappears later
-                ' produces a second row. A group takes the region, school and description of its
+                ' Rows are grouped by consecutive GlAccountNumber (compared case-insensitively),
+                ' region and school, so glSummary must arrive ordered by account. An account that
+                ' reappears later produces a second row. A group takes the description of its
                 ' last item.
-                If Not String.IsNullOrEmpty(glNum) AndAlso String.Compare(item.GlAccountNumber, glNum, True) <> 0 Then
+                If Not String.IsNullOrEmpty(glNum) AndAlso (String.Compare(item.GlAccountNumber, glNum, True) <> 0 OrElse item.SchoolCode <> schoolCode OrElse item.RegionCode <> regionCode) Then
                     'end of account output the record
                     count += 1
 

@@ -365,12 +365,12 @@ Namespace BusinessLayer.Center
                 For Each glJournalSummaryInfoItem In glJournalSummaryInfo
                     glNumber = $"{glJournalSummaryInfoItem.RegionCode}.{glJournalSummaryInfoItem.SchoolCode}.{glJournalSummaryInfoItem.GlAccountNumber}"
 
-                    ' Totals are flushed only when GlAccountNumber changes, compared
+                    ' Totals are flushed when the region.school.account number changes, compared
                     ' case-insensitively. Rows must arrive grouped by account number. A change of
-                    ' region or school alone does not start a new row, and the codes written come
-                    ' from the last row of the run.
+                    ' region or school also starts a new row, so the codes written are those of
+                    ' the run.
                     If Not String.IsNullOrEmpty(lastGlAccountNumber) AndAlso
-                        String.Compare(glJournalSummaryInfoItem.GlAccountNumber, lastGlAccountNumber, True) <> 0 Then
+                        String.Compare(glNumber, lastGlNumber, True) <> 0 Then
 
                         ' Cross-reference keys are the lowercased "region.school.account" string.
                         ' For example, R1.S2.4000 is looked up as r1.s2.4000, so the INI entry

@@ -283,10 +283,10 @@ Friend NotInheritable Class Center9600794225
 
       For Each item In gljSummaryInfoList
         accountNumber = String.Format("{0}.{1}.{2}", item.RegionCode, item.SchoolCode, item.GlAccountNumber)
-        ' Totals are written only when GlAccountNumber changes (case-insensitive), so the list
-        ' must arrive grouped by account. Consecutive items with the same account but different
-        ' region or school codes are summed into one line that carries the last item's codes.
-        If Not String.IsNullOrEmpty(mnemonic) AndAlso String.Compare(item.GlAccountNumber, mnemonic, True) <> 0 Then
+        ' Totals are written when the region.school.account number changes (case-insensitive),
+        ' so the list must arrive grouped by account. Consecutive items with the same account but
+        ' different region or school codes are written on separate lines.
+        If Not String.IsNullOrEmpty(mnemonic) AndAlso String.Compare(accountNumber, area, True) <> 0 Then
           ' write record GL account records when account changes
           If crossRef.ContainsKey(area.ToLower) Then
             area = crossRef(area.ToLower)

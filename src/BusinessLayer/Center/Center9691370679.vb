@@ -176,7 +176,7 @@ Namespace BusinessLayer.Center
 
         ''' <summary>
         ''' This expects results ordered so that rows with the same GL account number are adjacent.
-        ''' Each run of equal numbers is summed into one output row.
+        ''' Each run of equal region, school and account numbers is summed into one output row.
         ''' </summary>
         Private Sub ProcessGeneralLedger()
             Try
@@ -202,14 +202,14 @@ Namespace BusinessLayer.Center
                 Me.Document.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine, Convert.ToChar(9))
 
                 For Each record As Data.GLJournalSummaryInfo In results
-                    ' A group's region and school are taken from its last record, because they are
-                    ' overwritten on every row.
+                    ' A group's region and school are those of all its records, because a change
+                    ' of either closes the group.
                     glNumber = String.Format("{0}.{1}.{2}", record.RegionCode, record.SchoolCode, record.GlAccountNumber)
 
-                    ' Account numbers are compared case-insensitively. A change flushes the
-                    ' previous group before the current record is added.
+                    ' Region.school.account numbers are compared case-insensitively. A change
+                    ' flushes the previous group before the current record is added.
                     If Not String.IsNullOrEmpty(lastGLAcctNumber) AndAlso
-                       String.Compare(record.GlAccountNumber, lastGLAcctNumber, True) <> 0 Then
+                       String.Compare(glNumber, lastGlNumber, True) <> 0 Then
                         If crossReference.ContainsKey(lastGlNumber.ToLower) Then
                             lastGlNumber = crossReference.Item(lastGlNumber.ToLower)
                         End If

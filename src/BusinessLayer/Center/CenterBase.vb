@@ -388,10 +388,10 @@ Namespace BusinessLayer.Center
 				_outputDataSB.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine, vbTab)
 				For Each glAcctSummary In glz
 					glAccount = $"{glAcctSummary.RegionCode}.{glAcctSummary.SchoolCode}.{glAcctSummary.GlAccountNumber}"
-					' This is a control break. A group ends only when GlAccountNumber changes,
-					' compared case-insensitively. Rows for one account number must be contiguous,
-					' and the region and school written come from the group's last row.
-					If Not String.IsNullOrEmpty(priorGlAccNum) AndAlso String.Compare(glAcctSummary.GlAccountNumber, priorGlAccNum, True) <> 0 Then
+					' This is a control break. A group ends when the region.school.account label
+					' changes, compared case-insensitively. Rows for one label must be contiguous,
+					' and the region and school written are those of the group.
+					If Not String.IsNullOrEmpty(priorGlAccNum) AndAlso String.Compare(glAccount, priorGlAcct, True) <> 0 Then
 						glAccountCounter += 1
 						'--- Write Data to File (cnt = 1)
 						If glAcctCrossRef.ContainsKey(priorGlAcct.ToLower()) Then

@@ -245,8 +245,8 @@ Namespace BusinessLayer.Center
         End Sub
 
         ''' <summary>
-        ''' Emits one net line per run of consecutive rows with the same account number. This relies
-        ''' on the list arriving ordered so that rows for one account are adjacent.
+        ''' Emits one net line per run of consecutive rows with the same region, school and account
+        ''' number. This relies on the list arriving ordered so that rows for one account are adjacent.
         ''' </summary>
         Private Sub ProcessGeneralLedger()
             Try
@@ -273,10 +273,10 @@ Namespace BusinessLayer.Center
                 _outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine, ControlChars.Tab)
                 For Each gLJournalSummaryInfo As GLJournalSummaryInfo In gLSummaryInfoList
                     gLAcctNumberReference = $"{gLJournalSummaryInfo.RegionCode}.{gLJournalSummaryInfo.SchoolCode}.{gLJournalSummaryInfo.GlAccountNumber}"
-                    ' The group breaks only when the account number changes, compared
+                    ' The group breaks when the region.school.account reference changes, compared
                     ' case-insensitively. Consecutive rows that differ only by region or school
-                    ' merge and are labelled with the last row's region and school.
-                    If Not String.IsNullOrEmpty(glCurrentAcct) AndAlso String.Compare(gLJournalSummaryInfo.GlAccountNumber, glCurrentAcct, True) <> 0 Then
+                    ' are written on separate lines.
+                    If Not String.IsNullOrEmpty(glCurrentAcct) AndAlso String.Compare(gLAcctNumberReference, currentGLCategoryName, True) <> 0 Then
                         ' The cross-reference lookup uses the lower-cased "region.school.account"
                         ' reference. With no match, that reference itself is written as the GL
                         ' number.
