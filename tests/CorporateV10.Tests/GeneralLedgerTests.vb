@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports CorporateV10.BusinessLayer
 Imports CorporateV10.Support
 Imports NPOI.SS.UserModel
@@ -127,6 +128,30 @@ Public Class GeneralLedgerTests
                                                   GlLine("NORTH", "BIRCH", "4100", 75D, 0D),
                                                   GlLine("NORTH", "BIRCH", "6100", 2100D, 0D)}), NorthDeposits()),
                      ReadLines("north.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub StandardFormatKeepsEachSchoolsAccountApartAndAddsANegativeSideToTheOther()
+        BeginWithKey("100-183-4215")
+        ' A day two years back, empty in the seed: MAPLE's only account and BIRCH's only account are
+        ' both 1010, and MAPLE's debit of 100 comes with a credit of -30.
+        Dim day = _start.AddYears(-2)
+        Execute("INSERT INTO gl_journal (school_id, post_date, source, gl_account_id, gl_account_type, amount) VALUES (1, @day, 'GL', 1, -1, 100), (1, @day, 'GL', 1, 1, -30), (2, @day, 'GL', 1, -1, 50)",
+                New SqlParameter("@day", day))
+        RunForm("NORTH", "split.txt", Sub(f)
+                                          Using range As New DialogAnswerer()
+                                              range.OnForm = Sub(d)
+                                                                 Dim dr = CType(d, FrmDateRange)
+                                                                 dr.DTPStart.Value = day
+                                                                 dr.DTPEnd.Value = day
+                                                                 dr.BtnExit.PerformClick()
+                                                             End Sub
+                                              f.BtnDate.PerformClick()
+                                          End Using
+                                      End Sub)
+
+        Assert.Equal(Export({GlLine("NORTH", "MAPLE", "1010", 130D, 0D), GlLine("NORTH", "BIRCH", "1010", 50D, 0D)}, New String() {}),
+                     ReadLines("split.txt"))
     End Sub
 
     <Theory>

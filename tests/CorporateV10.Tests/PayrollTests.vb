@@ -176,16 +176,20 @@ Public Class PayrollTests
                      ReadOutput("week2.txt"))
     End Sub
 
-    <Fact>
-    Public Sub Adp1WritesItsCsvBehindTheLicenceCheck()
+    <Theory>
+    <InlineData("0", "birch=102", "102")>
+    <InlineData("", "", "BIRCH")>
+    Public Sub Adp1WritesItsCsvBehindTheLicenceCheck(hours4 As String, birchDepartment As String, birchCode As String)
+        ' A blank hours4 counts as 0; a school without a department code is written as its own code.
         WriteConfig("[Options]" & vbCrLf & "isdemo=false" & vbCrLf & "prname=ADP1" & vbCrLf & vbCrLf &
-                    "[PayrollRegionNORTH]" & vbCrLf & "employeekey=ZalnevelSSN" & vbCrLf & vbCrLf & AdpSections)
+                    "[PayrollRegionNORTH]" & vbCrLf & "employeekey=ZalnevelSSN" & vbCrLf & vbCrLf &
+                    AdpSections.Replace("hours4=0", "hours4=" & hours4).Replace("birch=102", birchDepartment))
         Dim answerer = RunPayroll(Folder, "adp.csv")
 
         ' One row per employee, primary school and worked school; vacation in the Hours 3 slot.
         Assert.Equal({"Co Code,Batch ID,File #,Reg Hours,O/T Hours,Temp Dept,Hours 3 Code,Hours 3 Amount",
-                      "ABC,102,123-45-6782,80.00,0.00,,VAC,8.00",
-                      "ABC,101,123-45-6781,8.00,1.00,102,,",
+                      $"ABC,{birchCode},123-45-6782,80.00,0.00,,VAC,8.00",
+                      $"ABC,101,123-45-6781,8.00,1.00,{birchCode},,",
                       "ABC,101,123-45-6781,72.00,5.00,,,",
                       "ABC,101,123-45-6783,60.00,0.00,,,"},
                      ReadOutput("adp.csv"))
