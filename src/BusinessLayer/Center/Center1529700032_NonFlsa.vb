@@ -1208,7 +1208,7 @@ Namespace BusinessLayer.Center
                         glNumberLengthString = gLAccount.PadLeft(4, "0")
                     End If
 
-                    ' Modification for Issue 8774 - PeopleSoft school codes have no leading spaces
+                    ' PeopleSoft school codes have no leading spaces
                     If item.SchoolCode.Trim.Length > 3 Then
                         schoolCodeLengthString = item.SchoolCode.Trim.Substring(0, 3)
                     Else
@@ -1340,7 +1340,7 @@ Namespace BusinessLayer.Center
                         glNumberLengthString = gLAccount.PadLeft(4, "0")
                     End If
 
-                    ' Modification for Issue 8774 - PeopleSoft school codes have no leading spaces
+                    ' PeopleSoft school codes have no leading spaces
                     If gld.SchoolCode.Trim.Length > 3 Then
                         schoolCodeLengthString = gld.SchoolCode.Trim.Substring(0, 3)
                     Else
@@ -1461,7 +1461,7 @@ Namespace BusinessLayer.Center
                             formatedGLAccount = glAccount.PadLeft(4, "0")
                         End If
 
-                        ' Modification for Issue 8774 - PeopleSoft school codes have no leading spaces
+                        ' PeopleSoft school codes have no leading spaces
                         If item.SchoolCode.Trim.Length > 3 Then
                             formattedSchoolCode = item.SchoolCode.Trim.Substring(0, 3)
                         Else

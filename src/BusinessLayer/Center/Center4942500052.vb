@@ -437,7 +437,7 @@ Namespace BusinessLayer.Center
 
             Next
 
-            'Issue 2 ;  Compact like SchoolCodes by SchoolID_EmployeeSchoolID_SecondaryPayCode
+            'Compact like SchoolCodes by SchoolID_EmployeeSchoolID_SecondaryPayCode
             '                       That was created in the last step using this method
             ' Create a dictionary to hold consolidated paycodes by school id, and secondaryPaycode
             ' When duplicates are encountered appropriate change the ST and OT values of the duplicate item.
