@@ -424,8 +424,8 @@ Public Class Center1001834215
                 crossRefDict = New Dictionary(Of String, String)
             End If
 
-            Dim creditTotal As Decimal
             Dim debitsTotal As Decimal
+            Dim creditTotal As Decimal
             Dim regionCode As String = String.Empty
             Dim schoolCode As String = String.Empty
             Dim glAcctNumber As String = String.Empty
@@ -446,14 +446,14 @@ Public Class Center1001834215
                     If crossRefDict.ContainsKey(glAcctNumber.ToLower) Then
                         glAcctNumber = crossRefDict.Item(glAcctNumber.ToLower)
                     End If
-                    ' A negative net moves to the other column. For example, debits of -50 with
-                    ' credits of 0 become credits of 50 and debits of 0.
-                    If debitsTotal < 0 Then
-                        creditTotal += Math.Abs(debitsTotal)
-                        debitsTotal = 0
-                    ElseIf creditTotal < 0 Then
+                    ' A negative net moves to the other column. For example, credits of -50 with
+                    ' debits of 0 become debits of 50 and credits of 0.
+                    If creditTotal < 0 Then
                         debitsTotal += Math.Abs(creditTotal)
                         creditTotal = 0
+                    ElseIf debitsTotal < 0 Then
+                        creditTotal += Math.Abs(debitsTotal)
+                        debitsTotal = 0
                     End If
 
                     ' Leaving the loop at the fifth account change skips writing that group here,
@@ -465,15 +465,15 @@ Public Class Center1001834215
 
 
                     ' Accounts that net to zero on both sides are left out.
-                    If debitsTotal <> 0 OrElse creditTotal <> 0 Then
+                    If creditTotal <> 0 OrElse debitsTotal <> 0 Then
 
                         ' The format pads the integer part to 16 digits, so 1234.5 becomes
                         ' "0000000000001234.50".
-                        output.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAcctNumber, creditTotal.ToString("#0000000000000000.00"), debitsTotal.ToString("#0000000000000000.00"), Environment.NewLine)
+                        output.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAcctNumber, debitsTotal.ToString("#0000000000000000.00"), creditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
 
-                    creditTotal = 0
                     debitsTotal = 0
+                    creditTotal = 0
 
                 End If
                 glAcctNumber = item.GlAccountNumber
@@ -481,9 +481,9 @@ Public Class Center1001834215
                 schoolCode = item.SchoolCode
                 If item.GlaccountType = -1 Then
 
-                    creditTotal += item.Amount
-                Else
                     debitsTotal += item.Amount
+                Else
+                    creditTotal += item.Amount
                 End If
 
                 hasValues = True
@@ -496,16 +496,16 @@ Public Class Center1001834215
                 If crossRefDict.ContainsKey(glAcctNumber.ToLower) Then
                     glAcctNumber = crossRefDict.Item(glAcctNumber.ToLower)
                 End If
-                If debitsTotal < 0 Then
-                    creditTotal += Math.Abs(debitsTotal)
-                    debitsTotal = 0
-                ElseIf creditTotal < 0 Then
+                If creditTotal < 0 Then
                     debitsTotal += Math.Abs(creditTotal)
                     creditTotal = 0
+                ElseIf debitsTotal < 0 Then
+                    creditTotal += Math.Abs(debitsTotal)
+                    debitsTotal = 0
                 End If
 
-                If debitsTotal <> 0 OrElse creditTotal <> 0 Then
-                    output.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAcctNumber, creditTotal.ToString("#0000000000000000.00"), debitsTotal.ToString("#0000000000000000.00"), Environment.NewLine)
+                If creditTotal <> 0 OrElse debitsTotal <> 0 Then
+                    output.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAcctNumber, debitsTotal.ToString("#0000000000000000.00"), creditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
                 End If
             End If
 

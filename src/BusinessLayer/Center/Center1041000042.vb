@@ -89,8 +89,8 @@ Namespace BusinessLayer.Center
                     currentDictionary = New Dictionary(Of String, String)
                 End If
 
-                Dim credit As Decimal = 0
                 Dim debit As Decimal = 0
+                Dim credit As Decimal = 0
 
                 Dim schoolCode As String = String.Empty
                 Dim tmpGlNumber As String = String.Empty
@@ -111,18 +111,18 @@ Namespace BusinessLayer.Center
                         End If
 
                         'Change so before writing the record all credits are positive and debits negative
-                        If debit < 0 Then
-                            credit += Math.Abs(debit)
-                            debit = 0
-                        ElseIf credit < 0 Then
+                        If credit < 0 Then
                             debit += Math.Abs(credit)
                             credit = 0
+                        ElseIf debit < 0 Then
+                            credit += Math.Abs(debit)
+                            debit = 0
                         End If
 
                         ' Demo mode stops when the fifth group completes. The block after the loop
                         ' still writes that pending group.
                         If EtlSharedClass.IsDemo AndAlso cntr >= 5 Then Exit For
-                        If debit <> 0 OrElse credit <> 0 Then
+                        If credit <> 0 OrElse debit <> 0 Then
                             If schoolCodes.Contains(schoolCode) = False Then
                                 schoolCodes.Add(schoolCode)
                             End If
@@ -130,11 +130,11 @@ Namespace BusinessLayer.Center
 
                             ' Zero amounts become empty cells; others use two decimals, e.g. 5
                             ' gives "5.00".
-                            Dim cAmount As String = IIf(debit <> 0, debit.ToString("#0.00"), "").ToString()
-                            Dim dAmount As String = IIf(credit <> 0, credit.ToString("#0.00"), "").ToString()
+                            Dim cAmount As String = IIf(credit <> 0, credit.ToString("#0.00"), "").ToString()
+                            Dim dAmount As String = IIf(debit <> 0, debit.ToString("#0.00"), "").ToString()
                             If returnList.ContainsKey(schoolCode) = True Then
-                                ' The Debits column receives the credit total and the Credits
-                                ' column the debit total. Every line is dated with the range end
+                                ' The Debits column receives the debit total and the Credits
+                                ' column the credit total. Every line is dated with the range end
                                 ' date in the current culture's short format.
                                 returnList.Item(schoolCode).Add(String.Format("{0},{1},{2},{3},{4},{5},{6}{7}", glAccountNumberForCredits, schoolCode, "", _endDate.ToShortDateString, _description, dAmount, cAmount, Environment.NewLine))
                             Else
@@ -144,8 +144,8 @@ Namespace BusinessLayer.Center
                             End If
                         End If
 
-                        credit = 0.0
                         debit = 0.0
+                        credit = 0.0
                     End If
 
                     glAccountNumberForCredits = gl.GlAccountNumber 'replaced gl.Name by Account number
@@ -153,11 +153,11 @@ Namespace BusinessLayer.Center
                     ' A group is filed under the school code of its records.
                     schoolCode = gl.SchoolCode
 
-                    ' Type -1 marks a credit; every other type adds to debits.
+                    ' Type -1 marks a debit; every other type adds to credits.
                     If gl.GlaccountType = -1 Then
-                        credit += gl.Amount
-                    Else
                         debit += gl.Amount
+                    Else
+                        credit += gl.Amount
                     End If
                     hasRecords = True
                 Next
@@ -170,21 +170,21 @@ Namespace BusinessLayer.Center
                     End If
 
                     'Change so before writing the record all credits are positive and debits negative
-                    If debit < 0 Then
-                        credit += Math.Abs(debit)
-                        debit = 0
-                    ElseIf credit < 0 Then
+                    If credit < 0 Then
                         debit += Math.Abs(credit)
                         credit = 0
+                    ElseIf debit < 0 Then
+                        credit += Math.Abs(debit)
+                        debit = 0
                     End If
-                    If debit <> 0 OrElse credit <> 0 Then
+                    If credit <> 0 OrElse debit <> 0 Then
                         If schoolCodes.Contains(schoolCode) = False Then
                             schoolCodes.Add(schoolCode)
                         End If
 
 
-                        Dim cAmount As String = IIf(debit <> 0, debit.ToString("#0.00"), "").ToString()
-                        Dim dAmount As String = IIf(credit <> 0, credit.ToString("#0.00"), "").ToString()
+                        Dim cAmount As String = IIf(credit <> 0, credit.ToString("#0.00"), "").ToString()
+                        Dim dAmount As String = IIf(debit <> 0, debit.ToString("#0.00"), "").ToString()
                         If returnList.ContainsKey(schoolCode) = True Then
                             returnList.Item(schoolCode).Add(String.Format("{0},{1},{2},{3},{4},{5},{6}{7}", glAccountNumberForCredits, schoolCode, "", _endDate.ToShortDateString, _description, dAmount, cAmount, Environment.NewLine))
                         Else

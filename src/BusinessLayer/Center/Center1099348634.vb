@@ -260,8 +260,8 @@ Friend NotInheritable Class Center1099348634
                 glCrossReference = New Dictionary(Of String, String)
             End If
             Dim refnumber = INI_SharedFileHander.RetrieveBaseValue("[ReferenceNumber]", "refnumber", _iniDictionary)
-            Dim creditAmount As Decimal
             Dim debitAmount As Decimal
+            Dim creditAmount As Decimal
             Dim currentAcct As String = String.Empty
             Dim currentDescription = String.Empty
             Dim hasData As Boolean
@@ -276,34 +276,34 @@ Friend NotInheritable Class Center1099348634
                         currentAcct = glCrossReference(currentAcct.ToLower)
                     End If
                     'Going To New Account Number write record
-                    If debitAmount < 0 Then
-                        'Debit Amount shoud not be negative flip sign and add to Credit Amount
-                        creditAmount += Math.Abs(debitAmount)
-                        debitAmount = 0D
-                    ElseIf creditAmount < 0 Then
-                        'credit amount shoud not be negative flip sign and add to debit Amount
+                    If creditAmount < 0 Then
+                        'Credit Amount shoud not be negative flip sign and add to Debit Amount
                         debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0D
+                    ElseIf debitAmount < 0 Then
+                        'debit amount shoud not be negative flip sign and add to credit Amount
+                        creditAmount += Math.Abs(debitAmount)
+                        debitAmount = 0D
                     End If
                     ' An account whose totals net to zero on both sides produces no row.
-                    If debitAmount <> 0 OrElse creditAmount <> 0 Then
+                    If creditAmount <> 0 OrElse debitAmount <> 0 Then
                         ' "#0.00" always gives two decimals and at least one integer digit, so
                         ' 1234.5 becomes "1234.50" and 0.5 becomes "0.50". The invariant culture
                         ' keeps "/" as the date separator.
-                        _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
+                        _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, debitAmount.ToString("#0.00"), creditAmount.ToString("#0.00")))
                     End If
 
-                    creditAmount = 0D
                     debitAmount = 0D
+                    creditAmount = 0D
                 End If
                 currentDescription = entry.GlDescription
                 currentAcct = entry.GlAccountNumber
-                ' Only a GlaccountType of -1 counts as credit; every other type value adds to the
-                ' debit total.
+                ' Only a GlaccountType of -1 counts as debit; every other type value adds to the
+                ' credit total.
                 If entry.GlaccountType = -1 Then
-                    creditAmount += entry.Amount
-                Else
                     debitAmount += entry.Amount
+                Else
+                    creditAmount += entry.Amount
                 End If
                 hasData = True
             Next
@@ -314,17 +314,17 @@ Friend NotInheritable Class Center1099348634
                     currentAcct = glCrossReference(currentAcct.ToLower)
                 End If
                 'Going To New Account Number write record
-                If debitAmount < 0 Then
-                    'Debit Amount shoud not be negative flip sign and add to Credit Amount
-                    creditAmount += Math.Abs(debitAmount)
-                    debitAmount = 0D
-                ElseIf creditAmount < 0 Then
-                    'credit amount shoud not be negative flip sign and add to debit Amount
+                If creditAmount < 0 Then
+                    'Credit Amount shoud not be negative flip sign and add to Debit Amount
                     debitAmount += Math.Abs(creditAmount)
                     creditAmount = 0D
+                ElseIf debitAmount < 0 Then
+                    'debit amount shoud not be negative flip sign and add to credit Amount
+                    creditAmount += Math.Abs(debitAmount)
+                    debitAmount = 0D
                 End If
-                If debitAmount <> 0 OrElse creditAmount <> 0 Then
-                    _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, creditAmount.ToString("#0.00"), debitAmount.ToString("#0.00")))
+                If creditAmount <> 0 OrElse debitAmount <> 0 Then
+                    _glOutputList.Add(New BraviviaGlOutputClass(refnumber, "AR", "AR-Zalnevel Import " & _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _endDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), currentAcct, currentDescription, debitAmount.ToString("#0.00"), creditAmount.ToString("#0.00")))
                 End If
             End If
 

@@ -390,8 +390,8 @@ Public Class Center1401100041
 			End If
 
 			'Declare variables needed for each distinct group of items
-			Dim credits As Decimal = 0
 			Dim debits As Decimal = 0
+			Dim credits As Decimal = 0
 			Dim regionCode As String = String.Empty
 			Dim schoolCode As String = String.Empty
 			Dim glAcctNum As String = String.Empty
@@ -424,31 +424,31 @@ Public Class Center1401100041
 						'In the Corporate databasse, credit values are postive, debits have negative numbers
 						'To avoid operator errors, change the sign when debit credit values appropriately
 
-						If debits < 0 Then
-							' A negative debit total moves to credits as a positive amount. For
-							' example, debits -250.00 becomes credits 250.00 and debits 0. The
-							' ElseIf does the reverse for a negative credit total.
-							credits += Math.Abs(debits)
-							debits = 0
-						ElseIf credits < 0 Then
+						If credits < 0 Then
+							' A negative credit total moves to debits as a positive amount. For
+							' example, credits -250.00 becomes debits 250.00 and credits 0. The
+							' ElseIf does the reverse for a negative debit total.
 							debits += Math.Abs(credits)
 							credits = 0
+						ElseIf debits < 0 Then
+							credits += Math.Abs(debits)
+							debits = 0
 						End If
 
 						' A group netting to zero on both sides writes no line.
-						If debits <> 0 OrElse credits <> 0 Then
+						If credits <> 0 OrElse debits <> 0 Then
 							' Amounts are zero-padded to 16 integer digits, so 250.5 becomes
 							' "0000000000000250.50". Region code and school code are those of the group;
 							' description comes from its last row.
 							outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc,
-													credits.ToString("#0000000000000000.00"),
-													debits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
+													debits.ToString("#0000000000000000.00"),
+													credits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
 						End If
 
 						'zero out all the values in preparation for the next group
-						credits = 0
 						debits = 0
+						credits = 0
 					End If
 				End If
 
@@ -460,11 +460,11 @@ Public Class Center1401100041
 				regionCode = lineItem.RegionCode
 				schoolCode = lineItem.SchoolCode
 
-				' A GlaccountType of -1 adds to credits. Any other value adds to debits.
+				' A GlaccountType of -1 adds to debits. Any other value adds to credits.
 				If lineItem.GlaccountType = -1 Then
-					credits += lineItem.Amount
-				Else
 					debits += lineItem.Amount
+				Else
+					credits += lineItem.Amount
 				End If
 				' With no rows this stays False, and the file holds only the header.
 				dataRecordsWritten = True
@@ -479,16 +479,16 @@ Public Class Center1401100041
 					glAcctNum = glAcctCrossRefDict(glAcctNum.ToLower)
 				End If
 
-				If debits < 0 Then
-					credits += Math.Abs(debits)
-					debits = 0
-				ElseIf credits < 0 Then
+				If credits < 0 Then
 					debits += Math.Abs(credits)
 					credits = 0
+				ElseIf debits < 0 Then
+					credits += Math.Abs(debits)
+					debits = 0
 				End If
 
-				If debits <> 0 OrElse credits <> 0 Then
-					outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc, credits.ToString("#0000000000000000.00"), debits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
+				If credits <> 0 OrElse debits <> 0 Then
+					outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc, debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
 				End If
 			End If

@@ -349,8 +349,8 @@ Namespace BusinessLayer.Center
                     crossReferenceDictionary = New Dictionary(Of String, String)
                 End If
 
-                Dim creditAmount As Decimal = 0
                 Dim debitAmount As Decimal = 0
+                Dim creditAmount As Decimal = 0
                 Dim regionCode As String = String.Empty
                 Dim schoolCode As String = String.Empty
                 Dim glAccountNumber As String = String.Empty
@@ -366,18 +366,18 @@ Namespace BusinessLayer.Center
                             glAccountNumber = crossReferenceDictionary(glAccountNumber.ToLower)
                         End If
 
-                        If (debitAmount < 0) Then
-                            creditAmount += Math.Abs(debitAmount)
-                            debitAmount = 0
-                        ElseIf (creditAmount < 0) Then
+                        If (creditAmount < 0) Then
                             debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0
+                        ElseIf (debitAmount < 0) Then
+                            creditAmount += Math.Abs(debitAmount)
+                            debitAmount = 0
                         End If
 
                         If (EtlSharedClass.IsDemo AndAlso rowCount >= 5) Then Exit For
-                        If (debitAmount <> 0 OrElse creditAmount <> 0) Then sb.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAccountNumber, creditAmount.ToString("#0000000000000000.00"), debitAmount.ToString("#0000000000000000.00"), Environment.NewLine)
-                        creditAmount = 0
+                        If (creditAmount <> 0 OrElse debitAmount <> 0) Then sb.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAccountNumber, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                         debitAmount = 0
+                        creditAmount = 0
                     End If
 
                     glAccountNumber = glos.GlAccountNumber
@@ -385,9 +385,9 @@ Namespace BusinessLayer.Center
                     schoolCode = glos.SchoolCode
 
                     If (glos.GlaccountType = -1) Then
-                        creditAmount += glos.Amount
-                    Else
                         debitAmount += glos.Amount
+                    Else
+                        creditAmount += glos.Amount
                     End If
                     hasRows = True
                 Next
@@ -397,15 +397,15 @@ Namespace BusinessLayer.Center
                         glAccountNumber = crossReferenceDictionary(glAccountNumber.ToLower)
                     End If
 
-                    If (debitAmount < 0) Then
-                        creditAmount += Math.Abs(debitAmount)
-                        debitAmount = 0
-                    ElseIf (creditAmount < 0) Then
+                    If (creditAmount < 0) Then
                         debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0
+                    ElseIf (debitAmount < 0) Then
+                        creditAmount += Math.Abs(debitAmount)
+                        debitAmount = 0
                     End If
 
-                    If (debitAmount <> 0 OrElse creditAmount <> 0) Then sb.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAccountNumber, creditAmount.ToString("#0000000000000000.00"), debitAmount.ToString("#0000000000000000.00"), Environment.NewLine)
+                    If (creditAmount <> 0 OrElse debitAmount <> 0) Then sb.AppendFormat("{0},{1},{2},{3},{4}{5}", regionCode, schoolCode, glAccountNumber, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                 End If
 
                 Dim fileName As String = $"{_folderName}\GL{_filename}"

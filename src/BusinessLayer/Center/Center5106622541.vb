@@ -383,8 +383,8 @@ Namespace BusinessLayer.Center
                     journalXRefDict = New Dictionary(Of String, String)
                 End If
 
-                Dim creditAmount As Decimal = 0.0
                 Dim debitAmount As Decimal = 0.0
+                Dim creditAmount As Decimal = 0.0
                 Dim regionCode As String = String.Empty
                 Dim schoolCode As String = String.Empty
                 Dim glNumber As String = String.Empty
@@ -404,23 +404,23 @@ Namespace BusinessLayer.Center
                         If journalXRefDict.ContainsKey(glNumber.ToLower) Then
                             glNumber = journalXRefDict(glNumber.ToLower)
                         End If
-                        ' A negative net moves to the other column. Debits netting to -25.50
-                        ' become credit 25.50 and debit 0. Only one side is flipped, because
-                        ' ElseIf checks debits first.
-                        If debitAmount < 0 Then
-                            creditAmount += Math.Abs(debitAmount)
-                            debitAmount = 0.0
-                        ElseIf creditAmount < 0 Then
+                        ' A negative net moves to the other column. Credits netting to -25.50
+                        ' become debit 25.50 and credit 0. Only one side is flipped, because
+                        ' ElseIf checks credits first.
+                        If creditAmount < 0 Then
                             debitAmount += Math.Abs(creditAmount)
                             creditAmount = 0.0
+                        ElseIf debitAmount < 0 Then
+                            creditAmount += Math.Abs(debitAmount)
+                            debitAmount = 0.0
                         End If
                         ' Groups that net to zero on both sides are dropped. The format zero-pads
                         ' to 16 integer digits, so 125.5 is written as 0000000000000125.50.
-                        If debitAmount <> 0.0 OrElse creditAmount <> 0.0 Then
-                            rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, creditAmount.ToString("#0000000000000000.00"), debitAmount.ToString("#0000000000000000.00"), Environment.NewLine)
+                        If creditAmount <> 0.0 OrElse debitAmount <> 0.0 Then
+                            rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                         End If
-                        creditAmount = 0.0
                         debitAmount = 0.0
+                        creditAmount = 0.0
                     End If
 
                     glNumber = journalSummaryItem.GlAccountNumber
@@ -428,11 +428,11 @@ Namespace BusinessLayer.Center
                     regionCode = journalSummaryItem.RegionCode
                     schoolCode = journalSummaryItem.SchoolCode
 
-                    ' An account type of -1 marks a credit; every other value adds to debits.
+                    ' An account type of -1 marks a debit; every other value adds to credits.
                     If journalSummaryItem.GlaccountType = -1 Then
-                        creditAmount += journalSummaryItem.Amount
-                    Else
                         debitAmount += journalSummaryItem.Amount
+                    Else
+                        creditAmount += journalSummaryItem.Amount
                     End If
                     readOneRecord = True
                 Next
@@ -443,15 +443,15 @@ Namespace BusinessLayer.Center
                     If journalXRefDict.ContainsKey(glNumber.ToLower) Then
                         glNumber = journalXRefDict(glNumber.ToLower)
                     End If
-                    If debitAmount < 0 Then
-                        creditAmount += Math.Abs(debitAmount)
-                        debitAmount = 0.0
-                    ElseIf creditAmount < 0 Then
+                    If creditAmount < 0 Then
                         debitAmount += Math.Abs(creditAmount)
                         creditAmount = 0.0
+                    ElseIf debitAmount < 0 Then
+                        creditAmount += Math.Abs(debitAmount)
+                        debitAmount = 0.0
                     End If
-                    If debitAmount <> 0.0 OrElse creditAmount <> 0.0 Then
-                        rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, creditAmount.ToString("#0000000000000000.00"), debitAmount.ToString("#0000000000000000.00"), Environment.NewLine)
+                    If creditAmount <> 0.0 OrElse debitAmount <> 0.0 Then
+                        rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
                 End If
 

@@ -489,8 +489,8 @@ Namespace BusinessLayer.Center
 
                 Dim accountKey As String
 
-                Dim creditValue As Decimal = 0.0
                 Dim debitValue As Decimal = 0.0
+                Dim creditValue As Decimal = 0.0
                 Dim creditOrDebitsign As Integer
 
                 Dim targetGl As String = String.Empty
@@ -527,61 +527,61 @@ Namespace BusinessLayer.Center
                             targetGl = glAccountCrossRefDict(targetGl.ToLower)
                         End If
 
-                        ' Moves a negative total to the other side: a debit of -40 becomes a
-                        ' credit of 40 with the debit set to 0. Only one side is moved, and the
-                        ' debit side is checked first.
-                        If debitValue < 0.0 Then
-                            creditValue += Math.Abs(debitValue)
-                            debitValue = 0.0
-                        ElseIf creditValue < 0.0 Then
+                        ' Moves a negative total to the other side: a credit of -40 becomes a
+                        ' debit of 40 with the credit set to 0. Only one side is moved, and the
+                        ' credit side is checked first.
+                        If creditValue < 0.0 Then
                             debitValue += Math.Abs(creditValue)
                             creditValue = 0.0
+                        ElseIf debitValue < 0.0 Then
+                            creditValue += Math.Abs(debitValue)
+                            debitValue = 0.0
                         End If
 
                         ' Together with the negation below, the written amount is positive for a
-                        ' credit and negative for a debit, whatever the account type. A credit of
-                        ' 100 writes 100 and a debit of 100 writes -100.
+                        ' debit and negative for a credit, whatever the account type. A debit of
+                        ' 100 writes 100 and a credit of 100 writes -100.
                         If creditOrDebitsign = -1 Then
-                            If creditValue > 0.0 Then
-                                fauxCreditDebitValue = creditValue * -1
+                            If debitValue > 0.0 Then
+                                fauxCreditDebitValue = debitValue * -1
                             Else
-                                fauxCreditDebitValue = debitValue
+                                fauxCreditDebitValue = creditValue
                             End If
                         Else
-                            If debitValue > 0.0 Then
-                                fauxCreditDebitValue = debitValue
+                            If creditValue > 0.0 Then
+                                fauxCreditDebitValue = creditValue
                             Else
-                                fauxCreditDebitValue = creditValue * -1
+                                fauxCreditDebitValue = debitValue * -1
                             End If
                         End If
 
                         fauxCreditDebitValue *= -1
 
                         ' A group whose credit and debit are both zero writes no line.
-                        If debitValue <> 0.0 OrElse creditValue <> 0.0 Then
+                        If creditValue <> 0.0 OrElse debitValue <> 0.0 Then
                             ' Tab-separated fields: company code, end date as yyyyMMdd, GL account
                             ' after cross-reference, amount as "#0.00" (1234.5 gives "1234.50"),
                             ' description, "Zalnevel".
                             _outputDataSb.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", targetCompanyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), targetGl, fauxCreditDebitValue.ToString("#0.00"), glAccountDescription, "Zalnevel", Environment.NewLine, Chr(9))
                         End If
 
-                        creditValue = 0.0
                         debitValue = 0.0
+                        creditValue = 0.0
 
 
                     End If
 
                     ' The type, key and description come from the latest row of the group. Only -1
-                    ' counts as a credit-type account.
+                    ' counts as a debit-type account.
                     creditOrDebitsign = gljSummInfo.GlaccountType
                     targetGl = accountKey
                     targetCompanyCode = companyCode
                     glAccountDescription = gljSummInfo.GlDescription
 
                     If gljSummInfo.GlaccountType = -1 Then
-                        creditValue += gljSummInfo.Amount
-                    Else
                         debitValue += gljSummInfo.Amount
+                    Else
+                        creditValue += gljSummInfo.Amount
                     End If
 
                     firstRecordWritten = True
@@ -596,31 +596,31 @@ Namespace BusinessLayer.Center
                         targetGl = glAccountCrossRefDict(targetGl.ToLower)
                     End If
 
-                    If debitValue < 0.0 Then
-                        creditValue += Math.Abs(debitValue)
-                        debitValue = 0.0
-                    ElseIf creditValue < 0.0 Then
+                    If creditValue < 0.0 Then
                         debitValue += Math.Abs(creditValue)
                         creditValue = 0.0
+                    ElseIf debitValue < 0.0 Then
+                        creditValue += Math.Abs(debitValue)
+                        debitValue = 0.0
                     End If
 
                     If creditOrDebitsign = -1 Then
-                        If creditValue > 0.0 Then
-                            fauxCreditDebitValue = creditValue * -1
+                        If debitValue > 0.0 Then
+                            fauxCreditDebitValue = debitValue * -1
                         Else
-                            fauxCreditDebitValue = debitValue
+                            fauxCreditDebitValue = creditValue
                         End If
                     Else
-                        If debitValue > 0.0 Then
-                            fauxCreditDebitValue = debitValue
+                        If creditValue > 0.0 Then
+                            fauxCreditDebitValue = creditValue
                         Else
-                            fauxCreditDebitValue = creditValue * -1
+                            fauxCreditDebitValue = debitValue * -1
                         End If
                     End If
 
                     fauxCreditDebitValue *= -1
 
-                    If debitValue <> 0.0 OrElse creditValue <> 0.0 Then
+                    If creditValue <> 0.0 OrElse debitValue <> 0.0 Then
                         _outputDataSb.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{6}", companyCode, _endDate.Year.ToString("0000") & _endDate.Month.ToString("00") & _endDate.Day.ToString("00"), targetGl, fauxCreditDebitValue.ToString("#0.00"), glAccountDescription, "Zalnevel", Environment.NewLine, Chr(9))
                     End If
                 End If
