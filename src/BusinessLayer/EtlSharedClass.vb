@@ -450,8 +450,7 @@ Friend Class EtlSharedClass
                 da.AddParameter("@UserID", UserId)
                 ' The scalar must be a boxed DateTime; a DBNull result throws
                 ' InvalidCastException.
-                Dim mostRecentDate As DateTime = DirectCast(da.ExecuteScalar, DateTime)
-                Return mostRecentDate
+                Return DirectCast(da.ExecuteScalar, DateTime)
             End Using
         Catch ex As Exception
             Throw

@@ -187,7 +187,7 @@ Public NotInheritable Class OptionsSchool
 
             ' Assigning through the property raises a change notification and clears the new flag
             ' before the commit runs.
-            Me.OptionsSchoolId = CType(dalSession.ExecuteScalarInt(), System.Int32)
+            Me.OptionsSchoolId = dalSession.ExecuteScalarInt()
 
             ' Commit the transaction.
             dalSession.CommitTransaction()

@@ -267,7 +267,7 @@ Namespace Data
                 dal.BeginTransaction()
 
                 dal.Query = "G_TypesTable_Delete_WithValidate"
-                dal.AddParameter("@TypeID", CInt(TypeId))
+                dal.AddParameter("@TypeID", TypeId)
 
                 If dal.ExecuteScalarInt = 0 Then
                     Throw New DataException("The record was not deleted because other records in the database are related and dependant on this record.")
@@ -324,7 +324,7 @@ Namespace Data
                 dal.CreateConnection(DatabaseHelper.GetConnectionString)
 
                 dal.Query = "G_TypesTable_Read"
-                dal.AddParameter("@TypeID", CInt(TypeId))
+                dal.AddParameter("@TypeID", TypeId)
 
                 Using dt As DataTable = dal.ExecuteDataTable
 

@@ -272,19 +272,19 @@ Friend NotInheritable Class Center1529600025
                     ' key is stored, and the hours of every card are totalled per key.
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).Key, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, stCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        hoursDict(key) += CDec(summaryItem.STHours)
+                        hoursDict(key) += summaryItem.STHours
                     Else
                         summaryDict.Add(key, summaryItem)
-                        hoursDict.Add(key, CDec(summaryItem.STHours))
+                        hoursDict.Add(key, summaryItem.STHours)
                     End If
                 End If
                 If summaryItem.OTHours <> 0 Then
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).Key, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, otCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        hoursDict(key) += CDec(summaryItem.OTHours)
+                        hoursDict(key) += summaryItem.OTHours
                     Else
                         summaryDict.Add(key, summaryItem)
-                        hoursDict.Add(key, CDec(summaryItem.OTHours))
+                        hoursDict.Add(key, summaryItem.OTHours)
                     End If
                 End If
 
@@ -293,19 +293,19 @@ Friend NotInheritable Class Center1529600025
                     ' Same grouping as above, keyed by SSN instead of the key value.
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).SSN, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, stCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        hoursDict(key) += CDec(summaryItem.STHours)
+                        hoursDict(key) += summaryItem.STHours
                     Else
                         summaryDict.Add(key, summaryItem)
-                        hoursDict.Add(key, CDec(summaryItem.STHours))
+                        hoursDict.Add(key, summaryItem.STHours)
                     End If
                 End If
                 If summaryItem.OTHours <> 0 Then
                     key = String.Format("{0} {1} {2} {3}", personSsnudfDict(summaryItem.PersonID).SSN, schoolCode, _workAreaDict(summaryItem.WorkArea).WorkAreaName.ToLower, otCrossReferenceCode)
                     If summaryDict.ContainsKey(key) Then
-                        hoursDict(key) += CDec(summaryItem.OTHours)
+                        hoursDict(key) += summaryItem.OTHours
                     Else
                         summaryDict.Add(key, summaryItem)
-                        hoursDict.Add(key, CDec(summaryItem.OTHours))
+                        hoursDict.Add(key, summaryItem.OTHours)
                     End If
                 End If
 

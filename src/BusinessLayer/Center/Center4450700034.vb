@@ -131,7 +131,7 @@ Namespace BusinessLayer.Center
 
                 'remove time cards for schools other than login school
                 For index As Integer = tcSummaryHoursByPayCodeItemBindingList.Count - 1 To 0 Step -1
-                    Dim timecardInfo As TCSummaryHoursByPayCodeItem = CType(tcSummaryHoursByPayCodeItemBindingList(index), TCSummaryHoursByPayCodeItem)
+                    Dim timecardInfo As TCSummaryHoursByPayCodeItem = tcSummaryHoursByPayCodeItemBindingList(index)
                     If timecardInfo.PrimarySchoolID <> EtlSharedClass.LoginSchool Then
                         tcSummaryHoursByPayCodeItemBindingList.RemoveAt(index)
                     End If

@@ -151,7 +151,7 @@ Namespace BusinessLayer.Center
 
             ' The region code comes from the first card's primary school. A school or region ID
             ' missing from the loaded dictionaries throws KeyNotFoundException.
-            Dim regionCode As String = Regions(Schools(CType(timeCardSummary.Item(0), Data.TCSummaryHoursByPayCodeItem).PrimarySchoolID).RegionId).RegionCode
+            Dim regionCode As String = Regions(Schools(timeCardSummary.Item(0).PrimarySchoolID).RegionId).RegionCode
             sb.AppendFormat("{0}{1}", headerString, Environment.NewLine)
 
             Dim outputLines As New List(Of String)

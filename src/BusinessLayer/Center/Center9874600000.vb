@@ -365,19 +365,19 @@ Namespace BusinessLayer.Center
                 personKey = personSsnKey.Key
                 paycodeDescription = paycodesDict(item.Paycode).PayCodeName.ToLower
 
-                If efcItemDict.ContainsKey(personKey.ToString) Then
+                If efcItemDict.ContainsKey(personKey) Then
                     If item.STHours > 0 Then
                         ' The ST and OT parses below use the same hour conditions that
                         ' ProcessPayroll checked for numeric values.
                         regHoursPayCode = Integer.Parse(regPaycodeDictionary(paycodeDescription))
-                        Call efcItemDict(personKey.ToString).SetHoursWorked(regHoursPayCode, item.STHours)
+                        Call efcItemDict(personKey).SetHoursWorked(regHoursPayCode, item.STHours)
                     End If
                     If item.OTHours > 0 Then
                         otHoursPayCode = Integer.Parse(otPaycodeDictionary(paycodeDescription))
-                        Call efcItemDict(personKey.ToString).SetHoursWorked(otHoursPayCode, item.OTHours)
+                        Call efcItemDict(personKey).SetHoursWorked(otHoursPayCode, item.OTHours)
                     End If
                 Else
-                    efcItem = New EfcPayrollItem(personKey.ToString, _endDate)
+                    efcItem = New EfcPayrollItem(personKey, _endDate)
                     If item.STHours > 0 Then
                         regHoursPayCode = Integer.Parse(regPaycodeDictionary(paycodeDescription))
                         Call efcItem.SetHoursWorked(regHoursPayCode, item.STHours)

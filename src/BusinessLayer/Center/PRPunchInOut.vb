@@ -275,7 +275,7 @@ Public Class PRPunchInOut
             ' The group key joins the school id, employee key and punch-in date with no separator.
             ' School 12, key A7 and a punch-in date give "12A7" followed by the date in MM/dd/yyyy
             ' form.
-            paycodeYear = timeCard.PrimarySchoolID.ToString.Trim & personSsnudfDict(timeCard.PersonID).Key.ToString.
+            paycodeYear = timeCard.PrimarySchoolID.ToString.Trim & personSsnudfDict(timeCard.PersonID).Key.
                 Trim & timeCard.PunchInDateTimeRound.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
             If PaycodeYearDict.ContainsKey(paycodeYear) Then
@@ -328,7 +328,7 @@ Public Class PRPunchInOut
                 ' contain every card's PrimarySchoolID.
                 _mappedOTRow = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", (_schoolsDict.Item(_rawItem.PrimarySchoolID).Code).ToLower, _iniDictionary).Trim
 
-                Dim _employeeID As String = personSsnudfDict(_rawItem.PersonID).Key.ToString
+                Dim _employeeID As String = personSsnudfDict(_rawItem.PersonID).Key
 
 
                 '// Split EmployeeLName, EmployeeFName
