@@ -108,7 +108,7 @@ Public Class EtlSharedGeneralLedger
 
 				' Only a GlaccountType of -1 counts as a debit. Every other value is added to
 				' credits.
-				If glRecord.GlaccountType = -1 Then
+				If glRecord.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 					dblDebits += glRecord.Amount
 				Else
 					dblCredits += glRecord.Amount

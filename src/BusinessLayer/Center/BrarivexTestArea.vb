@@ -496,7 +496,7 @@ Public Class BrarivexTestArea
                 regionCode = item.RegionCode
                 schoolCode = item.SchoolCode
                 ' Account type -1 adds to debits; any other type adds to credits.
-                If item.GlaccountType = -1 Then
+                If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     debits += item.Amount
                 Else
                     credits += item.Amount

@@ -479,7 +479,7 @@ Public Class Center1001834215
                 glAcctNumber = item.GlAccountNumber
                 regionCode = item.RegionCode
                 schoolCode = item.SchoolCode
-                If item.GlaccountType = -1 Then
+                If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 
                     debitsTotal += item.Amount
                 Else

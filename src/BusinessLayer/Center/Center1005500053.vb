@@ -656,7 +656,7 @@ Namespace BusinessLayer.Center
                     previousAcctFlag = journalItem.GlaccountType
                     previousKey = xAcctCode
                     glDescr = journalItem.GlDescription
-                    If (journalItem.GlaccountType = -1) Then
+                    If (journalItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit) Then
                         creditAmount += journalItem.Amount
                     Else
                         debitAmount += journalItem.Amount

@@ -154,7 +154,7 @@ Namespace BusinessLayer.Center
                     schoolCode = gl.SchoolCode
 
                     ' Type -1 marks a debit; every other type adds to credits.
-                    If gl.GlaccountType = -1 Then
+                    If gl.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debit += gl.Amount
                     Else
                         credit += gl.Amount

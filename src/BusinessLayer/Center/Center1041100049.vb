@@ -358,7 +358,7 @@ Namespace BusinessLayer.Center
 
                     ' Only type -1 counts as a debit; every other account type is summed as a
                     ' credit.
-                    If Item.GlaccountType = -1 Then
+                    If Item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += Item.Amount
                     Else
                         creditAmount += Item.Amount

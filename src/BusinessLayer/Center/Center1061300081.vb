@@ -458,7 +458,7 @@ Namespace BusinessLayer.Center
                     schoolCode = glRecord.SchoolCode
 
                     'Accumulate all debits and credits for the GL Number
-                    If glRecord.GlaccountType = -1 Then
+                    If glRecord.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         'Debit
                         debitAmount += glRecord.Amount
                     Else

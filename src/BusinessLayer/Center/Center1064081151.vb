@@ -559,7 +559,7 @@ Namespace BusinessLayer.Center
 
                     ' A GlaccountType of -1 adds to the debit total; any other value adds to the
                     ' credit total.
-                    If glDataItem.GlaccountType = -1 Then
+                    If glDataItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         currentGLDebitNumber += glDataItem.Amount
                     Else
                         currentGLCreditNumber += glDataItem.Amount

@@ -587,7 +587,7 @@ Friend NotInheritable Class Center1085900053
                 previousAccountNumberKey = currentAccountNumberKey
 
                 ' Type -1 is a debit. Every other type value is a credit.
-                If item.GlaccountType = -1 Then
+                If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     currentDebitAmount += item.Amount
                 Else
                     currentCreditAmount += item.Amount

@@ -300,7 +300,7 @@ Friend NotInheritable Class Center1099348634
                 currentAcct = entry.GlAccountNumber
                 ' Only a GlaccountType of -1 counts as debit; every other type value adds to the
                 ' credit total.
-                If entry.GlaccountType = -1 Then
+                If entry.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     debitAmount += entry.Amount
                 Else
                     creditAmount += entry.Amount

@@ -544,7 +544,7 @@ Namespace BusinessLayer.Center
                     currentSchool = record.SchoolCode
 
                     ' collapse each debit or credit into a single glAccount amount
-                    If (record.GlaccountType = -1) Then
+                    If (record.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit) Then
                         debitAmount += record.Amount
                     Else
                         creditAmount += record.Amount

@@ -515,7 +515,7 @@ Namespace BusinessLayer.Center
                     lastRegionCode = glDataSummary.RegionCode
                     lastSchoolCode = glDataSummary.SchoolCode
                     ' A GlaccountType of -1 adds to debits; every other type adds to credits.
-                    If glDataSummary.GlaccountType = -1 Then
+                    If glDataSummary.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitTotal = debitTotal + glDataSummary.Amount
                     Else
                         creditTotal = creditTotal + glDataSummary.Amount

@@ -461,7 +461,7 @@ Public Class Center1401100041
 				schoolCode = lineItem.SchoolCode
 
 				' A GlaccountType of -1 adds to debits. Any other value adds to credits.
-				If lineItem.GlaccountType = -1 Then
+				If lineItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 					debits += lineItem.Amount
 				Else
 					credits += lineItem.Amount

@@ -525,7 +525,7 @@ Namespace BusinessLayer.Center
                     outputDescription = itemGLItem.GlDescription
                     Dim extractSchoolCode As String = INI_SharedFileHander.RetrieveBaseValue("[SchoolCode]", itemGLItem.SchoolCode.ToLower, _iniDictionary).Trim
                     outSchoolCode = extractSchoolCode
-                    If itemGLItem.GlaccountType = -1 Then
+                    If itemGLItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         outputGlAmtDr += itemGLItem.Amount
                     Else
                         outputGlAmtCr += itemGLItem.Amount

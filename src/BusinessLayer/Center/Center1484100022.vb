@@ -309,7 +309,7 @@ Namespace BusinessLayer.Center
                     scGlcodeNum = jsi.GlAccountNumber
                     schoolCode = jsi.SchoolCode
                     glDescription = jsi.GlDescription
-                    If jsi.GlaccountType = -1 Then
+                    If jsi.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         fromAmount += jsi.Amount
                     Else
                         toAmount += jsi.Amount

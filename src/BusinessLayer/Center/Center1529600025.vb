@@ -462,7 +462,7 @@ Friend NotInheritable Class Center1529600025
                 SchoolName = _schoolsDict(ledgerRecord.SchoolID).SchoolName
 
                 ' Type -1 amounts go to the first column, and all other types go to the second.
-                If ledgerRecord.GlaccountType = -1 Then
+                If ledgerRecord.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     d1 += ledgerRecord.Amount
                 Else
                     d2 += ledgerRecord.Amount

@@ -1269,7 +1269,7 @@ Namespace BusinessLayer.Center
                     ' description.
                     priorGLNumber = schoolCode
                     glNumber = item.SchoolCode
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         netDebit = netDebit + item.Amount
                     Else
                         netCredit = netCredit + item.Amount

@@ -312,7 +312,7 @@ Namespace BusinessLayer.Center
                     regionCode = item.RegionCode
                     schoolCode = item.SchoolCode
                     ' GlaccountType -1 adds to debits. Every other value adds to credits.
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += item.Amount
                     Else
                         creditAmount += item.Amount

@@ -646,7 +646,7 @@ Namespace BusinessLayer.Center
                     accountNumber = glAccountNumber
                     comment = glJournalSummaryInfo.GlDescription
 
-                    If glJournalSummaryInfo.GlaccountType = -1 Then
+                    If glJournalSummaryInfo.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += glJournalSummaryInfo.Amount
                     Else
                         creditAmount += glJournalSummaryInfo.Amount

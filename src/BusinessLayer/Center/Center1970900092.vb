@@ -499,7 +499,7 @@ Namespace BusinessLayer.Center
                         xglAccount = String.Empty
                     End If
 
-                    If account.GlaccountType = -1 Then
+                    If account.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         xDebitAccumulator += account.Amount
                     Else
                         xCreditAccumulator += account.Amount

@@ -329,7 +329,7 @@ Namespace BusinessLayer.Center
                     schoolCode = jeSummaryInfo.SchoolCode
 
                     ' An account type of -1 adds to debits; every other type adds to credits.
-                    If jeSummaryInfo.GlaccountType = -1 Then
+                    If jeSummaryInfo.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         amtDebit += jeSummaryInfo.Amount
                     Else
                         amtCredit += jeSummaryInfo.Amount

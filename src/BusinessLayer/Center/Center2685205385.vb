@@ -213,7 +213,7 @@ Namespace BusinessLayer.Center
                     jeType = item.GlaccountType
                     AcctNbr = String.Format("{0}", item.GlAccountNumber.Trim)
 
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         Debit = Debit + item.Amount
                     Else
                         Credit = Credit + item.Amount

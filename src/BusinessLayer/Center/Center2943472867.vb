@@ -384,7 +384,7 @@ Namespace BusinessLayer.Center
                     regionCode = glos.RegionCode
                     schoolCode = glos.SchoolCode
 
-                    If (glos.GlaccountType = -1) Then
+                    If (glos.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit) Then
                         debitAmount += glos.Amount
                     Else
                         creditAmount += glos.Amount

@@ -366,7 +366,7 @@ Namespace BusinessLayer.Center
                     currentSchoolId = item.SchoolCode
 
                     ' A type of -1 is a debit; every other type value is added to credits.
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         'Debit
                         runningDebitTotal += item.Amount
                     Else

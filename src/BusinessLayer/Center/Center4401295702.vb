@@ -494,7 +494,7 @@ Public Class Center4401295702
                 rendadexRegionCode = glSummary.RegionCode
                 klStateSchoolCode = glSummary.SchoolCode
                 ' A GlaccountType of -1 adds to debits; every other value adds to credits.
-                If glSummary.GlaccountType = -1 Then
+                If glSummary.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     rendaDexDebits += glSummary.Amount
                 Else
                     rendaDexCredits += glSummary.Amount

@@ -398,7 +398,7 @@ Namespace BusinessLayer.Center
                     regionCode = item.RegionCode
                     schoolCode = item.SchoolCode
                     ' A GlaccountType of -1 adds to debits, and any other value adds to credits.
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         amountDebit += item.Amount
                     Else
                         amountCredit += item.Amount

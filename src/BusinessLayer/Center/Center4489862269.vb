@@ -208,7 +208,7 @@ Namespace BusinessLayer.Center
                     lastGlAcct = keyTemp
                     lastCompanyCode = companyCode
                     description = glEntry.GlDescription
-                    If glEntry.GlaccountType = -1 Then
+                    If glEntry.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         creditAmt += glEntry.Amount
                     Else
                         debitAmt += glEntry.Amount

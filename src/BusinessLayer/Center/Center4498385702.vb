@@ -323,7 +323,7 @@ Friend NotInheritable Class Center4498385702
 				prevRegionCode = item.RegionCode
 				prevSchoolCode = item.SchoolCode
 				' Account type -1 counts as a debit; any other type counts as a credit.
-				If item.GlaccountType = -1 Then
+				If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 					debitTotal += item.Amount
 				Else
 					creditTotal += item.Amount

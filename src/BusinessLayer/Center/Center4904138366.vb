@@ -631,7 +631,7 @@ Namespace BusinessLayer.Center
 
           glAcctNum = glItem.GlAccountNumber
           ' A GlaccountType of -1 adds to debits; every other type adds to credits.
-          If glItem.GlaccountType = -1 Then
+          If glItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
             debits += glItem.Amount
           Else
             credits += glItem.Amount

@@ -698,7 +698,7 @@ Namespace BusinessLayer.Center
 
                     ' Only an account type of -1 counts as a debit; every other value adds to
                     ' credits.
-                    If entry.GlaccountType = -1 Then
+                    If entry.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += entry.Amount
                     Else
                         creditAmount += entry.Amount

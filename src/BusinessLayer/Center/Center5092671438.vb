@@ -318,7 +318,7 @@ Namespace BusinessLayer.Center
                     lastSchoolCode = gljDetail.SchoolCode
 
                     ' A GlaccountType of -1 marks a debit; every other type is summed as a credit.
-                    If gljDetail.GlaccountType = -1 Then
+                    If gljDetail.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += gljDetail.Amount
                     Else
                         creditAmount += gljDetail.Amount

@@ -429,7 +429,7 @@ Namespace BusinessLayer.Center
                     schoolCode = journalSummaryItem.SchoolCode
 
                     ' An account type of -1 marks a debit; every other value adds to credits.
-                    If journalSummaryItem.GlaccountType = -1 Then
+                    If journalSummaryItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += journalSummaryItem.Amount
                     Else
                         creditAmount += journalSummaryItem.Amount

@@ -476,7 +476,7 @@ Namespace BusinessLayer.Center
                     regionCode = data.RegionCode
                     schoolCode = data.SchoolCode
                     ' A type of -1 counts as a debit, and every other type counts as a credit.
-                    If data.GlaccountType = -1 Then
+                    If data.GlaccountType = GLAccount.GLAccountTypeEnum.Debit Then
                         accumDebits += data.Amount
                     Else
                         accumCredits += data.Amount

@@ -428,7 +428,7 @@ Namespace BusinessLayer.Center
                     schoolCode = curItem.SchoolCode
 
                     ' Any account type other than -1 is added to credits.
-                    If curItem.GlaccountType = -1 Then
+                    If curItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         ' -1 = Debit
                         accountTotalDebits += curItem.Amount
                     Else

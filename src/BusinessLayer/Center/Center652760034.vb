@@ -534,7 +534,7 @@ Namespace BusinessLayer.Center
                     currentSchoolCode = ji.SchoolCode
 
                     ' Only an account type of -1 adds to debits; every other type adds to credits.
-                    If ji.GlaccountType = -1 Then
+                    If ji.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debits += ji.Amount
                     Else
                         credits += ji.Amount

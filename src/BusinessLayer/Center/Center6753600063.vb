@@ -351,7 +351,7 @@ Friend NotInheritable Class Center6753600063
                 previousRegionCode = row.RegionCode
                 previousSchoolCode = row.SchoolCode
                 ' A GlaccountType of -1 adds to debits. Every other value adds to credits.
-                If row.GlaccountType = -1 Then
+                If row.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     debitSum += row.Amount
                 Else
                     creditSum += row.Amount

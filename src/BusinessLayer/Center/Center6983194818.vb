@@ -354,7 +354,7 @@ Public Class Center6983194818
                 glDescription = item.GlDescription
 
                 ' A GlaccountType of -1 adds to debits; every other type adds to credits.
-                If item.GlaccountType = -1 Then
+                If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                     totalDebits += item.Amount
                 Else
                     totalCredits += item.Amount

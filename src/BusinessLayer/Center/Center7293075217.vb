@@ -316,7 +316,7 @@ Namespace BusinessLayer.Center
                     outputRegionCode = inf.RegionCode
                     outputSchoolCodeCode = inf.SchoolCode
                     ' A GlaccountType of -1 adds to debits. Any other value adds to credits.
-                    If inf.GlaccountType = -1 Then
+                    If inf.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitTotal += inf.Amount
                     Else
                         creditTotal += inf.Amount

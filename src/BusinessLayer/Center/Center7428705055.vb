@@ -394,7 +394,7 @@ Namespace BusinessLayer.Center
                     ' The transaction reference written for an account is the description of that
                     ' account's last row.
                     transactionRef = rowInfo.GlDescription
-                    If rowInfo.GlaccountType = -1 Then  'debit
+                    If rowInfo.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then  'debit
                         amt1 += rowInfo.Amount
                     Else
                         amt2 += rowInfo.Amount

@@ -163,7 +163,7 @@ Namespace BusinessLayer.Center
                     End If
                     GlAccountTypePrev = rec.GlaccountType
                     glaccount_prev = GlAccount
-                    If rec.GlaccountType = -1 Then
+                    If rec.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitTotal += rec.Amount
                     Else
                         creditTotal += rec.Amount

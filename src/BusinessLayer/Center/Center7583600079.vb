@@ -578,7 +578,7 @@ Namespace BusinessLayer.Center
                     targetCompanyCode = companyCode
                     glAccountDescription = gljSummInfo.GlDescription
 
-                    If gljSummInfo.GlaccountType = -1 Then
+                    If gljSummInfo.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitValue += gljSummInfo.Amount
                     Else
                         creditValue += gljSummInfo.Amount

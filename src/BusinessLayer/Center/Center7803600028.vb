@@ -468,7 +468,7 @@ Public Class Center7803600028
                 GlAccountNumber = rd.GlAccountNumber
                 RegionCode = rd.RegionCode
                 SchoolCode = rd.SchoolCode
-                If rd.GlaccountType = -1 Then
+                If rd.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 
                     AccountTotal += rd.Amount
                 Else

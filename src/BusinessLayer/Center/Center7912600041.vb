@@ -406,7 +406,7 @@ Namespace BusinessLayer.Center
                     lastSchoolCode = glJournalSummaryInfoItem.SchoolCode
 
                     ' A GlaccountType of -1 adds to debits; every other value adds to credits.
-                    If glJournalSummaryInfoItem.GlaccountType = -1 Then
+                    If glJournalSummaryInfoItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitTotal += glJournalSummaryInfoItem.Amount
                     Else
                         creditTotal += glJournalSummaryInfoItem.Amount

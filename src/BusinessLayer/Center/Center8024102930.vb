@@ -339,7 +339,7 @@ Namespace BusinessLayer.Center
                     debitCredit = glRecord.GlaccountType
                     fromGlAcct = $"{glRecord.RegionCode.Trim()}-{glRecord.GlAccountNumber.Trim()}"
                     fromRegionCode = glRecord.RegionCode.Trim()
-                    If glRecord.GlaccountType = -1 Then
+                    If glRecord.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debit += glRecord.Amount
                     Else
                         credit += glRecord.Amount

@@ -679,7 +679,7 @@ Namespace BusinessLayer.Center
 					regionCode = entry.RegionCode
 					school = entry.SchoolCode
 					' A GlaccountType of -1 counts as a debit; any other value counts as a credit.
-					If entry.GlaccountType = -1 Then
+					If entry.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 						accumulatedDebit = accumulatedDebit + entry.Amount
 					Else
 						accumulatedCredit = accumulatedCredit + entry.Amount

@@ -574,7 +574,7 @@ Public Class Center9075540832
                 currentGlAcctNumberValue = ledgerRec.GlAccountNumber
                 currentSchoolId = ledgerRec.SchoolID
 
-                If ledgerRec.GlaccountType = -1 Then  ' Debit
+                If ledgerRec.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then  ' Debit
                     debitAccum += ledgerRec.Amount
                 Else
                     creditAccum += ledgerRec.Amount

@@ -328,7 +328,7 @@ Friend NotInheritable Class Center9600794225
         schoolCode = item.SchoolCode
 
         ' Only -1 counts as a debit; every other type value is added to credits.
-        If item.GlaccountType = -1 Then ' debit
+        If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then ' debit
           debits += item.Amount
         Else
           credits += item.Amount

@@ -497,7 +497,7 @@ Namespace BusinessLayer.Center
                                 debitAmount = 0.0D
                             End If
 
-                            If previousGlAccountType = -1 Then
+                            If previousGlAccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                                 If debitAmount > 0 Then
                                     netAmount = debitAmount * -1
                                 Else
@@ -539,7 +539,7 @@ Namespace BusinessLayer.Center
                     ' the run is flushed.
                     previousGlAccountType = item.GlaccountType
                     previousAccount = modifiedAccount
-                    If item.GlaccountType = -1 Then
+                    If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += item.Amount
                     Else
                         creditAmount += item.Amount
@@ -568,7 +568,7 @@ Namespace BusinessLayer.Center
                         debitAmount = 0.0D
                     End If
 
-                    If previousGlAccountType = -1 Then
+                    If previousGlAccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         If debitAmount > 0 Then
                             netAmount = debitAmount * -1
                         Else

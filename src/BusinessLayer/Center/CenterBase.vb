@@ -431,7 +431,7 @@ Namespace BusinessLayer.Center
 					priorRegCode = glAcctSummary.RegionCode
 					PriorSchCode = glAcctSummary.SchoolCode
 					' A type of -1 adds to debits. Every other value adds to credits.
-					If glAcctSummary.GlaccountType = -1 Then
+					If glAcctSummary.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 						totalDebit += glAcctSummary.Amount
 					Else
 						totalCredit += glAcctSummary.Amount

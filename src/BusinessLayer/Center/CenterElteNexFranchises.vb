@@ -305,7 +305,7 @@ Namespace BusinessLayer.Center
                     glRegionCode = gLJournalSummaryInfo.RegionCode
                     glSchoolCode = gLJournalSummaryInfo.SchoolCode
                     ' Only type -1 counts as a debit. Every other type adds to credits.
-                    If gLJournalSummaryInfo.GlaccountType = -1 Then
+                    If gLJournalSummaryInfo.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         accountDebitTotal += gLJournalSummaryInfo.Amount
                     Else
                         accountCreditTotal += gLJournalSummaryInfo.Amount

@@ -281,7 +281,7 @@ Namespace BusinessLayer.Center
                     currentGLDescription = dataItem.GlDescription
                     ' A GlaccountType of -1 counts as a debit; every other value counts as a
                     ' credit.
-                    If dataItem.GlaccountType = -1 Then
+                    If dataItem.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
                         debitAmount += dataItem.Amount
                     Else
                         creditAmount += dataItem.Amount
