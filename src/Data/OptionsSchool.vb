@@ -228,10 +228,6 @@ Public NotInheritable Class OptionsSchool
     'Update
     Protected Overrides Sub InternalUpdate(ByVal existingTransaction As SqlClient.SqlTransaction)
 
-        '-------------------------------------------------------------------------------------------------------
-        ' This section added as a part of defect #4939. Please refer to that defect before changing anything here
-        ' ----------------------------------------------------------------------------------------------------
-
         If Me.PrimaryKey = 0 Then
             ' A record with a zero key that is not flagged new is flagged new again and saved.
             ' Exit Sub then skips the update below.

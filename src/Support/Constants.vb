@@ -26,7 +26,7 @@ Public NotInheritable Class Constants
     ''' Puts the day before a month name, so the text does not depend on a culture's day/month
     ''' order.
     ''' </summary>
-    Public Const UNIVERSAL_DATE_FORMAT As String = "dd MMM yyyy"    ' BT-1259 Wrong date selected in data view, re % change grids
+    Public Const UNIVERSAL_DATE_FORMAT As String = "dd MMM yyyy"
 #End Region
 
 #Region "Printer Settings"
