@@ -319,8 +319,8 @@ Namespace BusinessLayer.Center
 
                 Dim runningDebitTotal As Decimal = 0D
                 Dim runningCreditTotal As Decimal = 0D
-                Dim currentSchoolId As String = String.Empty
-                Dim previousSchoolId As String = String.Empty
+                Dim previousSchoolCode As String = String.Empty
+                Dim previousRegionCode As String = String.Empty
                 Dim previousGLAccount As String = String.Empty
                 Dim dataWasOutput As Boolean = False
 
@@ -339,7 +339,7 @@ Namespace BusinessLayer.Center
                             previousGlNumber = iniGlLookupTable(previousGlNumber.ToLower)
                         End If
 
-                        'If debit total is less than zero, add to credit total, and zero-out debit
+                        'If credit total is less than zero, add to debit total, and zero-out credit
                         If runningCreditTotal < 0D Then
                             runningDebitTotal += Math.Abs(runningCreditTotal)
                             runningCreditTotal = 0
@@ -348,11 +348,11 @@ Namespace BusinessLayer.Center
                             runningDebitTotal = 0
                         End If
                         If runningCreditTotal <> 0D OrElse runningDebitTotal <> 0D Then
-                            ' previousSchoolId holds the region code and currentSchoolId the
+                            ' previousRegionCode holds the region code and previousSchoolCode the
                             ' school code of the last row added to the group.
                             ' "#0000000000000000.00" pads to at least 16 integer digits with two
                             ' decimals, so 1234.5 becomes 0000000000001234.50.
-                            _outputDataSB.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", previousSchoolId, currentSchoolId, previousGlNumber, runningDebitTotal.ToString("#0000000000000000.00"),
+                            _outputDataSB.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", previousRegionCode, previousSchoolCode, previousGlNumber, runningDebitTotal.ToString("#0000000000000000.00"),
                                 runningCreditTotal.ToString("#0000000000000000.00"), Environment.NewLine, vbTab)
                         End If
 
@@ -362,8 +362,8 @@ Namespace BusinessLayer.Center
 
                     previousGlNumber = currentGlNumber
                     previousGLAccount = item.GlAccountNumber
-                    previousSchoolId = item.RegionCode
-                    currentSchoolId = item.SchoolCode
+                    previousRegionCode = item.RegionCode
+                    previousSchoolCode = item.SchoolCode
 
                     ' A type of -1 is a debit; every other type value is added to credits.
                     If item.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
@@ -394,7 +394,7 @@ Namespace BusinessLayer.Center
                         runningDebitTotal = 0
                     End If
                     If runningCreditTotal <> 0D OrElse runningDebitTotal <> 0D Then
-                        _outputDataSB.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", previousSchoolId, currentSchoolId, previousGlNumber, runningDebitTotal.ToString("#0000000000000000.00"),
+                        _outputDataSB.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}", previousRegionCode, previousSchoolCode, previousGlNumber, runningDebitTotal.ToString("#0000000000000000.00"),
                             runningCreditTotal.ToString("#0000000000000000.00"), Environment.NewLine, vbTab)
                     End If
                 End If

@@ -432,7 +432,7 @@ Namespace BusinessLayer.Center
                         ' -1 = Debit
                         accountTotalDebits += curItem.Amount
                     Else
-                        ' 0 = Credit
+                        ' 1 = Credit
                         accountTotalCredits += curItem.Amount
 
                     End If

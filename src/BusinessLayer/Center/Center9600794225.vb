@@ -257,7 +257,7 @@ Friend NotInheritable Class Center9600794225
       Dim gljSummaryInfoList = CorporateV10.Data.Collections.GLJournalSummaryInfoCollection.GetGLJournalSummaryInformation(_regionId, _startDate, _endDate)
 
       Dim accountNumber As String
-      Dim area = ""
+      Dim previousAccountKey = ""
       Dim crossRef As Dictionary(Of String, String)
       If _iniDictionary.ContainsKey("[GLAcctCrossRef]") AndAlso _iniDictionary("[GLAcctCrossRef]").Count > 0 Then
         crossRef = _iniDictionary("[GLAcctCrossRef]")
@@ -269,7 +269,7 @@ Friend NotInheritable Class Center9600794225
       Dim credits As Decimal = 0
       Dim regionCode = String.Empty
       Dim schoolCode = String.Empty
-      Dim mnemonic = String.Empty
+      Dim previousGlAccountNumber = String.Empty
       Dim writeDefault = False
 
       _outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}",
@@ -286,10 +286,10 @@ Friend NotInheritable Class Center9600794225
         ' Totals are written when the region.school.account number changes (case-insensitive),
         ' so the list must arrive grouped by account. Consecutive items with the same account but
         ' different region or school codes are written on separate lines.
-        If Not String.IsNullOrEmpty(mnemonic) AndAlso String.Compare(accountNumber, area, True) <> 0 Then
+        If Not String.IsNullOrEmpty(previousGlAccountNumber) AndAlso String.Compare(accountNumber, previousAccountKey, True) <> 0 Then
           ' write record GL account records when account changes
-          If crossRef.ContainsKey(area.ToLower) Then
-            area = crossRef(area.ToLower)
+          If crossRef.ContainsKey(previousAccountKey.ToLower) Then
+            previousAccountKey = crossRef(previousAccountKey.ToLower)
           End If
 
           ' Only one side is adjusted, and the amount is added to it. For example, debits 0 and
@@ -310,7 +310,7 @@ Friend NotInheritable Class Center9600794225
             _outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}",
                                        regionCode,
                                        schoolCode,
-                                       area,
+                                       previousAccountKey,
                                        debits.ToString("#0000000000000000.00"),
                                        credits.ToString("#0000000000000000.00"),
                                        Environment.NewLine,
@@ -322,8 +322,8 @@ Friend NotInheritable Class Center9600794225
 
         End If
 
-        area = accountNumber
-        mnemonic = item.GlAccountNumber
+        previousAccountKey = accountNumber
+        previousGlAccountNumber = item.GlAccountNumber
         regionCode = item.RegionCode
         schoolCode = item.SchoolCode
 
@@ -339,8 +339,8 @@ Friend NotInheritable Class Center9600794225
       Next
 
       If writeDefault Then
-        If crossRef.ContainsKey(area.ToLower) Then
-          area = crossRef(area.ToLower)
+        If crossRef.ContainsKey(previousAccountKey.ToLower) Then
+          previousAccountKey = crossRef(previousAccountKey.ToLower)
         End If
 
         If credits < 0 Then
@@ -357,7 +357,7 @@ Friend NotInheritable Class Center9600794225
           _outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{5}",
                                      regionCode,
                                      schoolCode,
-                                     area,
+                                     previousAccountKey,
                                      debits.ToString("#0000000000000000.00"),
                                      credits.ToString("#0000000000000000.00"),
                                      Environment.NewLine,
