@@ -424,12 +424,12 @@ Public Class Center7803600028
             Else
                 glAcctCrossRefDic = New Dictionary(Of String, String)
             End If
-            Dim AccountTotal As Decimal = 0
+            Dim DebitTotal As Decimal = 0
             Dim CreditTotal As Decimal = 0
             Dim RegionCode As String = String.Empty
             Dim SchoolCode As String = String.Empty
             Dim GlAccountNumber As String = String.Empty
-            Dim hitbottomoot As Boolean = False
+            Dim hasPendingGroup As Boolean = False
             Dim count As Integer = 0
             OutputDataSB.AppendFormat("{0},{1},{2},{3},{4}{5}", "Region Code", "School Code", "GL Number", "Debits", "Credits", Environment.NewLine)
 
@@ -444,11 +444,11 @@ Public Class Center7803600028
                     ' A negative net moves to the other side as a positive amount. For example,
                     ' credits netting to -25.50 are written as debit 25.50 and credit 0.
                     If CreditTotal < 0 Then
-                        AccountTotal += Math.Abs(CreditTotal)
+                        DebitTotal += Math.Abs(CreditTotal)
                         CreditTotal = 0
-                    ElseIf AccountTotal < 0 Then
-                        CreditTotal += Math.Abs(AccountTotal)
-                        AccountTotal = 0
+                    ElseIf DebitTotal < 0 Then
+                        CreditTotal += Math.Abs(DebitTotal)
+                        DebitTotal = 0
                     End If
                     ' Exit For leaves the pending group to be written after the loop, so a demo
                     ' file holds at most five account rows.
@@ -456,12 +456,12 @@ Public Class Center7803600028
                         Exit For
                     End If
 
-                    If CreditTotal <> 0 OrElse AccountTotal <> 0 Then
+                    If CreditTotal <> 0 OrElse DebitTotal <> 0 Then
                         ' The format pads to sixteen integer digits, so 25.5 is written as
                         ' 0000000000000025.50.
-                        OutputDataSB.AppendFormat("{0},{1},{2},{3},{4}{5}", RegionCode, SchoolCode, GlAccountNumber, AccountTotal.ToString("#0000000000000000.00"), CreditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
+                        OutputDataSB.AppendFormat("{0},{1},{2},{3},{4}{5}", RegionCode, SchoolCode, GlAccountNumber, DebitTotal.ToString("#0000000000000000.00"), CreditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
-                    AccountTotal = 0
+                    DebitTotal = 0
                     CreditTotal = 0
 
                 End If
@@ -470,29 +470,29 @@ Public Class Center7803600028
                 SchoolCode = rd.SchoolCode
                 If rd.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
 
-                    AccountTotal += rd.Amount
+                    DebitTotal += rd.Amount
                 Else
                     CreditTotal += rd.Amount
 
                 End If
-                hitbottomoot = True
+                hasPendingGroup = True
             Next
             ' This is only true when at least one row was read. With no rows, the file holds just
             ' the header line.
-            If hitbottomoot Then
+            If hasPendingGroup Then
                 If glAcctCrossRefDic.ContainsKey(GlAccountNumber.ToLower) Then
                     GlAccountNumber = glAcctCrossRefDic(GlAccountNumber.ToLower)
                 End If
                 If CreditTotal < 0 Then
-                    AccountTotal += Math.Abs(CreditTotal)
+                    DebitTotal += Math.Abs(CreditTotal)
                     CreditTotal = 0
-                ElseIf AccountTotal < 0 Then
-                    CreditTotal += Math.Abs(AccountTotal)
-                    AccountTotal = 0
+                ElseIf DebitTotal < 0 Then
+                    CreditTotal += Math.Abs(DebitTotal)
+                    DebitTotal = 0
                 End If
 
-                If CreditTotal <> 0 OrElse AccountTotal <> 0 Then
-                    OutputDataSB.AppendFormat("{0},{1},{2},{3},{4}{5}", RegionCode, SchoolCode, GlAccountNumber, AccountTotal.ToString("#0000000000000000.00"), CreditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
+                If CreditTotal <> 0 OrElse DebitTotal <> 0 Then
+                    OutputDataSB.AppendFormat("{0},{1},{2},{3},{4}{5}", RegionCode, SchoolCode, GlAccountNumber, DebitTotal.ToString("#0000000000000000.00"), CreditTotal.ToString("#0000000000000000.00"), Environment.NewLine)
                 End If
             End If
             ' The GL and deposit files share the folder and base name, prefixed GL and DR.
