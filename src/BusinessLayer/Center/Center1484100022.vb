@@ -249,8 +249,8 @@ Namespace BusinessLayer.Center
                     GlCashCrossRefDict = New Dictionary(Of String, String)
                 End If
 
-                Dim fromAmount As Decimal = 0
-                Dim toAmount As Decimal = 0
+                Dim debitTotal As Decimal = 0
+                Dim creditTotal As Decimal = 0
                 Dim schoolCode As String = String.Empty
                 Dim accountNumber As String = String.Empty
                 Dim glAccountNumber As String = String.Empty
@@ -282,27 +282,27 @@ Namespace BusinessLayer.Center
 
                         ' A negative total is moved to the other column as a positive amount.
                         ' Example: to = -25.00 gives from = 25.00 and to = 0.
-                        If toAmount < 0 Then
-                            fromAmount += Math.Abs(toAmount)
-                            toAmount = 0
-                        ElseIf fromAmount < 0 Then
-                            toAmount += Math.Abs(fromAmount)
-                            fromAmount = 0
+                        If creditTotal < 0 Then
+                            debitTotal += Math.Abs(creditTotal)
+                            creditTotal = 0
+                        ElseIf debitTotal < 0 Then
+                            creditTotal += Math.Abs(debitTotal)
+                            debitTotal = 0
                         End If
 
                         ' A group whose amounts are both zero writes no line.
-                        If (toAmount <> 0 OrElse fromAmount <> 0) Then
+                        If (creditTotal <> 0 OrElse debitTotal <> 0) Then
                             ' Both files get the same seven fields: account, school code, optional
                             ' value, end date, from amount, to amount and description. The extract
                             ' file is tab-separated and the GL file is comma-separated. "#0.00"
                             ' writes 5 as "5.00" and 0.5 as "0.50".
-                            sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), fromAmount.ToString("#0.00"), toAmount.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
-                            sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), fromAmount.ToString("#0.00"), toAmount.ToString("#0.00"), glDescription, ",", Environment.NewLine)
+                            sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
+                            sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, ",", Environment.NewLine)
                         End If
 
                         ' The totals are reset so that the next key starts from zero.
-                        fromAmount = 0
-                        toAmount = 0
+                        debitTotal = 0
+                        creditTotal = 0
                     End If
 
                     accountNumber = glAccountNumber
@@ -310,9 +310,9 @@ Namespace BusinessLayer.Center
                     schoolCode = jsi.SchoolCode
                     glDescription = jsi.GlDescription
                     If jsi.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
-                        fromAmount += jsi.Amount
+                        debitTotal += jsi.Amount
                     Else
-                        toAmount += jsi.Amount
+                        creditTotal += jsi.Amount
                     End If
                     hasData = True
                 Next
@@ -330,17 +330,17 @@ Namespace BusinessLayer.Center
                         schoolCode = GlCashCrossRefDict.Item(scGlcodeNum & "-" & schoolCode)
                     End If
 
-                    If toAmount < 0 Then
-                        fromAmount += Math.Abs(toAmount)
-                        toAmount = 0
-                    ElseIf fromAmount < 0 Then
-                        toAmount += Math.Abs(fromAmount)
-                        fromAmount = 0
+                    If creditTotal < 0 Then
+                        debitTotal += Math.Abs(creditTotal)
+                        creditTotal = 0
+                    ElseIf debitTotal < 0 Then
+                        creditTotal += Math.Abs(debitTotal)
+                        debitTotal = 0
                     End If
 
-                    If (toAmount <> 0 OrElse fromAmount <> 0) Then
-                        sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), fromAmount.ToString("#0.00"), toAmount.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
-                        sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), fromAmount.ToString("#0.00"), toAmount.ToString("#0.00"), glDescription, ",", Environment.NewLine)
+                    If (creditTotal <> 0 OrElse debitTotal <> 0) Then
+                        sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
+                        sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, ",", Environment.NewLine)
                     End If
 
 

@@ -374,9 +374,9 @@ Friend NotInheritable Class Center1529600025
                 ledgerCrossReference = New Dictionary(Of String, String)
             End If
 
-            Dim d1, d2 As Decimal
-            d1 = 0
-            d2 = 0
+            Dim debitTotal, creditTotal As Decimal
+            debitTotal = 0
+            creditTotal = 0
 
             Dim SchoolName As String = String.Empty
 
@@ -435,23 +435,23 @@ Friend NotInheritable Class Center1529600025
                     End If
 
                     ' A negative total moves to the other column as a positive number. For example
-                    ' d1=0, d2=-25 becomes d1=25, d2=0. Only d2 is checked first, so if both are
-                    ' negative only d2 moves.
-                    If d2 < 0 Then
-                        d1 += Math.Abs(d2)
-                        d2 = 0
-                    ElseIf d1 < 0 Then
-                        d2 += Math.Abs(d1)
-                        d1 = 0
+                    ' debitTotal=0, creditTotal=-25 becomes debitTotal=25, creditTotal=0. Only creditTotal
+                    ' is checked first, so if both are negative only creditTotal moves.
+                    If creditTotal < 0 Then
+                        debitTotal += Math.Abs(creditTotal)
+                        creditTotal = 0
+                    ElseIf debitTotal < 0 Then
+                        creditTotal += Math.Abs(debitTotal)
+                        debitTotal = 0
                     End If
 
                     ' Groups that net to zero in both columns write no row.
-                    If Not d2 = 0 OrElse Not d1 = 0 Then
-                        _outputDataSB.AppendFormat("{0}{8}{8}{8}{1}{8}{2}{8}{3}{8}{8}{8}{8}{8}{4}{8}{5}{8}{6}{7}", accountNumber, PreviousBuilding, "Import", $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", d1.ToString("#0.00"), d2.ToString("#0.00"), SchoolName, System.Environment.NewLine, vbTab)
+                    If Not creditTotal = 0 OrElse Not debitTotal = 0 Then
+                        _outputDataSB.AppendFormat("{0}{8}{8}{8}{1}{8}{2}{8}{3}{8}{8}{8}{8}{8}{4}{8}{5}{8}{6}{7}", accountNumber, PreviousBuilding, "Import", $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), SchoolName, System.Environment.NewLine, vbTab)
                     End If
                     ' Both totals restart for the next account group.
-                    d1 = 0
-                    d2 = 0
+                    debitTotal = 0
+                    creditTotal = 0
                 End If
 
                 ' The current record's values are kept only after the previous group has been
@@ -463,9 +463,9 @@ Friend NotInheritable Class Center1529600025
 
                 ' Type -1 amounts go to the first column, and all other types go to the second.
                 If ledgerRecord.GlaccountType = Data.GLAccount.GLAccountTypeEnum.Debit Then
-                    d1 += ledgerRecord.Amount
+                    debitTotal += ledgerRecord.Amount
                 Else
-                    d2 += ledgerRecord.Amount
+                    creditTotal += ledgerRecord.Amount
                 End If
                 hasData = True
             Next
@@ -477,16 +477,16 @@ Friend NotInheritable Class Center1529600025
                     accountNumber = ledgerCrossReference(accountNumber.ToLower)
                 End If
 
-                If d2 < 0 Then
-                    d1 += Math.Abs(d2)
-                    d2 = 0
-                ElseIf d1 < 0 Then
-                    d2 += Math.Abs(d1)
-                    d1 = 0
+                If creditTotal < 0 Then
+                    debitTotal += Math.Abs(creditTotal)
+                    creditTotal = 0
+                ElseIf debitTotal < 0 Then
+                    creditTotal += Math.Abs(debitTotal)
+                    debitTotal = 0
                 End If
 
-                If Not d2 = 0 OrElse Not d1 = 0 Then
-                    _outputDataSB.AppendFormat("{0}{8}{8}{8}{1}{8}{2}{8}{3}{8}{8}{8}{8}{8}{4}{8}{5}{8}{6}{7}", accountNumber, PreviousBuilding, "Import", $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", d1.ToString("#0.00"), d2.ToString("#0.00"), SchoolName, System.Environment.NewLine, vbTab)
+                If Not creditTotal = 0 OrElse Not debitTotal = 0 Then
+                    _outputDataSB.AppendFormat("{0}{8}{8}{8}{1}{8}{2}{8}{3}{8}{8}{8}{8}{8}{4}{8}{5}{8}{6}{7}", accountNumber, PreviousBuilding, "Import", $"{_endDate.Month}/{_endDate.Day}/{_endDate.Year}", debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), SchoolName, System.Environment.NewLine, vbTab)
                 End If
             End If
 
