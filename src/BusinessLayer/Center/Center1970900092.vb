@@ -452,7 +452,8 @@ Namespace BusinessLayer.Center
                     ' form one output line, written when the string changes. The same account
                     ' appearing again later, not adjacent, produces another line. xSchoolCode holds
                     ' the previous record's region.school.account string.
-                    If Not String.IsNullOrEmpty(xSchoolCode) AndAlso String.Compare($"{account.RegionCode}.{account.SchoolCode}.{account.GlAccountNumber}", xSchoolCode, True) <> 0 Then
+                    Dim accountKey As String = $"{account.RegionCode}.{account.SchoolCode}.{account.GlAccountNumber}"
+                    If Not String.IsNullOrEmpty(xSchoolCode) AndAlso String.Compare(accountKey, xSchoolCode, True) <> 0 Then
                         ' The cross-reference is applied only when a group is written, so the
                         ' previous group's number is translated before glaccount is overwritten
                         ' below. Unmapped numbers are written as they are.
@@ -489,7 +490,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     glaccount = account.GlAccountNumber
-                    xSchoolCode = $"{account.RegionCode}.{account.SchoolCode}.{account.GlAccountNumber}"
+                    xSchoolCode = accountKey
 
                     If iniGlSchoolCodeXref.ContainsKey(account.SchoolCode.ToLower) Then
                         ' LOCATION_ID takes the school code of the group's records. A
