@@ -264,9 +264,8 @@ Namespace Data
             username = username.Trim.ToLower
 
             ' - A temp fix to clean up the issue of everyone creating new usernames as "ADMIN" instead of selecting "admin" from the drop down list.
-            If (username = "admin") Then
-                ' Only "admin", after trimming and lowercasing, reaches the database. " ADMIN " is
-                ' looked up, and any other name returns -1 with no query.
+            If (username <> String.Empty) Then
+                ' The trimmed, lowercased name is looked up, so " ADMIN " finds "admin".
                 Using dal As New SqlDataAccessLayer()
                     dal.CreateConnection(DatabaseHelper.GetConnectionString)
                     dal.Query = "G_ZalnevelUser_GetSpecificUsersZalnevelUserId"
