@@ -86,7 +86,7 @@ Public Class EtlSharedGeneralLedger
 							' The format pads the integer part to 16 digits. For example, 1234.5
 							' is written as 0000000000001234.50.
 							sbGeneralLedger.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", _
-														 strRegionCode, strSchoolCode, strAccountNumber, strDescription, _
+														 strRegionCode, strSchoolCode, strAccountNumber, FileHelper.CsvField(strDescription), _
 														 dblDebits.ToString("#0000000000000000.00"), _
 														 dblCredits.ToString("#0000000000000000.00"), _
 														 ",", Environment.NewLine)
@@ -136,7 +136,7 @@ Public Class EtlSharedGeneralLedger
 
 				If (dblCredits <> 0) OrElse (dblDebits <> 0) Then
 					sbGeneralLedger.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", _
-												 strRegionCode, strSchoolCode, strAccountNumber, strDescription, _
+												 strRegionCode, strSchoolCode, strAccountNumber, FileHelper.CsvField(strDescription), _
 												 dblDebits.ToString("#0000000000000000.00"), _
 												 dblCredits.ToString("#0000000000000000.00"), _
 												 ",", Environment.NewLine)
@@ -212,7 +212,7 @@ Public Class EtlSharedGeneralLedger
 				' The month abbreviation in the post date follows the current culture.
 				sbGeneralLedger.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{8}{7}{9}", _
 											 glDepositReportRecord.RegionCode, glDepositReportRecord.SchoolCode, _
-											 glAccountNumber, glDepositReportRecord.Description, glDepositReportRecord.PostDate.ToString("dd MMM yyyy"), _
+											 glAccountNumber, FileHelper.CsvField(glDepositReportRecord.Description), glDepositReportRecord.PostDate.ToString("dd MMM yyyy"), _
 											 glDepositReportRecord.SchoolDepositNumber, glDepositReportRecord.Amount, _
 											 glDepositReportRecord.IsTEBatch, _
 											 ",", Environment.NewLine)

@@ -125,6 +125,18 @@ Public Class FileHelper
     End Function
 
     ''' <summary>
+    ''' A comma-separated field: a value holding a comma, quote or line break is quoted, with its
+    ''' quotes doubled; any other value is written as it is.
+    ''' </summary>
+    Public Shared Function CsvField(value As String) As String
+        If value Is Nothing Then Return ""
+        If value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & value.Replace("""", """""") & """"
+        End If
+        Return value
+    End Function
+
+    ''' <summary>
     ''' Writes every message of every entry, one per line, in dictionary order. Entries with empty
     ''' lists add nothing, and an empty dictionary writes an empty file.
     ''' </summary>

@@ -255,19 +255,21 @@ Public Class GeneralLedgerTests
     <Fact>
     Public Sub Obrovex0000000001WritesTheSharedLedgerAndDepositFiles()
         ' Behind the licence check: key 000-000-0001 (Dev Sandbox 2), whose GL half runs
-        ' EtlSharedGeneralLedger's comma-separated GL and DR files.
+        ' EtlSharedGeneralLedger's comma-separated GL and DR files; a description holding a
+        ' comma is quoted.
         BeginWithKey("000-000-0001")
+        Execute("UPDATE gl_accounts SET description = description || ', Main' WHERE gl_account_number IN ('1200', '1020')")
         Dim answerer = RunForm("NORTH", "obx.csv")
 
         Assert.Equal({"General Ledger and Deposit Report files have been created."}, answerer.Texts)
         Dim gl = ReadLines("GLobx.csv")
         Assert.Equal("Region Code,School Code,GL Number,Description,Debits,Credits", gl(0))
-        Assert.Equal("NORTH,MAPLE,1200,Accounts Receivable," & Amount(2550D) & "," & Amount(2420D), gl(3))
+        Assert.Equal("NORTH,MAPLE,1200,""Accounts Receivable, Main""," & Amount(2550D) & "," & Amount(2420D), gl(3))
         Assert.Equal("NORTH,BIRCH,4100,Registration Fees," & Amount(75D) & "," & Amount(0D), gl(15))
         Assert.Equal(18, gl.Length)
         Assert.Equal({"Region Code,School Code,GL Number,Description,Post Date,Deposit Number,Amount,TE Batch",
                       $"NORTH,MAPLE,1010,Operating Bank,{_start.AddDays(4):dd MMM yyyy},101,1800.00,False",
-                      $"NORTH,MAPLE,1020,Card Clearing,{_start.AddDays(9):dd MMM yyyy},102,500.00,True",
+                      $"NORTH,MAPLE,1020,""Card Clearing, Main"",{_start.AddDays(9):dd MMM yyyy},102,500.00,True",
                       $"NORTH,BIRCH,1010,Operating Bank,{_start.AddDays(6):dd MMM yyyy},201,1500.00,False",
                       $"NORTH,BIRCH,1010,Operating Bank,{_end:dd MMM yyyy},202,250.00,False",
                       ""}, ReadLines("DRobx.csv"))

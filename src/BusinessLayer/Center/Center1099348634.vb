@@ -331,21 +331,13 @@ Friend NotInheritable Class Center1099348634
             For Each glOutputRecord In _glOutputList
                 ' Placeholder {9} is the comma and {10} the line break, so each record is nine
                 ' comma-separated fields, with the seventh always empty.
-                _outputDataSB.AppendFormat("{0}{9}{1}{9}{2}{9}{3}{9}{4}{9}{5}{9}{6}{9}{7}{9}{8}{10}", CsvField(glOutputRecord.RefNumber), CsvField(glOutputRecord.Source), CsvField(glOutputRecord.Description), CsvField(glOutputRecord.PostDate), CsvField(glOutputRecord.AccountNumber), CsvField(glOutputRecord.AccountName), "", CsvField(glOutputRecord.DebitAmount), CsvField(glOutputRecord.CreditAmount), ",", Environment.NewLine)
+                _outputDataSB.AppendFormat("{0}{9}{1}{9}{2}{9}{3}{9}{4}{9}{5}{9}{6}{9}{7}{9}{8}{10}", FileHelper.CsvField(glOutputRecord.RefNumber), FileHelper.CsvField(glOutputRecord.Source), FileHelper.CsvField(glOutputRecord.Description), FileHelper.CsvField(glOutputRecord.PostDate), FileHelper.CsvField(glOutputRecord.AccountNumber), FileHelper.CsvField(glOutputRecord.AccountName), "", FileHelper.CsvField(glOutputRecord.DebitAmount), FileHelper.CsvField(glOutputRecord.CreditAmount), ",", Environment.NewLine)
             Next
 
         Catch ex As Exception
             Throw
         End Try
     End Sub
-
-    Private Shared Function CsvField(value As String) As String
-        If value Is Nothing Then Return ""
-        If value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
-            Return """" & value.Replace("""", """""") & """"
-        End If
-        Return value
-    End Function
 
     Private Sub LoadAndSaveGlToExcel()
         Dim excelApp As Excel.Application = Nothing
