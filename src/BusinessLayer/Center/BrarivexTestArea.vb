@@ -484,7 +484,7 @@ Public Class BrarivexTestArea
                     If credits <> 0 OrElse debits <> 0 Then
                         ' "#0000000000000000.00" pads to 16 integer digits and two decimals:
                         ' 1234.5 becomes "0000000000001234.50".
-                        output.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, glNumber, description, debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), Environment.NewLine)
+                        output.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, glNumber, FileHelper.CsvField(description), debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
 
                     debits = 0D
@@ -519,7 +519,7 @@ Public Class BrarivexTestArea
                 End If
 
                 If credits <> 0 OrElse debits <> 0 Then
-                    output.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, glNumber, description, debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), Environment.NewLine)
+                    output.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, glNumber, FileHelper.CsvField(description), debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), Environment.NewLine)
                 End If
             End If
 
@@ -557,9 +557,9 @@ Public Class BrarivexTestArea
                     glNumber = item.GlAccountNumber
                 End If
 
-                ' Values are written without quoting. The date uses "dd MMM yyyy" with the current
-                ' culture's month abbreviations.
-                output.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", item.RegionCode, item.SchoolCode, glNumber, item.Description, item.PostDate.ToString("dd MMM yyyy"), item.SchoolDepositNumber, item.Amount, item.IsTEBatch, Environment.NewLine)
+                ' Only the description is quoted, when it needs it. The date uses "dd MMM yyyy" with
+                ' the current culture's month abbreviations.
+                output.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", item.RegionCode, item.SchoolCode, glNumber, FileHelper.CsvField(item.Description), item.PostDate.ToString("dd MMM yyyy"), item.SchoolDepositNumber, item.Amount, item.IsTEBatch, Environment.NewLine)
 
                 ' The demo check follows the append, so five rows are written.
                 If EtlSharedClass.IsDemo AndAlso recordCount >= 5 Then

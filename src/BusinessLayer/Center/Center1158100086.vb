@@ -515,7 +515,7 @@ Namespace BusinessLayer.Center
                         If creditAmount <> 0 OrElse debitAmount <> 0 Then
                             ' The format pads to 16 integer digits and 2 decimals, so 25.5 is
                             ' written as 0000000000000025.50.
-                            gLJournalSummaryText.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", lastRegionCode, lastSchoolCode, lastGlAccount, lastDescription, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), ",", Environment.NewLine)
+                            gLJournalSummaryText.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", lastRegionCode, lastSchoolCode, lastGlAccount, FileHelper.CsvField(lastDescription), debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
                         End If
                         debitAmount = 0.00
@@ -549,7 +549,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If creditAmount <> 0 OrElse debitAmount <> 0 Then
-                        gLJournalSummaryText.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", lastRegionCode, lastSchoolCode, lastGlAccount, lastDescription, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), ",", Environment.NewLine)
+                        gLJournalSummaryText.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", lastRegionCode, lastSchoolCode, lastGlAccount, FileHelper.CsvField(lastDescription), debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
                     End If
                 End If
@@ -586,7 +586,7 @@ Namespace BusinessLayer.Center
                     crossRefGlAccount = row.GlAccountNumber
                     If crossRefDictionary.ContainsKey(row.GlAccountNumber.ToLower()) Then crossRefGlAccount = crossRefDictionary(row.GlAccountNumber.ToLower())
                     ' The post date is written as day, month name and year, such as 05 Mar 2024.
-                    gLDepositReportSummaryText.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{8}{7}{9}", row.RegionCode, row.SchoolCode, crossRefGlAccount, row.Description, row.PostDate.ToString("dd MMM yyyy"), row.SchoolDepositNumber, row.Amount, row.IsTEBatch, ",", Environment.NewLine)
+                    gLDepositReportSummaryText.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{8}{7}{9}", row.RegionCode, row.SchoolCode, crossRefGlAccount, FileHelper.CsvField(row.Description), row.PostDate.ToString("dd MMM yyyy"), row.SchoolDepositNumber, row.Amount, row.IsTEBatch, ",", Environment.NewLine)
                 Next
 
                 ' The deposit file is written with DR before _filename.

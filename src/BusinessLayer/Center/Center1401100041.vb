@@ -440,7 +440,7 @@ Public Class Center1401100041
 							' Amounts are zero-padded to 16 integer digits, so 250.5 becomes
 							' "0000000000000250.50". Region code and school code are those of the group;
 							' description comes from its last row.
-							outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc,
+							outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, FileHelper.CsvField(glAcctDesc),
 													debits.ToString("#0000000000000000.00"),
 													credits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
@@ -488,7 +488,7 @@ Public Class Center1401100041
 				End If
 
 				If credits <> 0 OrElse debits <> 0 Then
-					outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, glAcctDesc, debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
+					outputDataSb.AppendFormat("{0}{6}{1}{6}{2}{6}{3}{6}{4}{6}{5}{7}", regionCode, schoolCode, glAcctNum, FileHelper.CsvField(glAcctDesc), debits.ToString("#0000000000000000.00"), credits.ToString("#0000000000000000.00"), ",", Environment.NewLine)
 
 				End If
 			End If
@@ -531,7 +531,7 @@ Public Class Center1401100041
 
 				' PostDate is written as a two-digit day, the abbreviated month name and a
 				' four-digit year, in the current culture.
-				outputDataSb.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{8}{7}{9}", lineItem.RegionCode, lineItem.SchoolCode, glNumber, lineItem.Description, lineItem.PostDate.ToString("dd MMM yyyy"), lineItem.SchoolDepositNumber, lineItem.Amount, lineItem.IsTEBatch, ",", Environment.NewLine)
+				outputDataSb.AppendFormat("{0}{8}{1}{8}{2}{8}{3}{8}{4}{8}{5}{8}{6}{8}{7}{9}", lineItem.RegionCode, lineItem.SchoolCode, glNumber, FileHelper.CsvField(lineItem.Description), lineItem.PostDate.ToString("dd MMM yyyy"), lineItem.SchoolDepositNumber, lineItem.Amount, lineItem.IsTEBatch, ",", Environment.NewLine)
 
 			Next
 

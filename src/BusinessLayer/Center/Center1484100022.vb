@@ -297,7 +297,7 @@ Namespace BusinessLayer.Center
                             ' file is tab-separated and the GL file is comma-separated. "#0.00"
                             ' writes 5 as "5.00" and 0.5 as "0.50".
                             sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
-                            sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, ",", Environment.NewLine)
+                            sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), FileHelper.CsvField(glDescription), ",", Environment.NewLine)
                         End If
 
                         ' The totals are reset so that the next key starts from zero.
@@ -340,7 +340,7 @@ Namespace BusinessLayer.Center
 
                     If (creditTotal <> 0 OrElse debitTotal <> 0) Then
                         sBuilder2.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, vbTab, Environment.NewLine)
-                        sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), glDescription, ",", Environment.NewLine)
+                        sBuilder.AppendFormat("{0}{7}{1}{7}{2}{7}{3}{7}{4}{7}{5}{7}{6}{8}", scGlcodeNum, schoolCode, _optionalValue, FormatDateTime(_endDate, DateFormat.ShortDate), debitTotal.ToString("#0.00"), creditTotal.ToString("#0.00"), FileHelper.CsvField(glDescription), ",", Environment.NewLine)
                     End If
 
 

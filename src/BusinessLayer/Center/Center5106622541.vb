@@ -417,7 +417,7 @@ Namespace BusinessLayer.Center
                         ' Groups that net to zero on both sides are dropped. The format zero-pads
                         ' to 16 integer digits, so 125.5 is written as 0000000000000125.50.
                         If creditAmount <> 0.0 OrElse debitAmount <> 0.0 Then
-                            rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
+                            rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, FileHelper.CsvField(description), debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                         End If
                         debitAmount = 0.0
                         creditAmount = 0.0
@@ -451,7 +451,7 @@ Namespace BusinessLayer.Center
                         debitAmount = 0.0
                     End If
                     If creditAmount <> 0.0 OrElse debitAmount <> 0.0 Then
-                        rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, description, debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
+                        rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{7}", ",", regionCode, schoolCode, glNumber, FileHelper.CsvField(description), debitAmount.ToString("#0000000000000000.00"), creditAmount.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
                 End If
 
@@ -492,7 +492,7 @@ Namespace BusinessLayer.Center
 
                     ' Post date is written as two-digit day, abbreviated month name, then
                     ' four-digit year.
-                    rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{0}{7}{0}{8}{9}", ",", journalsummaryItem.RegionCode, journalsummaryItem.SchoolCode, mappedGlNumber, journalsummaryItem.Description, journalsummaryItem.PostDate.ToString("dd MMM yyyy"), journalsummaryItem.SchoolDepositNumber, journalsummaryItem.Amount, journalsummaryItem.IsTEBatch, Environment.NewLine)
+                    rowString.AppendFormat("{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}{0}{7}{0}{8}{9}", ",", journalsummaryItem.RegionCode, journalsummaryItem.SchoolCode, mappedGlNumber, FileHelper.CsvField(journalsummaryItem.Description), journalsummaryItem.PostDate.ToString("dd MMM yyyy"), journalsummaryItem.SchoolDepositNumber, journalsummaryItem.Amount, journalsummaryItem.IsTEBatch, Environment.NewLine)
                 Next
 
                 Dim filePath As String = String.Format("{0}\DR{1}", _folderName, _filename)

@@ -464,7 +464,7 @@ Namespace BusinessLayer.Center
                         If accumCredits <> 0 OrElse accumDebits <> 0 Then
                             ' Amounts are zero-padded to sixteen integer digits with two decimals,
                             ' so 1234.5 becomes 0000000000001234.50.
-                            stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, accountNumber, accountDesc, accumDebits.ToString("#0000000000000000.00"), accumCredits.ToString("#0000000000000000.00"), Environment.NewLine)
+                            stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, accountNumber, CsvField(accountDesc), accumDebits.ToString("#0000000000000000.00"), accumCredits.ToString("#0000000000000000.00"), Environment.NewLine)
                         End If
 
                         accumDebits = 0.0
@@ -501,7 +501,7 @@ Namespace BusinessLayer.Center
                     End If
 
                     If accumCredits <> 0 OrElse accumDebits <> 0 Then
-                        stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, accountNumber, accountDesc, accumDebits.ToString("#0000000000000000.00"), accumCredits.ToString("#0000000000000000.00"), Environment.NewLine)
+                        stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, accountNumber, CsvField(accountDesc), accumDebits.ToString("#0000000000000000.00"), accumCredits.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
                 End If
 
@@ -544,7 +544,7 @@ Namespace BusinessLayer.Center
                         accountNumber = data.GlAccountNumber
                     End If
                     ' Month abbreviations come from the current culture.
-                    stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", data.RegionCode, data.SchoolCode, accountNumber, data.Description, data.PostDate.ToString("dd MMM yyyy"), data.SchoolDepositNumber, data.Amount, data.IsTEBatch, Environment.NewLine)
+                    stringBuilder.AppendFormat("{0},{1},{2},{3},{4},{5},{6},{7}{8}", data.RegionCode, data.SchoolCode, accountNumber, CsvField(data.Description), data.PostDate.ToString("dd MMM yyyy"), data.SchoolDepositNumber, data.Amount, data.IsTEBatch, Environment.NewLine)
 
                     ' The check comes after the append, so demo writes five deposit rows.
                     If IsDemo Then             '  only 5 uploads under DEMO

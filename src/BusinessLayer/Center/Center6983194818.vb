@@ -337,7 +337,7 @@ Public Class Center6983194818
                     If totalCredits <> 0 OrElse totalDebits <> 0 Then
                         ' The format pads to 16 integer digits and 2 decimals, so 25.5 is written
                         ' as 0000000000000025.50.
-                        csvString.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, crossRefName, glDescription, totalDebits.ToString("#0000000000000000.00"), totalCredits.ToString("#0000000000000000.00"), Environment.NewLine)
+                        csvString.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, crossRefName, FileHelper.CsvField(glDescription), totalDebits.ToString("#0000000000000000.00"), totalCredits.ToString("#0000000000000000.00"), Environment.NewLine)
                     End If
 
                     ' Totals restart for each account group. The carried fields are overwritten
@@ -376,7 +376,7 @@ Public Class Center6983194818
                     totalDebits = 0
                 End If
                 If totalCredits <> 0 OrElse totalDebits <> 0 Then
-                    csvString.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, crossRefName, glDescription, totalDebits.ToString("#0000000000000000.00"), totalCredits.ToString("#0000000000000000.00"), Environment.NewLine)
+                    csvString.AppendFormat("{0},{1},{2},{3},{4},{5}{6}", regionCode, schoolCode, crossRefName, FileHelper.CsvField(glDescription), totalDebits.ToString("#0000000000000000.00"), totalCredits.ToString("#0000000000000000.00"), Environment.NewLine)
                 End If
 
             End If

@@ -265,7 +265,7 @@ Namespace BusinessLayer.Center
                             ' Groups that net to zero on both sides are left out of the file.
                             If creditAmount <> 0 OrElse
                                debitAmount <> 0 Then
-                                _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6}", currentRegionCode, previousgl, currentGLDescription, _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
+                                _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6}", currentRegionCode, previousgl, Support.FileHelper.CsvField(currentGLDescription), _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
                             End If
                             creditAmount = 0
                             debitAmount = 0
@@ -303,7 +303,7 @@ Namespace BusinessLayer.Center
                     End If
                     If creditAmount <> 0 OrElse
                        debitAmount <> 0 Then
-                        _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6}", currentRegionCode, previousgl, currentGLDescription, _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
+                        _outputDataSB.AppendFormat("{0},{1}{2},{3},{4},{5}{6}", currentRegionCode, previousgl, Support.FileHelper.CsvField(currentGLDescription), _endDate.ToString("MMddyyyy"), debitAmount.ToString("0.00"), creditAmount.ToString("0.00"), Environment.NewLine)
                     End If
 
                 End If
